@@ -19,6 +19,12 @@ namespace LogicNP.EZShellExtensions
 
         protected virtual bool OnExecuteMenuItem(ExecuteItemEventArgs e) { return false; }
 
+        /// <summary>Creates the extension class t for the file manager, as its COM server would.</summary>
+        public static ContextMenuExtension Create(Type t)
+        {
+            return (ContextMenuExtension)Activator.CreateInstance(t);
+        }
+
         /// <summary>
         /// The file manager asks for the menu of files: the extension gets the paths and, when it
         /// takes them (OnInitialize), adds its items to menu, which holds the file manager's own.

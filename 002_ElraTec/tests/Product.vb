@@ -1,0 +1,166 @@
+Imports LogicNP.EZShellExtensions
+Imports Obsaza.Utility
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+<CollectionDefinition("Product")>
+Public Class ProductCollection
+    Implements ICollectionFixture(Of Product)
+End Class
+
+''' <summary>
+''' One installed product for the whole run (the extension reads the product list once), under a
+''' name and folders of its own: the HKLM Product entry, its language file, and a user signed in
+''' the way the panel leaves it in HKCU. Reset() brings the user's settings back to that state.
+''' Rules and mirror files are written as the sync program writes them.
+''' </summary>
+Public Class Product
+    Implements IDisposable
+
+    Public Const UserId As String = "u002"
+    Public Const Caption As String = "Elra Backup"
+    Public ReadOnly Name As String = "ElraTec002" & Guid.NewGuid().ToString("N").Substring(0, 8)
+    Public ReadOnly WorkId As String = "2" & New Random().Next(10000000, 99999999).ToString()
+    Public ReadOnly Root As String = Path.Combine(Path.GetTempPath(), "elratec002-" & Guid.NewGuid().ToString("N"))
+    Public ReadOnly App As String
+    Public ReadOnly Base As String
+    Public ReadOnly Mirror As String
+
+    Public Sub New()
+        App = Path.Combine(Root, "app")
+        Base = "Software\OBSAZA\OmniStore\" & Name
+        Mirror = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData).Substring(0, 1) & ":\aws\" & WorkId
+        Directory.CreateDirectory(Path.Combine(App, "LANGUAGE"))
+        For Each d In {"backup", "sync", "team", "biz", "other"}
+            Directory.CreateDirectory(Path.Combine(Root, d))
+        Next
+        WriteLanguage("en-us", New Dictionary(Of String, String) From {
+            {"EeeStorageNewName", Caption}, {"BackupContentmenu_BackThis", "Back this up"},
+            {"BackupContentmenu_StopBackThis", "Stop backing up"}, {"BackupContentmenu_BackThisNow", "Back up now"},
+            {"FileSystem_Menu_CopyToSync", "Copy to sync folder"}, {"FileSysterm_Mewnu_PrioritySync", "Sync first"},
+            {"FileSystem_Menu_ShareStart", "Share"}, {"version_history", "Versions"}, {"earlyversion", "Earlier versions"},
+            {"FormSetting_MB_SaveOK", "Saved"}})
+        Using k = Registry.LocalMachine.CreateSubKey("SOFTWARE\OBSAZA\OmniStore\Product")
+            k.SetValue(Name, App)
+        End Using
+        Using k = Registry.LocalMachine.CreateSubKey("SOFTWARE\OBSAZA\OmniStore\Product\WORKID")
+            k.SetValue(Name, WorkId)
+        End Using
+        Reset()
+    End Sub
+
+    Public Sub WriteLanguage(ByVal language As String, ByVal texts As Dictionary(Of String, String))
+        Using w As New System.Resources.ResXResourceWriter(Path.Combine(App, "LANGUAGE", language & ".resx"))
+            For Each t In texts
+                w.AddResource(t.Key, t.Value)
+            Next
+        End Using
+    End Sub
+
+    ''' <summary>A path in the product's folder tree.</summary>
+    Public Function Item(ByVal ParamArray parts() As String) As String
+        Return Path.Combine({Root}.Concat(parts).ToArray())
+    End Function
+
+    ''' <summary>A new file at Item(parts).</summary>
+    Public Function NewFile(ByVal ParamArray parts() As String) As String
+        Dim f As String = Item(parts)
+        Directory.CreateDirectory(Path.GetDirectoryName(f))
+        File.WriteAllText(f, "data")
+        Return f
+    End Function
+
+    ''' <summary>The user signed in as the panel leaves it (USERID "Encrypt:" + the id encrypted twice, the second time keyed by the PC id), the backup wizard done, the sync, team and business folders set.</summary>
+    Public Sub Reset()
+        Registry.CurrentUser.DeleteSubKeyTree(Base, False)
+        Dim enc As New SimpleEncrypt()
+        Dim pcId As String = obsaZaDLL.PublicFunction.GetNewPF("200809170900", App).GetPC_ID()
+        SetValue("", "USERID", "Encrypt:" & enc.StringEncrypt(enc.StringEncrypt(UserId), pcId))
+        SetValue("", "USERPASSWORD", "Encrypt:" & enc.StringEncrypt(enc.StringEncrypt("0123abcd"), pcId))
+        ' A closed port: the service can't be reached, so the package allows no file-type exclusions.
+        SetValue("", "serviceGatewayURL", "https://127.0.0.1:1")
+        SetValue("\" & UserId & "\BackupSetting", "BackupWizardHadRun", "1")
+        SetValue("\" & UserId & "\BackupSetting", "MySyncFolderPath", Item("sync") & "\")
+        SetValue("\" & UserId & "\BackupSetting", "MyTeamFolderPath", Item("team"))
+        SetValue("\" & UserId & "\BackupSetting\Business", "MyBusinessFolderPath", Item("biz"))
+        SetValue("\" & UserId & "\BackupRule", Item("backup"), "0")
+        If Directory.Exists(Mirror) Then Directory.Delete(Mirror, True)
+    End Sub
+
+    ''' <summary>A value under BASE + subKey, as the programs write it.</summary>
+    Public Sub SetValue(ByVal subKey As String, ByVal name As String, ByVal value As String)
+        Using k = Registry.CurrentUser.CreateSubKey(Base & subKey)
+            k.SetValue(name, value)
+        End Using
+    End Sub
+
+    Public Function GetValue(ByVal subKey As String, ByVal name As String) As String
+        Using k = Registry.CurrentUser.OpenSubKey(Base & subKey)
+            Return If(k Is Nothing, Nothing, CStr(k.GetValue(name)))
+        End Using
+    End Function
+
+    Public Function ValueNames(ByVal subKey As String) As String()
+        Using k = Registry.CurrentUser.OpenSubKey(Base & subKey)
+            Return If(k Is Nothing, New String() {}, k.GetValueNames())
+        End Using
+    End Function
+
+    ''' <summary>A value of an item in its parent's mirror file, written as the sync program's setMirrorValue writes it.</summary>
+    Public Sub SetMirrorValue(ByVal section As String, ByVal itemPath As String, ByVal value As String)
+        Dim parent As String = Directory.GetParent(itemPath).FullName
+        Dim key As String = parent.Replace(":", "")
+        If key.Length > 150 Then key = Convert.ToString(CRC32.CalcCRC32Byte(System.Text.Encoding.Unicode.GetBytes(key.Substring(0, 100).ToLower()))) & "_" & key.Substring(100)
+        Dim info As String = Mirror & "\" & key & "\.awo\" & UserId & "_-10000_info.eeesync"
+        If Not File.Exists(info) Then
+            Directory.CreateDirectory(Mirror & "\" & key & "\.awo")
+            File.WriteAllBytes(info, New Byte() {255, 254})
+        End If
+        Dim ini As New IniFile(info)
+        If ini.IniReadValue("PATHKEY", "PATHKEY") = "" Then ini.IniWriteValue("PATHKEY", "PATHKEY", Escape(parent) & "\")
+        ini.IniWriteValue(section, Escape(Path.GetFileName(itemPath)), value)
+    End Sub
+
+    Private Shared Function Escape(ByVal text As String) As String
+        Return text.Replace("=", "*?").Replace("[", "*<").Replace("]", "*>")
+    End Function
+
+    ''' <summary>The file manager's menu for paths, as the framework builds it with the extension.</summary>
+    Public Shared Function Menu(ByVal paths() As String, Optional ByVal flags As Integer = 0) As ShellMenu
+        Dim extension = ContextMenuExtension.Create(GetType(ElraTec.FileSystemBrowser.BackupContextMenuExtension.BackupContextMenuExtension))
+        Dim m As New ShellMenu()
+        m.AddItem("Open", "open", "")
+        Return extension.QueryContextMenu(paths, m, flags)
+    End Function
+
+    ''' <summary>The product's item in menu, Nothing when it has none.</summary>
+    Public Shared Function ProductItem(ByVal m As ShellMenu) As ShellMenuItem
+        For i As Integer = 0 To m.ItemCount - 1
+            If m.GetItem(i).Caption = Caption Then Return m.GetItem(i)
+        Next
+        Return Nothing
+    End Function
+
+    ''' <summary>The verbs of the product's submenu for paths (a disabled one with "-" in front), Nothing without the product's item.</summary>
+    Public Shared Function Verbs(ByVal paths() As String, Optional ByVal flags As Integer = 0) As String()
+        Dim item = ProductItem(Menu(paths, flags))
+        If item Is Nothing Then Return Nothing
+        Dim result As New List(Of String)
+        For i As Integer = 0 To item.SubMenu.ItemCount - 1
+            Dim s = item.SubMenu.GetItem(i)
+            If Not s.Separator Then result.Add(If(s.Enabled, "", "-") & s.Verb)
+        Next
+        Return result.ToArray()
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        For Each subKey In {"", "\WORKID"}
+            Using k = Registry.LocalMachine.OpenSubKey("SOFTWARE\OBSAZA\OmniStore\Product" & subKey, True)
+                If k IsNot Nothing Then k.DeleteValue(Name, False)
+            End Using
+        Next
+        Registry.CurrentUser.DeleteSubKeyTree(Base, False)
+        If Directory.Exists(Mirror) Then Directory.Delete(Mirror, True)
+        If Directory.Exists(Root) Then Directory.Delete(Root, True)
+    End Sub
+End Class
