@@ -71,7 +71,10 @@ namespace obsaZaDLL
             return tokenString;
         }
 
-        /// <summary>requesttoken as the sync program sends it for a public account: user id and password hash.</summary>
+        /// <summary>
+        /// requesttoken as the sync program sends it for a public account: user id and password
+        /// hash (the symmetrypwd it adds is made with a key the code doesn't hold).
+        /// </summary>
         private void RequestToken()
         {
             string url = (serviceGatewayURL != "" ? serviceGatewayURL : PF.RegkeyServiceGatewayURL).Trim().ToLower();
@@ -84,6 +87,7 @@ namespace obsaZaDLL
             request.AppendChild(aaa);
             Add(aaa, "userid", PF.UserID());
             Add(aaa, "hashpwd", PF.UserPassword().ToLower());
+            Add(aaa, "progkey", "");
             Add(aaa, "isswitchassigned", "0");
             Add(aaa, "time", DateTime.Now.ToString());
             XmlElement reply = Post(url + "/member/requesttoken/", request.OuterXml);
