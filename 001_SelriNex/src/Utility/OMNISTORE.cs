@@ -1,10 +1,8 @@
 using System;
 using System.IO;
-using Log;
 using SelriNex.Data;
 using System.Management;
 using System.Windows.Forms;
-using Log.AidLog.ProduceLog;
 using System.Threading;
 using System.Diagnostics;
 using System.ServiceProcess;

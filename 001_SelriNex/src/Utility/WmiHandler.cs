@@ -2,7 +2,7 @@ using System.Management;
 
 namespace SelriNex.Utility
 {
-    class WmiHandler
+    public class WmiHandler
     {
         private static string getWmiValue(string item, string cate)
         {
