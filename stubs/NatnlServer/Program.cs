@@ -65,7 +65,15 @@ namespace NatnlServer
                 return 1;
             }
             TcpListener listener = new TcpListener(IPAddress.Parse(turn.Substring(0, turn.LastIndexOf(':'))), Convert.ToInt32(turn.Substring(turn.LastIndexOf(':') + 1)));
-            listener.Start();
+            try
+            {
+                listener.Start();
+            }
+            catch (SocketException e)
+            {
+                log("cannot serve at " + turn + ": " + e.Message);
+                return 1;
+            }
             log("serving " + first("device-id") + " at " + turn);
             watchParent();
             while (true)

@@ -126,7 +126,9 @@ namespace SelriNex.Utility
                 myProcess.StartInfo.FileName = System.Windows.Forms.Application.StartupPath + "\\natnl\\asusnatnls_test.exe";
                 myProcess.StartInfo.Arguments = arguments;
                 myProcess.StartInfo.CreateNoWindow = CreateNoWindow;
-                myProcess.StartInfo.WorkingDirectory = System.Windows.Forms.Application.StartupPath + "\\natnl\\";
+                // Path.Combine: the working directory is not mapped like file paths are under Mono,
+                // so a backslash here keeps the helper from starting there.
+                myProcess.StartInfo.WorkingDirectory = Path.Combine(System.Windows.Forms.Application.StartupPath, "natnl");
                 myProcess.Start();
                 myProcess.WaitForExit();
             });
