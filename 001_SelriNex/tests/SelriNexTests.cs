@@ -89,7 +89,8 @@ namespace SelriNexTests
 
             using (TripleDES des = TripleDES.Create())
             {
-                des.Key = Encoding.UTF8.GetBytes(ClientProfile.des3Key);
+                // The placeholder key of ClientProfile.des3.
+                des.Key = Encoding.UTF8.GetBytes("DES3_KEY_PLACE_24_BYTES_");
                 des.Mode = CipherMode.ECB;
                 byte[] data = Convert.FromBase64String(provision);
                 Assert.Equal("<clienttype>0</clienttype><clientversion>1.0.0.0</clientversion><manufacturer>" + cp.vmanufacturer +

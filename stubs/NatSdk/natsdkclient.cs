@@ -158,6 +158,7 @@ namespace SelriNex.Utility
                         listener.Start();
                         if (!keep(callId, listener))
                         {
+                            control.Close();
                             return;
                         }
                         string remote = pair.Split(',')[1];

@@ -290,7 +290,7 @@ namespace SelriNex.Data
             }
         }
 
-        public static string des3Key = "DES3_KEY_PLACE_24_BYTES_";
+        private const string des3Key = "DES3_KEY_PLACE_24_BYTES_";
 
         /// <summary>
         /// 3DES (ECB, PKCS7) of the UTF-8 text under des3Key, as Base64.
