@@ -102,7 +102,11 @@ Public Class Product
 
     Public Function ValueNames(ByVal subKey As String) As String()
         Using k = Registry.CurrentUser.OpenSubKey(Base & subKey)
-            Return If(k Is Nothing, New String() {}, k.GetValueNames())
+            If k Is Nothing Then Return New String() {}
+            ' Mono's registry lists value names in no fixed order.
+            Dim names As String() = k.GetValueNames()
+            Array.Sort(names, StringComparer.Ordinal)
+            Return names
         End Using
     End Function
 
