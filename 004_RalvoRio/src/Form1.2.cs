@@ -17,7 +17,6 @@ using System.Text;
 using System.Security.Policy;
 using log4net;
 
-using SimpleAES64Lib;
 using Obsaza.Utility;
 
 namespace RalvoRio 

@@ -1,5 +1,4 @@
 using System;
-using Obsaza.ModObjs;
 using System.Linq;
 using System.Windows.Forms;
 using Microsoft.Win32;
@@ -8,14 +7,8 @@ using System.Security;
 using System.Xml;
 using System.IO;
 using Obsaza.Utility;
-using RalvoRio.Core;
-using RalvoRio.Extension;
-using RalvoRio.Parse;
-using Obsaza.SysUtil;
-using RalvoRio.UICtrl;
 using RalvoRio.Lorravel;
 using log4net;
-using RalvoRio.CSAPINStorage;
 
 namespace RalvoRio
 {

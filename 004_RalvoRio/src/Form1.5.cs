@@ -13,7 +13,6 @@ using System.Security.Permissions;
 using System.Security.Principal;
 using System.Data;
 
-using SimpleAES64Lib;
 
 using RalvoRio.Lorravel;
 using Obsaza.Utility;
@@ -884,13 +883,13 @@ namespace RalvoRio
                     byte[] b_key;
 
                     if (this.GetSID(true) == "10001")
-                        b_key = System.Convert.FromBase64String("KEY_PLACEHOLDER_10001");
+                        b_key = System.Convert.FromBase64String("ft//aqUF37E/Nenvr4a1vN2EVNFuv64z");
                     else if (this.GetSID(true) == "10010")
-                        b_key = System.Convert.FromBase64String("KEY_PLACEHOLDER_10010");
+                        b_key = System.Convert.FromBase64String("NgFlmTyE3Ab3g04U2HdN8JBDotGdnb70");
                     else if (this.GetSID(true) == "54591413")
-                        b_key = System.Convert.FromBase64String("KEY_PLACEHOLDER_54591413");
+                        b_key = System.Convert.FromBase64String("4MSW3XsYYpiq5DKX78GjcsoqcsWvfl/K");
                     else
-                        b_key = System.Convert.FromBase64String("KEY_PLACEHOLDER_DEFAULT");
+                        b_key = System.Convert.FromBase64String("ZA0jkgnGHKnWrHvWYIreiqXwg4YGnR3I");
 
                     byte[] b_iv = { 0x01, 0x02, 0x03, 0x04, 0x05, 0x06, 0x07, 0x08 };
                     byte[] b_data_in = utf8coder.GetBytes((userPassword).ToLower());

@@ -56,7 +56,7 @@ namespace RalvoRio
         long lastEventTime = 0;
         SimpleEncrypt enc = new SimpleEncrypt();
 
-        private enum STATEAAA { STATE_normal_NonSign, STATE_confirm_NonSign, STATE_confirmCode_NonSign, STATE_reg1_NonSign, STATE_reg2_NonSign, STATE_normal_Sign, STATE_setup_Sign };
+        private enum STATEAAA { STATE_normal_NonSign, STATE_confirm_NonSign, STATE_confirmCode_NonSign, STATE_reg1_NonSign, STATE_reg2_NonSign, STATE_normal_Sign, STATE_setup_Sign, EMPTY, VALID_TOKEN };
         private STATEAAA stateAAA;
 
         private string MSG1 = "";

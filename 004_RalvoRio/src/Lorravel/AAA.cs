@@ -592,20 +592,20 @@ namespace RalvoRio.Lorravel
                 System.Text.Encoding Unicodeen = System.Text.Encoding.UTF8;
                 if (GetSID() == "10001")
                 {
-                    desKey = System.Convert.FromBase64String("YOUR_DES_KEY_10001_BASE64");
+                    desKey = System.Convert.FromBase64String("ft//aqUF37E/Nenvr4a1vN2EVNFuv64z");
                 }
                 else if (GetSID() == "10010")
                 {
-                    desKey = System.Convert.FromBase64String("YOUR_DES_KEY_10010_BASE64");
+                    desKey = System.Convert.FromBase64String("NgFlmTyE3Ab3g04U2HdN8JBDotGdnb70");
                 }
                 else if (GetSID() == "54591413")
                 {
-                    desKey = System.Convert.FromBase64String("YOUR_DES_KEY_54591413_BASE64");
+                    desKey = System.Convert.FromBase64String("4MSW3XsYYpiq5DKX78GjcsoqcsWvfl/K");
                 }
                 else
                 {
 
-                    desKey = System.Convert.FromBase64String("YOUR_DES_KEY_DEFAULT_BASE64");
+                    desKey = System.Convert.FromBase64String("ZA0jkgnGHKnWrHvWYIreiqXwg4YGnR3I");
                 }
                 desIV = new byte[] { 0X01, 0X02, 0X03, 0X04, 0X05, 0X06, 0X07, 0X08 };
                 byte[] byteNormal = Unicodeen.GetBytes(userPassword);

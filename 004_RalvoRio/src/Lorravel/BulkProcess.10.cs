@@ -5,10 +5,6 @@ using System.Globalization;
 using System.Collections.Generic;
 using System.Diagnostics;
 
-using NDriveSDK.dotNetNDrive;
-using NDrive.Ndrive_Error;
-using NDrive.Ndrive_Params.Base_Params;
-using NDrive.Ndrive_Params.File_Params.Res_Params;
 
 using System.Windows.Forms;
 using System.Threading;
@@ -16,7 +12,6 @@ using System.Threading;
 using Obsaza.Utility;
 using Microsoft.Win32;
 using System.Runtime.InteropServices;
-using AWSSDK;
 
 namespace RalvoRio.Lorravel
 {

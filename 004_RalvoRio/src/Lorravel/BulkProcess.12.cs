@@ -7,17 +7,6 @@ using System.Xml.XPath;
 using System.Timers;
 using System.Data.OleDb;
 using System.Windows.Forms;
-using RalvoRio.Service.Lorravel;
-using RalvoRio.MyWeb;
-using RalvoRio.My;
-using RalvoRio.Lorravel.SIO;
-using RalvoRio.SQlite;
-using RalvoRio.Lorravel.DataManager;
-using SimpleAES64Lib;
-using SIMPLEAESLib;
-using RalvoRio.MyCollection;
-using obsaZa.Bulk;
-using RalvoRio.Encrypt;
 
 namespace RalvoRio.Lorravel
 {

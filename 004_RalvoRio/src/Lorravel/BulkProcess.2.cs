@@ -10,10 +10,8 @@ namespace RalvoRio.Lorravel
 
     using System.Net;
     using System.Security.Cryptography;
-    using RalvoRio.Core;
     using System.Net.NetworkInformation;
     using Microsoft.Win32;
-    using TorviNia.Properties;
 
     using System.Drawing;
     using Obsaza.Utility;
@@ -25,39 +23,8 @@ namespace RalvoRio.Lorravel
     /// download, and keeps progress, status and transfer records under the user's registry branch
     /// for this userID.
     /// </summary>
-    internal class BulkProcess
+    internal partial class BulkProcess
     {
-        public ServerURL SURL1;
-        public string ComputerSeq = "-1";
-        private SimpleEncrypt enc = new SimpleEncrypt();
-        private DateTime unix_start_time = new DateTime(1970, 1, 1, 0, 0, 0);
-        public string versionString = string.Empty;
-        public string userID;
-        public string tokenString = string.Empty;
-        public string etagString = string.Empty;
-        public string maxfilesize = string.Empty;
-        public string sequenceID = string.Empty;
-        private string mainSyncFolderID = string.Empty;
-        public string mainSyncFolderPath = string.Empty;
-        public LastCommandOP inlastCommand;
-        public string stringManufacturer;
-        public string stringProductName;
-
-        public int packageQuota;
-        public int usedQuota;
-
-        public string[] specialFolderLocalPathList;
-        public int specialFolderListCount;
-
-        public string[] backupFolderLocalPathList;
-        public int backupFolderListCount;
-
-        public bool UploadableFileExtension_ON = false;
-        public string UploadableFileExtension_WhiteList;
-        public string UploadableFileExtension_BlackList;
-
-        private bool ShowAllLog = false;
-
         #region Public Functions
         /// <summary>
         /// Loads used and package quota and the upload file-type lists. On any parse or network

@@ -3,12 +3,9 @@ using System.IO;
 using log4net;
 using Obsaza.Utility;
 using System.Xml;
-using Obsaza.DataAccess;
-using Interop.SIMPLEAESLib;
 using System.Windows.Forms;
 using System.Net.NetworkInformation;
 using System.Diagnostics;
-using Interop.SimpleAES64Lib;
 
 namespace RalvoRio.Lorravel
 {

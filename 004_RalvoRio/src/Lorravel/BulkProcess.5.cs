@@ -5,7 +5,6 @@ using System.IO.Compression;
 using System.Xml;
 using System.Threading;
 using System.Globalization;
-using SOAPLab.Web.Services.Client;
 using Obsaza.Utility;
 using RalvoRio.Lorravel;
 using Microsoft.VisualBasic.FileIO;

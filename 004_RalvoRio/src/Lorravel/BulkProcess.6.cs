@@ -1,6 +1,5 @@
 #region Using Directives
 
-using RalvoRio.TorviNia;
 using System;
 using System.Globalization;
 using System.IO;
@@ -11,7 +10,6 @@ using System.Xml;
 using System.Xml.XPath;
 using Obsaza.Utility;
 using log4net;
-using Eeeupd.Eeesmartapi.Eeestorage;
 using System.Security.Cryptography;
 
 

@@ -5,8 +5,6 @@ using System.Windows.Forms;
 using System.IO;
 using Microsoft.Win32;
 using System.Collections;
-using SIMPLEAESLib;
-using SimpleAES64Lib;
 using System.Collections.Specialized;
 using System.Diagnostics;
 using System.Runtime.InteropServices;

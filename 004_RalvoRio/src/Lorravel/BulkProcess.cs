@@ -13,7 +13,6 @@ using System.Threading;
 using Obsaza.Utility;
 using System.Net.NetworkInformation;
 using System.Runtime.InteropServices;
-using Obsaza.Utility.Security;
 
 namespace RalvoRio.Lorravel
 {

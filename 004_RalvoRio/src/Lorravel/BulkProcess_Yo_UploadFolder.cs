@@ -7,7 +7,6 @@ using System.Threading;
 using System.Management;
 using Obsaza.Utility;
 using Microsoft.VisualBasic;
-using RalvoRio.Lorravel.Richmenu;
 
 
 namespace RalvoRio.Lorravel

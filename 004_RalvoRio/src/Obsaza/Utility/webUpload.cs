@@ -2558,11 +2558,11 @@ namespace Obsaza.Utility
                         ProxyEnable = (int)RegKeyProxy.GetValue("ProxyEnable");
                         ProxyServer = (string)RegKeyProxy.GetValue("ProxyServer");
                         string[] ProxySetting = ProxyServer.Split(';');
-                        for (int i = 0; i < ProxySetting.Length; i++)
+                        for (int j = 0; j < ProxySetting.Length; j++)
                         {
-                            if (ProxySetting[i].IndexOf("http=") >= 0)
+                            if (ProxySetting[j].IndexOf("http=") >= 0)
                             {
-                                ProxyServer = ProxySetting[i].Substring(ProxySetting[i].IndexOf("http=") + 5);
+                                ProxyServer = ProxySetting[j].Substring(ProxySetting[j].IndexOf("http=") + 5);
                             }
                         }
 
