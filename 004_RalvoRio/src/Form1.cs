@@ -21,6 +21,7 @@ using System.Globalization;
 using log4net;
 using log4net.Config;
 using System.IO.Compression;
+using WmiHandler = SelriNex.Utility.WmiHandler;
 
 
 namespace RalvoRio
@@ -806,8 +807,14 @@ namespace RalvoRio
         /// </summary>
         string GetPcId()
         {
-            string _strPCID = WmiHandler.getPNPDeviceID();
-            if (_strPCID.Length == 0) _strPCID = WmiHandler.getProcessorId();
+            string _strPCID = "";
+            // Where WMI is not there (it throws), the PC id is empty, as when it has no value.
+            try
+            {
+                _strPCID = WmiHandler.getPNPDeviceID();
+                if (_strPCID.Length == 0) _strPCID = WmiHandler.getProcessorId();
+            }
+            catch { }
 
             if (_strPCID.Length == 0)
             {

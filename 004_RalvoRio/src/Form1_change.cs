@@ -943,7 +943,7 @@ namespace RalvoRio
         /// used. With no backslash at all, the input is returned with any trailing backslash
         /// removed.
         /// </summary>
-        private string FSIO_GetFItemParentFolderPath(string inPath)
+        internal static string FSIO_GetFItemParentFolderPath(string inPath)
         {
             string path = "";
             try
@@ -972,7 +972,7 @@ namespace RalvoRio
         /// Returns the last path segment. For example, "D:\A\b.txt" gives "b.txt", and "D:\A\Sub\"
         /// gives "Sub". For a path that does not exist, the text after the last backslash is used.
         /// </summary>
-        private string FSIO_GetFItemName(string inPath)
+        internal static string FSIO_GetFItemName(string inPath)
         {
             string path = "";
             try

@@ -1297,7 +1297,7 @@ namespace RalvoRio.Lorravel
             #endregion postData
         }
         #region "GetManufacturer"
-        private string GetManufacturer()
+        internal static string GetManufacturer()
         {
             try
             {
@@ -1327,7 +1327,7 @@ namespace RalvoRio.Lorravel
         }
         #endregion
         #region "GetProductName"
-        private string GetProductName()
+        internal static string GetProductName()
         {
             try
             {
@@ -1359,7 +1359,7 @@ namespace RalvoRio.Lorravel
         }
         #endregion
         #region "GetMacAddress"
-        private string GetMacAddress()
+        internal static string GetMacAddress()
         {
             try
             {
@@ -1395,7 +1395,7 @@ namespace RalvoRio.Lorravel
         }
         #endregion
         #region "GetMachineID"
-        private string GetMachineID()
+        internal static string GetMachineID()
         {
             try
             {
@@ -1424,7 +1424,7 @@ namespace RalvoRio.Lorravel
         }
         #endregion
         #region "GetUUID"
-        private string GetUUID()
+        internal static string GetUUID()
         {
             try
             {

@@ -302,8 +302,8 @@ namespace RalvoRio.Lorravel
                                         + "_" + keyPath.Substring(ReplaceKeyPreFixLength);
 
                                 string localIniFilePath = "";
-                                if (triggerBackupStatus) localIniFilePath = newPath + "\\" + keyPath + "\\.awo\\" + userID + "_-10000_info.eeesync";
-                                else localIniFilePath = newPath + "\\" + keyPath + "\\" + ".awo\\" + userID + "_-10000_info.eeesync";
+                                if (triggerBackupStatus) localIniFilePath = mirrorFolderPath + "\\" + keyPath + "\\.awo\\" + userID + "_-10000_info.eeesync";
+                                else localIniFilePath = mirrorFolderPath + "\\" + keyPath + "\\" + ".awo\\" + userID + "_-10000_info.eeesync";
                                    
                                 IniFile iniFile = new IniFile(localIniFilePath);
                                 // The renamed folder's info file is rewritten to hold the new

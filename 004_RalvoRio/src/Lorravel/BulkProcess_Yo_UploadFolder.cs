@@ -958,7 +958,7 @@ namespace RalvoRio.Lorravel
         /// Type 3 writes to the Backup problem list, 1 to Sync and 2 to SyncS. Any other type
         /// leaves the key null, and the failure ends up in the error log.
         /// </summary>
-        private void updateProblemFileList(string fullPath, string status, int ProblemFileType)
+        internal void updateProblemFileList(string fullPath, string status, int ProblemFileType)
         {
             Microsoft.Win32.RegistryKey objRegistryKey;
             try

@@ -583,7 +583,7 @@ namespace Obsaza.Utility
         /// asks the message loops to close and then returns, so the caller's code after this call
         /// still runs.
         /// </summary>
-        private void CallApiStatus2OP()
+        internal void CallApiStatus2OP()
         {
             Microsoft.Win32.RegistryKey Exception;
             if (PrivateOpenIDLogin)
@@ -612,7 +612,7 @@ namespace Obsaza.Utility
         /// NeedResetPassword to "1". Registry errors are ignored so the exit request is always
         /// made.
         /// </summary>
-        private void CallApiStatusNeedResetPwd()
+        internal void CallApiStatusNeedResetPwd()
         {
             try
             {
