@@ -1,0 +1,97 @@
+// Stands in for the panel program's sign-in, which the sync program (004_RalvoRio) expects to have
+// run before it starts. Given the product, the program's folder, an account, its password, a sync
+// folder and the service's address, it writes what the program reads at start:
+//   HKLM SOFTWARE\OBSAZA\OmniStore\Product: <product> = program folder, and WORKID, PNAME, PFNAME\<product>;
+//   HKCU Software\OBSAZA\OmniStore\<product>: CurrentUser, USERID, USERPASSWORD (the MD5 hex of the
+//     password, which the program sends as hashpwd), servicePortalURL, serviceGatewayURL, and
+//     <account>\BackupSetting\MySyncFolderPath;
+// and creates the sync folder. USERID and USERPASSWORD are stored as the program's RegistryDecode
+// reads them: "Encrypt:" + the value encrypted with the built-in key, then with the PC id.
+//
+//   mono Panel.exe --product NAME --program-folder DIR --account ID --password PASSWORD
+//                  --sync-folder DIR --service URL [--workid ID] [--full-name NAME]
+using System;
+using System.Collections.Generic;
+using System.IO;
+using System.Security.Cryptography;
+using System.Text;
+using Microsoft.Win32;
+using Obsaza.Utility;
+
+namespace Panel
+{
+    public static class Program
+    {
+        public static int Main(string[] args)
+        {
+            Dictionary<string, string> o = new Dictionary<string, string>();
+            for (int i = 0; i + 1 < args.Length; i += 2) o[args[i]] = args[i + 1];
+            string[] required = { "--product", "--program-folder", "--account", "--password", "--sync-folder", "--service" };
+            foreach (string name in required)
+                if (!o.ContainsKey(name))
+                {
+                    Console.Error.WriteLine("usage: Panel.exe --product NAME --program-folder DIR --account ID --password PASSWORD --sync-folder DIR --service URL [--workid ID] [--full-name NAME]");
+                    return 2;
+                }
+            string product = o["--product"];
+            SignIn(product, Path.GetFullPath(o["--program-folder"]), o.ContainsKey("--workid") ? o["--workid"] : product,
+                o.ContainsKey("--full-name") ? o["--full-name"] : product, o["--account"], o["--password"],
+                Path.GetFullPath(o["--sync-folder"]), o["--service"]);
+            return 0;
+        }
+
+        public static void SignIn(string product, string programFolder, string workID, string fullName,
+            string account, string password, string syncFolder, string service)
+        {
+            using (RegistryKey products = Registry.LocalMachine.CreateSubKey(@"SOFTWARE\OBSAZA\OmniStore\Product"))
+            {
+                products.SetValue(product, programFolder);
+                using (RegistryKey k = products.CreateSubKey("WORKID")) k.SetValue(product, workID);
+                using (RegistryKey k = products.CreateSubKey("PNAME")) k.SetValue(product, Path.GetFileName(typeof(Program).Assembly.Location));
+                using (RegistryKey k = products.CreateSubKey("PFNAME")) k.SetValue(product, fullName);
+            }
+
+            string pcid = PcId();
+            using (RegistryKey user = Registry.CurrentUser.CreateSubKey(@"Software\OBSAZA\OmniStore\" + product))
+            {
+                user.SetValue("CurrentUser", account);
+                user.SetValue("USERID", Stored(account, pcid));
+                user.SetValue("USERPASSWORD", Stored(Md5Hex(password), pcid));
+                user.SetValue("servicePortalURL", service);
+                user.SetValue("serviceGatewayURL", service);
+                using (RegistryKey setting = user.CreateSubKey(account + @"\BackupSetting"))
+                    setting.SetValue("MySyncFolderPath", syncFolder);
+            }
+            Directory.CreateDirectory(syncFolder);
+        }
+
+        /// <summary>The PC id the program computes (Form1.GetPcId): "" where WMI is not there.</summary>
+        public static string PcId()
+        {
+            try
+            {
+                return SelriNex.Utility.WmiHandler.GetPcId();
+            }
+            catch
+            {
+                return "";
+            }
+        }
+
+        public static string Stored(string value, string pcid)
+        {
+            SimpleEncrypt enc = new SimpleEncrypt();
+            return "Encrypt:" + enc.StringEncrypt(enc.StringEncrypt(value), pcid);
+        }
+
+        private static string Md5Hex(string password)
+        {
+            using (MD5 md5 = MD5.Create())
+            {
+                StringBuilder hex = new StringBuilder();
+                foreach (byte b in md5.ComputeHash(Encoding.UTF8.GetBytes(password))) hex.Append(b.ToString("x2"));
+                return hex.ToString();
+            }
+        }
+    }
+}
