@@ -258,7 +258,10 @@ namespace RalvoRio.Lorravel
             deleteMirror(path);
         }
 
-        /// <summary>Moves the mirror records of a renamed folder's items to the folder's new path.</summary>
+        /// <summary>
+        /// Moves the mirror records of a renamed folder's items, its subfolders' included, to the
+        /// folder's new path, and points their PATHKEY at it.
+        /// </summary>
         private void renameMirror(string oldPath, string newPath)
         {
             try
@@ -267,8 +270,18 @@ namespace RalvoRio.Lorravel
                 string to = GetMirrorFolder(newPath);
                 if (from == "" || to == "" || !Directory.Exists(from)) return;
                 if (Directory.Exists(to)) Directory.Delete(to, true);
-                Directory.CreateDirectory(Path.GetDirectoryName(to));
+                Directory.CreateDirectory(to.Substring(0, to.LastIndexOf('\\')));
                 Directory.Move(from, to);
+
+                string oldKey = (oldPath.TrimEnd('\\') + "\\").Replace("=", "*?").Replace("[", "*<").Replace("]", "*>");
+                string newKey = (newPath.TrimEnd('\\') + "\\").Replace("=", "*?").Replace("[", "*<").Replace("]", "*>");
+                foreach (string infoPath in Directory.GetFiles(to, userID + "_-10000_info.eeesync", SearchOption.AllDirectories))
+                {
+                    IniFile info = new IniFile(infoPath);
+                    string pathKey = info.IniReadValue("PATHKEY", "PATHKEY");
+                    if (pathKey.StartsWith(oldKey, StringComparison.OrdinalIgnoreCase))
+                        info.IniWriteValue("PATHKEY", "PATHKEY", newKey + pathKey.Substring(oldKey.Length));
+                }
             }
             catch (Exception ex)
             {
