@@ -21,6 +21,7 @@ using System.Globalization;
 using log4net;
 using log4net.Config;
 using System.IO.Compression;
+using WmiHandler = SelriNex.Utility.WmiHandler;
 
 
 namespace RalvoRio
@@ -56,7 +57,7 @@ namespace RalvoRio
         long lastEventTime = 0;
         SimpleEncrypt enc = new SimpleEncrypt();
 
-        private enum STATEAAA { STATE_normal_NonSign, STATE_confirm_NonSign, STATE_confirmCode_NonSign, STATE_reg1_NonSign, STATE_reg2_NonSign, STATE_normal_Sign, STATE_setup_Sign };
+        private enum STATEAAA { STATE_normal_NonSign, STATE_confirm_NonSign, STATE_confirmCode_NonSign, STATE_reg1_NonSign, STATE_reg2_NonSign, STATE_normal_Sign, STATE_setup_Sign, EMPTY, VALID_TOKEN };
         private STATEAAA stateAAA;
 
         private string MSG1 = "";
@@ -806,8 +807,14 @@ namespace RalvoRio
         /// </summary>
         string GetPcId()
         {
-            string _strPCID = WmiHandler.getPNPDeviceID();
-            if (_strPCID.Length == 0) _strPCID = WmiHandler.getProcessorId();
+            string _strPCID = "";
+            // Where WMI is not there (it throws), the PC id is empty, as when it has no value.
+            try
+            {
+                _strPCID = WmiHandler.getPNPDeviceID();
+                if (_strPCID.Length == 0) _strPCID = WmiHandler.getProcessorId();
+            }
+            catch { }
 
             if (_strPCID.Length == 0)
             {

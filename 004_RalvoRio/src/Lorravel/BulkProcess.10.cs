@@ -5,10 +5,6 @@ using System.Globalization;
 using System.Collections.Generic;
 using System.Diagnostics;
 
-using NDriveSDK.dotNetNDrive;
-using NDrive.Ndrive_Error;
-using NDrive.Ndrive_Params.Base_Params;
-using NDrive.Ndrive_Params.File_Params.Res_Params;
 
 using System.Windows.Forms;
 using System.Threading;
@@ -16,7 +12,6 @@ using System.Threading;
 using Obsaza.Utility;
 using Microsoft.Win32;
 using System.Runtime.InteropServices;
-using AWSSDK;
 
 namespace RalvoRio.Lorravel
 {
@@ -307,8 +302,8 @@ namespace RalvoRio.Lorravel
                                         + "_" + keyPath.Substring(ReplaceKeyPreFixLength);
 
                                 string localIniFilePath = "";
-                                if (triggerBackupStatus) localIniFilePath = newPath + "\\" + keyPath + "\\.awo\\" + userID + "_-10000_info.eeesync";
-                                else localIniFilePath = newPath + "\\" + keyPath + "\\" + ".awo\\" + userID + "_-10000_info.eeesync";
+                                if (triggerBackupStatus) localIniFilePath = mirrorFolderPath + "\\" + keyPath + "\\.awo\\" + userID + "_-10000_info.eeesync";
+                                else localIniFilePath = mirrorFolderPath + "\\" + keyPath + "\\" + ".awo\\" + userID + "_-10000_info.eeesync";
                                    
                                 IniFile iniFile = new IniFile(localIniFilePath);
                                 // The renamed folder's info file is rewritten to hold the new

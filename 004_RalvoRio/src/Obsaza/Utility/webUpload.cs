@@ -583,7 +583,7 @@ namespace Obsaza.Utility
         /// asks the message loops to close and then returns, so the caller's code after this call
         /// still runs.
         /// </summary>
-        private void CallApiStatus2OP()
+        internal void CallApiStatus2OP()
         {
             Microsoft.Win32.RegistryKey Exception;
             if (PrivateOpenIDLogin)
@@ -612,7 +612,7 @@ namespace Obsaza.Utility
         /// NeedResetPassword to "1". Registry errors are ignored so the exit request is always
         /// made.
         /// </summary>
-        private void CallApiStatusNeedResetPwd()
+        internal void CallApiStatusNeedResetPwd()
         {
             try
             {
@@ -2558,11 +2558,11 @@ namespace Obsaza.Utility
                         ProxyEnable = (int)RegKeyProxy.GetValue("ProxyEnable");
                         ProxyServer = (string)RegKeyProxy.GetValue("ProxyServer");
                         string[] ProxySetting = ProxyServer.Split(';');
-                        for (int i = 0; i < ProxySetting.Length; i++)
+                        for (int j = 0; j < ProxySetting.Length; j++)
                         {
-                            if (ProxySetting[i].IndexOf("http=") >= 0)
+                            if (ProxySetting[j].IndexOf("http=") >= 0)
                             {
-                                ProxyServer = ProxySetting[i].Substring(ProxySetting[i].IndexOf("http=") + 5);
+                                ProxyServer = ProxySetting[j].Substring(ProxySetting[j].IndexOf("http=") + 5);
                             }
                         }
 
