@@ -1,12 +1,17 @@
-// Stand-in for the maker's cloud service that the sync program talks to: the portal, the service
-// gateway, the info relay and the web relay, all on one HTTPS port on 127.0.0.1. It signs in the
-// accounts it is started with, keeps their folders and files under the data folder (Store.cs) and
-// answers in the XML forms the client parses. Request bodies that are not XML arrive encrypted
-// with the products' SimpleEncrypt; the reply to such a request is encrypted the same way.
+// Stand-in for the maker's cloud service that the sync program and the home-cloud library talk
+// to: the portal, the service gateway, the info relay, the web relay, the AAE (device sign-in and
+// profiles), the home server's gateway reached through the tunnel, the health report, the log
+// upload and the update feed, all on the same HTTPS ports (and any plain HTTP ones) on 127.0.0.1.
+// It signs in the accounts it is started with and those newregister creates, keeps their folders
+// and files, areas and devices under the data folder (Store.cs, HomeCloud.cs) and answers in the
+// XML forms the clients parse. Request bodies that are not XML arrive encrypted with the products'
+// SimpleEncrypt (newregister: with the AES of newregister2); the reply is encrypted the same way.
 //
-//   dotnet CloudService.dll --data DIR [--port N]... --account ID:PASSWORD[:ACCESSCODE]...
+//   dotnet CloudService.dll --data DIR [--port N]... [--http-port N]... --account ID:PASSWORD[:ACCESSCODE]...
 //     [--pem FILE] [--must-reset ID]... [--capacity MB] [--maxfilesize MB] [--maxbackuppc N]
 //     [--package NAME] [--syncinterval SECONDS] [--whitelist EXTS | --blacklist EXTS]
+//     [--relay|--stun|--turn HOST:PORT]... [--area-days N] [--device-timeout SECONDS]
+//     [--update-version VERSION --update-link URL]
 using System.Net;
 using System.Security;
 using System.Security.Cryptography;
@@ -17,9 +22,10 @@ using System.Text.RegularExpressions;
 using System.Xml;
 using Microsoft.AspNetCore.Server.Kestrel.Core;
 
-string data = "", pem = "", package = "Standard", whitelist = "", blacklist = "";
-long capacity = 10240, maxFileSize = 1024, maxBackupPc = 3, syncInterval = 30;
+string data = "", pem = "", package = "Standard", whitelist = "", blacklist = "", updateVersion = "", updateLink = "", servers = "";
+long capacity = 10240, maxFileSize = 1024, maxBackupPc = 3, syncInterval = 30, areaDays = 365, deviceTimeout = 90;
 var ports = new List<int>();
+var httpPorts = new List<int>();
 var accounts = new List<Account>();
 var mustReset = new List<string>();
 try
@@ -31,6 +37,7 @@ try
         {
             case "--data": data = Path.GetFullPath(v); break;
             case "--port": ports.Add(int.Parse(v)); break;
+            case "--http-port": httpPorts.Add(int.Parse(v)); break;
             case "--pem": pem = Path.GetFullPath(v); break;
             case "--account":
                 var p = v.Split(':');
@@ -44,15 +51,21 @@ try
             case "--syncinterval": syncInterval = long.Parse(v); break;
             case "--whitelist": whitelist = v; break;
             case "--blacklist": blacklist = v; break;
+            case "--relay" or "--stun" or "--turn": servers += $"<{args[i - 1][2..]}info>{SecurityElement.Escape(v)}</{args[i - 1][2..]}info>"; break;
+            case "--area-days": areaDays = long.Parse(v); break;
+            case "--device-timeout": deviceTimeout = long.Parse(v); break;
+            case "--update-version": updateVersion = Version.Parse(v).ToString(); break;
+            case "--update-link": updateLink = v; break;
             default: throw new ArgumentException("unknown option " + args[i - 1]);
         }
     }
     if (data == "") throw new ArgumentException("--data is required");
+    if ((updateVersion == "") != (updateLink == "")) throw new ArgumentException("--update-version and --update-link go together");
 }
 catch (Exception e)
 {
     Console.Error.WriteLine("CloudService: " + e.Message);
-    Console.Error.WriteLine("usage: CloudService --data DIR [--port N]... --account ID:PASSWORD[:ACCESSCODE]... [--pem FILE] [--must-reset ID]... [--capacity MB] [--maxfilesize MB] [--maxbackuppc N] [--package NAME] [--syncinterval S] [--whitelist EXTS | --blacklist EXTS]");
+    Console.Error.WriteLine("usage: CloudService --data DIR [--port N]... --account ID:PASSWORD[:ACCESSCODE]... [--pem FILE] [--must-reset ID]... [--capacity MB] [--maxfilesize MB] [--maxbackuppc N] [--package NAME] [--syncinterval S] [--whitelist EXTS | --blacklist EXTS] [--http-port N]... [--relay|--stun|--turn HOST:PORT]... [--area-days N] [--device-timeout S] [--update-version V --update-link URL]");
     return 2;
 }
 if (ports.Count == 0) ports.Add(8443);
@@ -65,7 +78,8 @@ else { Directory.CreateDirectory(Path.GetDirectoryName(pem)!); File.WriteAllText
 
 var store = new Store(data, accounts);
 var cipher = new Obsaza.Utility.SimpleEncrypt();
-const long MB = 1048576;
+const long MB = 1048576, TicketLife = 86400;
+var home = store.Home;
 
 var builder = WebApplication.CreateSlimBuilder();
 builder.Logging.ClearProviders();
@@ -75,33 +89,51 @@ builder.WebHost.ConfigureKestrel(k =>
     k.Limits.MaxRequestBodySize = null;
     foreach (int port in ports)
         k.Listen(IPAddress.Loopback, port, l => { l.Protocols = HttpProtocols.Http1; l.UseHttps(cert); });
+    foreach (int port in httpPorts)
+        k.Listen(IPAddress.Loopback, port, l => l.Protocols = HttpProtocols.Http1);
 });
 var app = builder.Build();
 
 // ---- portal and service gateway (plain XML from AAA; getinfo comes through the info-relay wrapper) ----
 
+// The sync program sends hashpwd and takes the gateway with its scheme; the home-cloud library
+// sends password and puts "https://" in front itself.
 Api("/member/requestservicegateway/", c =>
 {
-    if (store.Check(c.V("userid"), c.V("hashpwd")) == null) throw new Fail(2);
-    return $"<requestservicegateway><status>0</status><servicegateway>https://{c.Host}</servicegateway></requestservicegateway>";
+    if (store.Check(c.V("userid"), c.Pw) == null) throw new Fail(2);
+    return $"<requestservicegateway><status>0</status><servicegateway>{(c.X["hashpwd"] != null ? "https://" : "")}{c.Host}</servicegateway></requestservicegateway>";
 });
 
 Api("/member/requesttoken/", c =>
 {
-    var a = store.Check(c.V("userid"), c.V("hashpwd")) ?? throw new Fail(2);
+    var a = store.Check(c.V("userid"), c.Pw) ?? throw new Fail(2);
     if (a.MustReset) throw new Fail(20);
     return $"<aaa><status>0</status><token>{store.Token(a, c.V("token"))}</token><inforelay>{c.Host}</inforelay><webrelay>{c.Host}</webrelay>"
         + $"<filerelay>{c.Host}</filerelay>{Package()}</aaa>";
 });
 
-// Home cloud: the client adds its own SSL port to each relay host.
-Api("/member/obtaintoken/", c =>
+// Home cloud: the home server's gateway, reached directly (sync program) or through the tunnel
+// under /sg (home-cloud library). The access code is the account's or that of an area the account
+// belongs to. The sync program adds its own SSL port to each relay host.
+foreach (string sg in new[] { "", "/sg" })
 {
-    var a = store.Find(c.V("userid"));
-    if (a == null || a.AccessCode == "" || a.AccessCode != c.V("accesscode")) throw new Fail(2);
-    string h = c.Ctx.Request.Host.Host;
-    return $"<obtaintoken><status>0</status><token>{store.Token(a, "")}</token><inforelay>{h}</inforelay><webrelay>{h}</webrelay><filerelay>{h}</filerelay>{Package()}</obtaintoken>";
-});
+    Api(sg + "/member/obtaintoken/", c =>
+    {
+        var a = store.Find(c.V("userid"));
+        string code = c.V("accesscode");
+        if (a == null || code == "" || a.AccessCode != code && !home.Areas.Any(x => x.AccessCode == code && x.Has(a.Id))) throw new Fail(2);
+        string h = c.Ctx.Request.Host.Host;
+        return $"<obtaintoken><status>0</status><token>{store.Token(a, "")}</token><inforelay>{h}</inforelay><webrelay>{h}</webrelay><filerelay>{h}</filerelay>{Package()}</obtaintoken>";
+    });
+
+    // The members of the area with the access code, the owner first, and the bytes each keeps.
+    Api(sg + "/member/listattachablemember/", c =>
+    {
+        var area = home.Areas.FirstOrDefault(x => x.AccessCode != "" && x.AccessCode == c.V("accesscode") && x.Has(c.V("userid"))) ?? throw new Fail(2);
+        return $"<listattachablemember><status>0</status><isexpired>{(area.Expired ? 1 : 0)}</isexpired>"
+            + string.Concat(area.Members.Select(m => $"<member><userid>{E(m)}</userid><usedspace>{store.TreeOf(m).UsedBytes}</usedspace></member>")) + "</listattachablemember>";
+    });
+}
 
 Api("/member/getinfo/", c =>
 {
@@ -120,6 +152,213 @@ Api("/member/applyrefereebonus/", c =>
     t.BonusApplied = true;
     store.Save(a.Id);
     return "<applyrefereebonus><status>0</status></applyrefereebonus>";
+});
+
+// ---- home cloud: portal ----
+
+Api("/member/listattachablearea/", c =>
+{
+    var a = Portal(c);
+    var areas = home.Areas.Where(x => x.Has(a.Id)).ToList();
+    return "<listattachablearea><status>0</status>" + string.Concat(areas.Select(x => $"<attachablearea><attachableareaid>{x.Id}</attachableareaid>"
+        + $"<attachableareaname>{E(x.Name)}</attachableareaname><areaguid>{E(x.Guid)}</areaguid><accesscode>{x.AccessCode}</accesscode>"
+        + $"<devicemanagerhost>{E(x.Host)}</devicemanagerhost><owner>{E(x.Owner)}</owner></attachablearea>"))
+        + $"<expiredtime>{(areas.Count > 0 ? Time(areas[^1].Expires) : "")}</expiredtime></listattachablearea>";
+});
+
+// Registers the home server (areaguid: its device id at the AAE) as a new area of the account.
+Api("/member/initattachablearea/", c =>
+{
+    var a = Portal(c);
+    string guid = c.V("areaguid");
+    if (guid == "") throw new Fail(255);
+    if (home.Areas.Any(x => x.Guid.Equals(guid, StringComparison.OrdinalIgnoreCase))) throw new Fail(501);
+    var area = new Area { Id = (++home.NextArea).ToString(), Guid = guid, Name = c.V("attachableareaname"), Owner = a.Id, AccessCode = Store.NewId(4),
+        Host = c.V("devicemanagerhost"), Provision = c.V("provision"), Members = [a.Id], Expires = Store.Now() + areaDays * 86400 };
+    home.Areas.Add(area);
+    store.SaveHome();
+    return $"<initattachablearea><status>0</status><attachableareaid>{area.Id}</attachableareaid></initattachablearea>";
+});
+
+// Resets the area's credential: a new access code.
+Api("/member/resetattachablearea/", c =>
+{
+    var area = Owned(c, Portal(c));
+    area.AccessCode = Store.NewId(4);
+    store.SaveHome();
+    return $"<resetattachablearea><status>0</status><accesscode>{area.AccessCode}</accesscode></resetattachablearea>";
+});
+
+Api("/member/deleteattachableareamember/", c =>
+{
+    var area = Owned(c, Portal(c));
+    string m = c.V("memberuserid");
+    if (m.Equals(area.Owner, StringComparison.OrdinalIgnoreCase) || area.Members.RemoveAll(x => x.Equals(m, StringComparison.OrdinalIgnoreCase)) == 0) throw new Fail(255);
+    store.SaveHome();
+    return "<deleteattachableareamember><status>0</status></deleteattachableareamember>";
+});
+
+Api("/member/invitetoattachablearea/", c =>
+{
+    var area = Owned(c, Portal(c));
+    if (c.V("inviteeuserid") == "") throw new Fail(255);
+    var b = store.Find(c.V("inviteeuserid")) ?? throw new Fail(249);
+    if (area.Has(b.Id)) throw new Fail(501);
+    area.Members.Add(b.Id);
+    store.SaveHome();
+    return "<invitetoattachablearea><status>0</status></invitetoattachablearea>";
+});
+
+Api("/member/queryexistence/", c =>
+{
+    if (c.V("userid") == "") throw new Fail(255);
+    return store.Find(c.V("userid")) == null ? "<queryexistence><status>0</status><existence>0</existence></queryexistence>"
+        : "<queryexistence><status>0</status><existence>1</existence><asusssostate>1</asusssostate></queryexistence>";
+});
+
+// The area's heartbeat from a member: 1 while the area is in force, 0 once it has expired.
+Api("/member/attachableareaheartbeat/", c =>
+{
+    var a = Portal(c);
+    var area = home.Areas.FirstOrDefault(x => x.Guid.Equals(c.V("areaguid"), StringComparison.OrdinalIgnoreCase) && x.Has(a.Id)) ?? throw new Fail(260);
+    area.Heartbeat = Store.Now();
+    store.SaveHome();
+    return $"<attachableareaheartbeat><status>0</status><attachableareastate>{(area.Expired ? 0 : 1)}</attachableareastate></attachableareaheartbeat>";
+});
+
+// What the account holds: its storage package and the home-cloud service of each area it owns.
+Api("/member/listmerchandise/", c =>
+{
+    var a = store.OfToken(c.V("token"));
+    if (a == null || !a.Id.Equals(c.V("userid"), StringComparison.OrdinalIgnoreCase)) throw new Fail(2);
+    return $"<listmerchandise><status>0</status><merchandise><type>Storage</type><display>{E(package)}</display><capacity>{capacity}</capacity></merchandise>"
+        + string.Concat(home.Areas.Where(x => x.Owner == a.Id).Select(x => $"<merchandise><type>HomeCloud</type><attachableareaid>{x.Id}</attachableareaid><endtime>{Time(x.Expires)}</endtime></merchandise>"))
+        + "</listmerchandise>";
+});
+
+// A new account; hashpwd is the lower-case MD5 hex of its password. newregister2 sends the same
+// XML with the AES of newregister2 (plain HTTP portal).
+Api("/member/newregister/", c =>
+{
+    string id = c.V("userid"), hash = c.V("hashpwd").ToLowerInvariant();
+    if (id == "" || !Regex.IsMatch(hash, "^[0-9a-f]{32}$")) throw new Fail(255);
+    if (store.Find(id) != null) throw new Fail(501);
+    store.Register(new Account(id, "", "", false, hash, c.V("email")));
+    return "<newregister><status>0</status></newregister>";
+}, aes: true);
+
+// ---- home cloud: AAE (device sign-in and profiles); passwd is the plain password here ----
+
+Api("/aae/getservicearea", c =>
+{
+    if (store.Check(c.V("userid"), Store.Md5Hex(c.V("passwd"))) == null) throw new Fail(1);
+    return $"<getservicearea><status>0</status><servicearea>{c.Host}</servicearea></getservicearea>";
+});
+
+// One device per account and devicemd5mac; its tickets stay while it keeps in touch.
+Api("/aae/login", c =>
+{
+    var a = store.Check(c.V("userid"), Store.Md5Hex(c.V("passwd"))) ?? throw new Fail(1);
+    if (c.V("devicemd5mac") == "") throw new Fail(7);
+    var d = home.Devices.FirstOrDefault(x => x.User == a.Id && x.Key == c.V("devicemd5mac"));
+    if (d == null) home.Devices.Add(d = new Device { Id = Store.NewId(16), User = a.Id, Key = c.V("devicemd5mac") });
+    if (d.Ticket == "" || d.Seen + TicketLife < Store.Now()) (d.Ticket, d.UserTicket) = (Store.NewId(16), Store.NewId(16));
+    (d.Name, d.Service, d.Type, d.Permission) = (c.V("devicename"), c.V("deviceservice"), c.V("devicetype"), c.V("permission"));
+    Seen(d, c);
+    return $"<login><status>0</status><cusid>{home.Cusid(a.Id)}</cusid><userticket>{d.UserTicket}</userticket><deviceticket>{d.Ticket}</deviceticket>"
+        + $"<deviceid>{d.Id}</deviceid><deviceticketexpiretime>{Time(d.Seen + TicketLife)}</deviceticketexpiretime>{servers}</login>";
+});
+
+Api("/aae/listprofile", c =>
+{
+    var d = Ticket(c, false);
+    return "<listprofile><status>0</status>" + string.Concat(home.Visible(d.User).Select(x => $"<profile><deviceid>{x.Id}</deviceid><devicename>{E(x.Name)}</devicename>"
+        + $"<deviceip>{x.Ip}</deviceip><devicestatus>{State(x)}</devicestatus><devicenat>{E(x.Nat)}</devicenat><devicedesc>{E(x.Desc)}</devicedesc></profile>")) + "</listprofile>";
+});
+
+Api("/aae/updateprofile", c =>
+{
+    var d = Ticket(c);
+    var p = c.X["profile"] ?? throw new Fail(7);
+    string V(string n) => p[n]?.InnerText.Trim() ?? "";
+    (d.Name, d.Service, d.Status, d.Permission, d.Nat, d.Desc) = (V("devicename"), V("deviceservice"), V("devicestatus"), V("permission"), V("devicenat"), V("devicedesc"));
+    Seen(d, c);
+    return "<updateprofile><status>0</status></updateprofile>";
+});
+
+Api("/aae/keepalive", c =>
+{
+    Seen(Ticket(c), c);
+    return "<keepalive><status>0</status></keepalive>";
+});
+
+Api("/aae/updateiceinfo", c =>
+{
+    var d = Ticket(c);
+    d.IceInfo = c.V("iceinfo");
+    Seen(d, c);
+    return "<updateiceinfo><status>0</status></updateiceinfo>";
+});
+
+Api("/aae/userbindtodevice_update", c =>
+{
+    var d = Ticket(c);
+    d.Paired = c.X.SelectNodes("paireduser_userid")!.Cast<XmlNode>().Select(n => n.InnerText.Trim()).ToList();
+    Seen(d, c);
+    return "<userbindtodevice_update><status>0</status></userbindtodevice_update>";
+});
+
+// A sleeping device (4) gets the wake-up request, kept with it; an online one needs none; an
+// offline one without a wake-capable adapter can't be woken.
+Api("/aae/wakeupdevice", c =>
+{
+    var d = Ticket(c);
+    var t = home.Visible(d.User).FirstOrDefault(x => x.Id.Equals(c.V("todeviceid"), StringComparison.OrdinalIgnoreCase)) ?? throw new Fail(3, "no such device");
+    string s = State(t);
+    if (s == "0") throw new Fail(6, "the device is offline and can't be woken");
+    if (s == "4") { t.Wakes.Add(Store.Now()); store.SaveHome(); }
+    return "<wakeupdevice><status>0</status></wakeupdevice>";
+});
+
+// ---- health report, log upload, update feed ----
+
+// Each report is kept as sent, one line each, in the order they arrive; the answer is a "status"
+// header.
+foreach (string path in new[] { "/gatherClientHealthState", "/omniutils/gatherClientHealthState" })
+    app.MapPost(path, async (HttpContext ctx) =>
+    {
+        string body = (await new StreamReader(ctx.Request.Body, Encoding.UTF8).ReadToEndAsync()).Trim();
+        if (body != "") lock (store.Gate) File.AppendAllText(Path.Combine(data, "health.jsonl"), body.ReplaceLineEndings(" ") + "\n");
+        ctx.Response.Headers["status"] = body != "" ? "200" : "400";
+        Log(ctx, body != "" ? "200" : "400");
+        return Results.Text("");
+    });
+
+// The log-upload library's zip, kept as logs/<serviceid>/<file name>.
+app.MapPost("/logupload/{service}/{name}", async (HttpContext ctx, string service, string name) =>
+{
+    var body = new MemoryStream();
+    await ctx.Request.Body.CopyToAsync(body);
+    bool ok = !new[] { service, name }.Any(x => x is "." or ".." || x.IndexOfAny(['/', '\\']) >= 0) && name.EndsWith(".zip", StringComparison.OrdinalIgnoreCase);
+    try { using var zip = new System.IO.Compression.ZipArchive(body, System.IO.Compression.ZipArchiveMode.Read, true); _ = zip.Entries.Count; }
+    catch (InvalidDataException) { ok = false; }
+    Log(ctx, ok ? "200" : "400");
+    if (!ok) return Results.StatusCode(400);
+    string file = Path.Combine(data, "logs", service, name);
+    Directory.CreateDirectory(Path.GetDirectoryName(file)!);
+    await File.WriteAllBytesAsync(file, body.ToArray());
+    return Results.Text($"logs/{service}/{name}");
+});
+
+// The update feed: an item with the version and link given at start when it is newer than the
+// version the caller sends (v=%1.0.0.0%, the % signs sent raw or escaped).
+app.MapMethods("/gus/homecloudserver/server/", ["GET", "POST"], (HttpContext ctx) =>
+{
+    var m = Regex.Match(ctx.Request.QueryString.Value ?? "", @"[?&]v=(?:%25|%)?([0-9.]+)");
+    bool newer = updateVersion != "" && (!Version.TryParse(m.Groups[1].Value, out var have) || Version.Parse(updateVersion) > have);
+    Log(ctx, newer ? updateVersion : "none");
+    return Results.Text("<?xml version=\"1.0\" encoding=\"utf-8\"?><rss version=\"2.0\"><channel><title>update</title>" + (newer ? $"<item><title>{updateVersion}</title>"
+        + $"<link>{E(updateLink)}</link><guid>{updateVersion}</guid><description>Version {updateVersion} is available.</description></item>" : "") + "</channel></rss>", "text/xml; charset=utf-8", Encoding.UTF8);
 });
 
 // ---- info relay ----
@@ -415,26 +654,62 @@ Node Entry(Call c, Tree t, bool folder)
     return n;
 }
 
+// Portal calls of the home-cloud library: userid and the password's MD5 (passwd or password).
+Account Portal(Call c) => store.Check(c.V("userid"), c.Pw) ?? throw new Fail(2);
+
+Area Owned(Call c, Account a)
+{
+    var area = home.Areas.FirstOrDefault(x => x.Id == c.V("attachableareaid")) ?? throw new Fail(260);
+    return area.Owner == a.Id ? area : throw new Fail(5);
+}
+
+// The device of an AAE call, by its cusid, device ticket (and user ticket when sent) while the
+// ticket lives; the deviceid the call names must be that device.
+Device Ticket(Call c, bool named = true)
+{
+    var d = home.Devices.FirstOrDefault(x => x.Ticket != "" && x.Ticket == c.V("deviceticket"));
+    if (d == null || home.Cusid(d.User) != c.V("cusid") || d.Seen + TicketLife < Store.Now() || c.X["userticket"] != null && c.V("userticket") != d.UserTicket)
+        throw new Fail(1, "authentication failed");
+    return !named || d.Is(c.V("deviceid")) ? d : throw new Fail(3, "no such device");
+}
+
+void Seen(Device d, Call c)
+{
+    d.Seen = Store.Now();
+    d.Ip = c.Ctx.Connection.RemoteIpAddress?.MapToIPv4().ToString() ?? "";
+    store.SaveHome();
+}
+
+// A device not heard from within the timeout is asleep (4) when it was online with a wake-capable
+// adapter, else offline (0).
+string State(Device d) => d.Seen + deviceTimeout >= Store.Now() ? d.Status
+    : d.Status == "2" && (d.Desc.Contains("realtek") || d.Desc.Contains("intel")) ? "4" : "0";
+
 string Package() => $"<package><display>{E(package)}</display><maxfilesize>{maxFileSize}</maxfilesize><maxbackuppc>{maxBackupPc}</maxbackuppc><capacity>{capacity}</capacity></package>";
 
 // Info-relay style call: an XML body (or one encrypted with SimpleEncrypt), a reply under the
 // request's root element.
-void Api(string path, Func<Call, string> handle) => app.MapPost(path, async (HttpContext ctx) =>
+// A failure carries an errordesc when it has one (the AAE's do, and so does any error there).
+void Api(string path, Func<Call, string> handle, bool aes = false) => app.MapPost(path, async (HttpContext ctx) =>
 {
     string body = await new StreamReader(ctx.Request.Body, Encoding.UTF8).ReadToEndAsync(), root = "status", reply;
     bool encrypted = body.Trim() != "" && !body.TrimStart().StartsWith('<');
     try
     {
-        if (encrypted) body = cipher.StringDecrypt(body.Trim());
+        if (encrypted) body = aes ? Aes128(body.Trim(), false) : cipher.StringDecrypt(body.Trim());
         var doc = new XmlDocument { XmlResolver = null };
         doc.LoadXml(body);
         root = doc.DocumentElement!.Name;
         lock (store.Gate) reply = handle(new Call(doc.DocumentElement, ctx));
     }
-    catch (Fail f) { reply = $"<{root}><status>{f.Status}</status></{root}>"; }
-    catch (Exception e) { Console.Error.WriteLine($"{path}: {e.Message}"); reply = $"<{root}><status>999</status></{root}>"; }
+    catch (Exception e)
+    {
+        if (e is not Fail) Console.Error.WriteLine($"{path}: {e.Message}");
+        var f = e as Fail ?? new Fail(999, path.StartsWith("/aae/") ? e.Message : "");
+        reply = $"<{root}><status>{f.Status}</status>{(f.Desc != "" ? $"<errordesc>{E(f.Desc)}</errordesc>" : "")}</{root}>";
+    }
     Log(ctx, reply);
-    return Results.Text(encrypted ? cipher.StringEncrypt(reply) : reply, "text/xml; charset=utf-8", Encoding.UTF8);
+    return Results.Text(encrypted ? (aes ? Aes128(reply, true) : cipher.StringEncrypt(reply)) : reply, "text/xml; charset=utf-8", Encoding.UTF8);
 });
 
 // Web-relay call: token in tk, parameters in the query; a token the service doesn't know gets 403.
@@ -477,6 +752,17 @@ static long? SyncTime(string attribute)
 
 static string E(string s) => SecurityElement.Escape(s);
 
+static string Time(long unix) => DateTimeOffset.FromUnixTimeSeconds(unix).UtcDateTime.ToString("yyyy-MM-dd HH:mm:ss");
+
+// newregister2's cipher: AES-128, ECB, PKCS7, key UTF-8 "AES_KEY_16_BYTES", Base64 text.
+static string Aes128(string text, bool encrypt)
+{
+    using var aes = Aes.Create();
+    aes.Key = Encoding.UTF8.GetBytes("AES_KEY_16_BYTES");
+    return encrypt ? Convert.ToBase64String(aes.EncryptEcb(Encoding.UTF8.GetBytes(text), PaddingMode.PKCS7))
+        : Encoding.UTF8.GetString(aes.DecryptEcb(Convert.FromBase64String(text), PaddingMode.PKCS7));
+}
+
 static void Log(HttpContext ctx, string reply) =>
     Console.WriteLine($"{ctx.Request.Method} {ctx.Request.Path} {(Regex.Match(reply, "<status>([^<]*)</status>") is { Success: true } m ? m.Groups[1].Value : reply)}");
 
@@ -509,14 +795,16 @@ static X509Certificate2 Certificate(string dir)
     return X509Certificate2.CreateFromPemFile(certFile, keyFile);
 }
 
-sealed class Fail(int status) : Exception
+sealed class Fail(int status, string desc = "") : Exception
 {
     public readonly int Status = status;
+    public readonly string Desc = desc;
 }
 
 sealed record Call(XmlElement X, HttpContext Ctx)
 {
     public string Host => Ctx.Request.Host.Value!;
     public string V(string name) => X[name]?.InnerText.Trim() ?? "";
+    public string Pw => V(X["hashpwd"] != null ? "hashpwd" : X["password"] != null ? "password" : "passwd");
     public long L(string name) => long.TryParse(V(name), out var v) ? v : throw new Fail(218);
 }

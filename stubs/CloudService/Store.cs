@@ -1,15 +1,24 @@
 // Stand-in for the maker's cloud service: the store behind it. It keeps the accounts the service is
-// started with, their sign-in tokens, and for each account a tree of folders and files with numeric
-// ids and change sequences, all under the data folder:
+// started with and those newregister creates, their sign-in tokens, for each account a tree of
+// folders and files with numeric ids and change sequences, and the home-cloud areas and devices,
+// all under the data folder:
 //   tokens.json                      token -> account id
+//   accounts.json                    the accounts newregister created
+//   homecloud.json                   areas and device profiles (HomeCloud.cs)
 //   accounts/<id>/tree.json          the tree (nodes, next id, change counter, tracked folders)
 //   accounts/<id>/files/<fileid>     the bytes of each file
 //   accounts/<id>/uploads/<transid>  an unfinished upload (.json what it is, .part the bytes so far)
 using System.Security.Cryptography;
 using System.Text;
 using System.Text.Json;
+using System.Text.Json.Serialization;
 
-sealed record Account(string Id, string Password, string AccessCode, bool MustReset);
+// Hash: the lower-case MD5 hex of the password, as newregister sends it; "" for the accounts the
+// service is started with, whose password is given.
+sealed record Account(string Id, string Password, string AccessCode, bool MustReset, string Hash = "", string Email = "")
+{
+    [JsonIgnore] public string PwHash => Hash != "" ? Hash : Store.Md5Hex(Password);
+}
 
 sealed class Node
 {
@@ -93,13 +102,18 @@ sealed class Store
     readonly Dictionary<string, Account> accounts;
     readonly Dictionary<string, string> tokens;
     readonly Dictionary<string, Tree> trees = new(StringComparer.OrdinalIgnoreCase);
+    readonly List<Account> registered;
+    public readonly HomeCloud Home;
 
     public Store(string root, IEnumerable<Account> list)
     {
         this.root = root;
         accounts = list.ToDictionary(a => a.Id, StringComparer.OrdinalIgnoreCase);
-        string tf = Path.Combine(root, "tokens.json");
+        string tf = Path.Combine(root, "tokens.json"), af = Path.Combine(root, "accounts.json"), hf = Path.Combine(root, "homecloud.json");
         tokens = File.Exists(tf) ? JsonSerializer.Deserialize<Dictionary<string, string>>(File.ReadAllText(tf))! : new();
+        registered = File.Exists(af) ? JsonSerializer.Deserialize<List<Account>>(File.ReadAllText(af))! : new();
+        foreach (var a in registered) accounts.TryAdd(a.Id, a);
+        Home = File.Exists(hf) ? JsonSerializer.Deserialize<HomeCloud>(File.ReadAllText(hf))! : new();
     }
 
     public static long Now() => DateTimeOffset.UtcNow.ToUnixTimeSeconds();
@@ -111,18 +125,30 @@ sealed class Store
 
     public static string Md5Hex(string s) => Convert.ToHexString(MD5.HashData(Encoding.UTF8.GetBytes(s))).ToLowerInvariant();
 
+    public static string NewId(int bytes) => Convert.ToHexString(RandomNumberGenerator.GetBytes(bytes)).ToLowerInvariant();
+
     public Account? Find(string id) => accounts.TryGetValue(id ?? "", out var a) ? a : null;
 
     // Sign-in: the client sends the lower-case MD5 hex of the password as hashpwd.
     public Account? Check(string id, string hashpwd) =>
-        Find(id) is Account a && string.Equals(Md5Hex(a.Password), hashpwd?.Trim(), StringComparison.OrdinalIgnoreCase) ? a : null;
+        Find(id) is Account a && string.Equals(a.PwHash, hashpwd?.Trim(), StringComparison.OrdinalIgnoreCase) ? a : null;
+
+    // Call with Gate held.
+    public void Register(Account a)
+    {
+        accounts[a.Id] = a;
+        registered.Add(a);
+        Write(Path.Combine(root, "accounts.json"), JsonSerializer.Serialize(registered));
+    }
+
+    public void SaveHome() => Write(Path.Combine(root, "homecloud.json"), JsonSerializer.Serialize(Home));
 
     public string Token(Account a, string last)
     {
         lock (Gate)
         {
             if (!string.IsNullOrEmpty(last) && tokens.TryGetValue(last, out var u) && u == a.Id) return last;
-            string t = Convert.ToHexString(RandomNumberGenerator.GetBytes(16)).ToLowerInvariant();
+            string t = NewId(16);
             tokens[t] = a.Id;
             Write(Path.Combine(root, "tokens.json"), JsonSerializer.Serialize(tokens));
             return t;
