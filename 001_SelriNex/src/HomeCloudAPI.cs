@@ -209,7 +209,7 @@ namespace SelriNex
             {
                 loginErrorCode = 5;
                 natState = "listprofile fail";
-                if (clientProfile.devicestatus != "2" || clientProfile.devicestatus != "4")
+                if (clientProfile.devicestatus != "2" && clientProfile.devicestatus != "4")
                 {
                     return false;
                 }

@@ -6,7 +6,9 @@
 // "CALL <device id> <port>" is answered "200 OK" and piped to 127.0.0.1:<port> when the port is one
 // of the srv-port values; a wrong device id gets "404 Not Found", another port "403 Forbidden", a
 // port nobody serves "503 Service Unavailable" (the protocol of stubs/NatSdk/natsdkclient.cs).
-// Under Mono the library's kill by name can't find it, so it also ends when its parent process does.
+// Under Mono the library's kill by name (KillNatServer before each start) can't find it, so it ends
+// when its parent process does, and a helper started again takes over from the one still serving
+// at the turn-srv: it sends that one "QUIT", which ends it, and then serves there itself.
 using System;
 using System.Collections.Generic;
 using System.IO;
@@ -24,6 +26,7 @@ namespace NatnlServer
 
         static int Main(string[] args)
         {
+            string parent = parentId();
             string configFile = null;
             for (int i = 0; i < args.Length; i++)
             {
@@ -64,18 +67,31 @@ namespace NatnlServer
                 log("no turn-srv or device-id in " + configFile);
                 return 1;
             }
-            TcpListener listener = new TcpListener(IPAddress.Parse(turn.Substring(0, turn.LastIndexOf(':'))), Convert.ToInt32(turn.Substring(turn.LastIndexOf(':') + 1)));
-            try
+            IPEndPoint at = new IPEndPoint(IPAddress.Parse(turn.Substring(0, turn.LastIndexOf(':'))), Convert.ToInt32(turn.Substring(turn.LastIndexOf(':') + 1)));
+            TcpListener listener = new TcpListener(at);
+            for (int tries = 0; ; tries++)
             {
-                listener.Start();
-            }
-            catch (SocketException e)
-            {
-                log("cannot serve at " + turn + ": " + e.Message);
-                return 1;
+                try
+                {
+                    listener.Start();
+                    break;
+                }
+                catch (SocketException e)
+                {
+                    if (tries == 50)
+                    {
+                        log("cannot serve at " + turn + ": " + e.Message);
+                        return 1;
+                    }
+                    if (tries == 0)
+                    {
+                        quit(at);
+                    }
+                    Thread.Sleep(100);
+                }
             }
             log("serving " + first("device-id") + " at " + turn);
-            watchParent();
+            watchParent(parent);
             while (true)
             {
                 TcpClient client = listener.AcceptTcpClient();
@@ -96,6 +112,11 @@ namespace NatnlServer
                 }
                 string[] request = line.ToString().Trim().Split(' ');
                 log(line.ToString().Trim());
+                if (request[0] == "QUIT")
+                {
+                    log("replaced by a new helper");
+                    Environment.Exit(0);
+                }
                 if (request.Length < 2 || request[1] != first("device-id"))
                 {
                     answer(client, "404 Not Found");
@@ -159,19 +180,37 @@ namespace NatnlServer
         }
 
         /// <summary>
-        /// Ends the helper once it has been handed to another parent (its own has ended); Linux
-        /// only, through /proc.
+        /// Asks the helper serving at the address to end.
         /// </summary>
-        static void watchParent()
+        static void quit(IPEndPoint at)
         {
-            string parent = parentId();
+            try
+            {
+                using (TcpClient other = new TcpClient())
+                {
+                    other.Connect(at);
+                    byte[] line = Encoding.ASCII.GetBytes("QUIT\n");
+                    other.GetStream().Write(line, 0, line.Length);
+                }
+            }
+            catch (SocketException)
+            {
+            }
+        }
+
+        /// <summary>
+        /// Ends the helper once it has been handed to another parent (its own has ended, and had
+        /// already when the parent read at the start is init's); Linux only, through /proc.
+        /// </summary>
+        static void watchParent(string parent)
+        {
             if (parent == null)
             {
                 return;
             }
             background(() =>
             {
-                while (parentId() == parent)
+                while (parentId() == parent && parent != "1")
                 {
                     Thread.Sleep(1000);
                 }

@@ -1281,7 +1281,7 @@ namespace SelriNex.API
 
                 Request.AutoUpdate aae_login = new Request.AutoUpdate(clientProfile.asusid.Trim(), FileVersionInfo.GetVersionInfo(Assembly.GetExecutingAssembly().Location).FileVersion.ToString()); 
 
-                string rUrl = "http://update.example/gus/homecloudserver/server/?id=%" + clientProfile.asusid.Trim() + "%&v=%" + FileVersionInfo.GetVersionInfo(Assembly.GetExecutingAssembly().Location).FileVersion.ToString() + "%";
+                string rUrl = (RegistryKeys.GetRegistryKey("autoupdateurl") ?? "http://update.example") + "/gus/homecloudserver/server/?id=%" + clientProfile.asusid.Trim() + "%&v=%" + FileVersionInfo.GetVersionInfo(Assembly.GetExecutingAssembly().Location).FileVersion.ToString() + "%";
 
                 msg += "[ autoupdate ]" + Environment.NewLine;
 
@@ -1370,7 +1370,7 @@ namespace SelriNex.API
 
                 Request.AutoUpdate aae_login = new Request.AutoUpdate(clientProfile.asusid, FileVersionInfo.GetVersionInfo(Assembly.GetExecutingAssembly().Location).FileVersion.ToString()); 
 
-                string rUrl = "http://update.example/gus/homecloudserver/server/?id=%" + clientProfile.asusid.Trim() + "%&v=%" + FileVersionInfo.GetVersionInfo(Assembly.GetExecutingAssembly().Location).FileVersion.ToString() + "%";
+                string rUrl = (RegistryKeys.GetRegistryKey("autoupdateurl") ?? "http://update.example") + "/gus/homecloudserver/server/?id=%" + clientProfile.asusid.Trim() + "%&v=%" + FileVersionInfo.GetVersionInfo(Assembly.GetExecutingAssembly().Location).FileVersion.ToString() + "%";
 
                 msg += "[ autoupdate ]" + Environment.NewLine;
 

@@ -22,7 +22,19 @@ namespace SelriNex.Data
         public string ClientVersion = "";
         public string ServerVersion = new Provision().Version;
         public bool isToolsid = false;
-        public bool isserver = false;
+        private bool server = false;
+
+        /// <summary>
+        /// A home server's profile: set by its caller, or named by one (HomeCloudServerAPI gives its
+        /// profile the home server's name; HomeCloudAPI never does). It keeps its own device id
+        /// (nsdid) and reports as a server.
+        /// </summary>
+        public bool isserver
+        {
+            get { return server || !string.IsNullOrEmpty(HomeServerName); }
+            set { server = value; }
+        }
+
         public string HomeServerName = "";
         public string iceinfo = "";
         public List<string> oUser = new List<string>();
@@ -162,12 +174,18 @@ namespace SelriNex.Data
 
         /// <summary>
         /// The description of the interface whose address is HCMAC, in lower case; the host side
-        /// looks for "realtek" or "intel" in it.
+        /// looks for "realtek" or "intel" in it. The setting of the same name, when there is one,
+        /// names the adapter instead (e.g. a wake-capable one the system doesn't describe).
         /// </summary>
         public string devicedesc
         {
             get
             {
+                string setting = RegistryKeys.GetRegistryKey("devicedesc");
+                if (!string.IsNullOrEmpty(setting))
+                {
+                    return setting.ToLower();
+                }
                 foreach (NetworkInterface ni in NetworkInterface.GetAllNetworkInterfaces())
                 {
                     if (ni.GetPhysicalAddress().ToString() == HCMAC)
@@ -216,20 +234,29 @@ namespace SelriNex.Data
 
         private CfgClientInit cfgClientInit = new CfgClientInit();
 
+        private string ports = null;
+
         /// <summary>
-        /// "local,remote;" for each tunnel port of CfgClientInit, e.g. "50101,50443;".
+        /// The tunnel's ports, "local,remote;" each: those the caller sets, else those of
+        /// CfgClientInit, e.g. "50101,50443;". HomeCloudAPI takes the home server's gateway from the
+        /// entry whose remote port is 50443 (https), 80 or 8080 (http).
         /// </summary>
         public string asusnatnlPorts
         {
             get
             {
-                string ports = "";
+                if (ports != null)
+                {
+                    return ports;
+                }
+                string defaults = "";
                 for (int i = 0; i < cfgClientInit.SRV_PORT_CNT; i++)
                 {
-                    ports += cfgClientInit.LOCAL_PORT[i] + "," + cfgClientInit.REMOTE_PORT[i] + ";";
+                    defaults += cfgClientInit.LOCAL_PORT[i] + "," + cfgClientInit.REMOTE_PORT[i] + ";";
                 }
-                return ports;
+                return defaults;
             }
+            set { ports = value; }
         }
 
         /// <summary>
