@@ -92,6 +92,7 @@ namespace SelriNexExample
                 server.clientProfile.keepaliveSecond = Convert.ToInt32(args[5]);
                 server.keepalive(server.clientProfile);
             }
+            Console.WriteLine("tunnel ports (local,remote;): " + server.asusnatPort);
             Console.WriteLine("keepalive every " + server.clientProfile.keepaliveSecond + " s; Enter ends");
             Console.ReadLine();
             return 0;

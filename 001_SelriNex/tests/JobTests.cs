@@ -9,7 +9,6 @@ using System.Security.Cryptography;
 using System.Text;
 using System.Threading;
 using System.Web.Script.Serialization;
-using Microsoft.Win32;
 using SelriNex;
 using SelriNex.API;
 using SelriNex.Data;
@@ -27,19 +26,16 @@ namespace SelriNexTests
     {
         public const string UpdateLink = "https://127.0.0.1/SelriNexSetup.exe";
         internal readonly CloudService Service;
+        readonly Settings settings;
         Started server;
         HomeCloudAPI client;
 
         public HomeCloud()
         {
-            Registry.CurrentUser.DeleteSubKeyTree(@"Software\BRIVERIA\BRIVERIA HomeCloud", false);
             Service = CloudService.Start("service", "--port 50443 --account alice:secret --account bob:bobpw --update-version 9.0 --update-link " + UpdateLink);
-            foreach (string name in new[] { "serviceportal", "aaespweb", "localgetway", "autoupdateurl" })
-            {
-                RegistryKeys.SetRegistryKey(name, Service.Portal);
-            }
-            RegistryKeys.SetRegistryKey("serviceportalnotssl", Service.Plain);
-            RegistryKeys.SetRegistryKey("omniutilsurl", Service.Reports);
+            // No gateway cached ("Area") from an earlier service.
+            settings = new Settings("serviceportal", Service.Portal, "aaespweb", Service.Portal, "localgetway", Service.Portal, "autoupdateurl", Service.Portal,
+                                    "serviceportalnotssl", Service.Plain, "omniutilsurl", Service.Reports, "Area", null);
             Environment.SetEnvironmentVariable("AWSSENLOGBACK_URL", Service.Portal);
         }
 
@@ -105,6 +101,7 @@ namespace SelriNexTests
         {
             server?.Dispose();
             Service.Dispose();
+            settings.Dispose();
         }
     }
 
@@ -156,6 +153,7 @@ namespace SelriNexTests
             Dictionary<string, object> device = home.Service.Devices().Single(d => (string)d["Id"] == (string)area["Guid"]);
             Assert.Equal(new object[] { "box1", "2", "box1" }, new[] { area["Name"], device["Status"], device["Name"] });
 
+            Assert.Contains("tunnel ports (local,remote;): 50101,50443;", server.Lines);
             Assert.Equal("200 OK", Tunnel(home.Service.Turn, "PING " + area["Guid"]));
             Assert.Equal("200 OK", Tunnel(home.Service.Turn, "CALL " + area["Guid"] + " 50443"));
 
