@@ -68,11 +68,19 @@ namespace SelriNexTests
     public class RuleTests
     {
         /// <summary>
+        /// The health reports' address, which no test here sends to; without one (the setting
+        /// missing) every answer would be taken for a health report's.
+        /// </summary>
+        const string Reports = "http://127.0.0.1:9/omniutils";
+
+        /// <summary>
         /// A client that sent nothing (no password): its state is set by each test.
         /// </summary>
         static HomeCloudAPI Idle()
         {
-            return new HomeCloudAPI("u1", "", "", "");
+            HomeCloudAPI client = new HomeCloudAPI("u1", "", "", "");
+            client.clientProfile.omniutilsurl = Reports;
+            return client;
         }
 
         [Theory]
@@ -188,7 +196,7 @@ namespace SelriNexTests
         {
             using (Capture portal = new Capture(path => "<invitetoattachablearea><status>" + status + "</status></invitetoattachablearea>"))
             {
-                ClientProfile cp = new ClientProfile { asusid = "u1", password = "pw", attachableareaid = "7", inviteeuserid = "u2", serviceportal = portal.Url };
+                ClientProfile cp = new ClientProfile { asusid = "u1", password = "pw", attachableareaid = "7", inviteeuserid = "u2", serviceportal = portal.Url, omniutilsurl = Reports };
                 Assert.Contains(message, new ApiProxy().invitetoattachablearea(cp));
                 Assert.Equal(status, cp.errStateCode);
             }
