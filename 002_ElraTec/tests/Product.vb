@@ -25,9 +25,12 @@ Public Class Product
     Public ReadOnly App As String
     Public ReadOnly Base As String
     Public ReadOnly Mirror As String
+    ''' <summary>The product's sync program (HKLM Product\SNAME, without ".exe"): a native program, so that another process finds it by its name.</summary>
+    Public ReadOnly Service As String
 
     Public Sub New()
         App = Path.Combine(Root, "app")
+        Service = "e2svc" & Name.Substring(Name.Length - 8)
         Base = "Software\OBSAZA\OmniStore\" & Name
         Mirror = Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData).Substring(0, 1) & ":\aws\" & WorkId
         Directory.CreateDirectory(Path.Combine(App, "LANGUAGE"))
@@ -46,7 +49,62 @@ Public Class Product
         Using k = Registry.LocalMachine.CreateSubKey("SOFTWARE\OBSAZA\OmniStore\Product\WORKID")
             k.SetValue(Name, WorkId)
         End Using
+        Using k = Registry.LocalMachine.CreateSubKey("SOFTWARE\OBSAZA\OmniStore\Product\SNAME")
+            k.SetValue(Name, Service & ".exe")
+        End Using
+        ' The programs the extension starts from the install folder note each start in started.log:
+        ' the sync program runs on a copy of the shell named after it, the others end at once.
+        File.Copy("/bin/sh", Path.Combine(App, Service))
+        WriteProgram(Service & ".exe", "#!" & Path.Combine(App, Service), "exec >/dev/null 2>&1 </dev/null", "for i in $(seq 600); do sleep 1; done")
+        For Each program In {"ASUSWSBackup.exe", "ASUSWSMySyncFolder.exe", "BriveriaWSBigPacker.exe"}
+            WriteProgram(program, "#!/bin/sh")
+        Next
         Reset()
+    End Sub
+
+    Private Sub WriteProgram(ByVal name As String, ByVal ParamArray lines() As String)
+        Dim log As String = """" & Path.Combine(App, "started.log") & """"
+        File.WriteAllText(Path.Combine(App, name), String.Join(Microsoft.VisualBasic.ControlChars.Lf, {lines(0), "echo ""$(basename ""$0"") $*"" >> " & log}.Concat(lines.Skip(1))) & Microsoft.VisualBasic.ControlChars.Lf)
+        Process.Start("chmod", "+x """ & Path.Combine(App, name) & """").WaitForExit()
+    End Sub
+
+    ''' <summary>The programs started from the install folder since Reset, each with its arguments ("BriveriaWSBigPacker.exe TASKID"), once there are atLeast (or after 5 s).</summary>
+    Public Function Started(Optional ByVal atLeast As Integer = 0) As String()
+        Dim log As String = Path.Combine(App, "started.log")
+        For n As Integer = 1 To 100
+            If n = 100 OrElse File.Exists(log) AndAlso File.ReadAllLines(log).Length >= atLeast Then Exit For
+            Threading.Thread.Sleep(50)
+        Next
+        Return If(File.Exists(log), File.ReadAllLines(log), New String() {})
+    End Function
+
+    ''' <summary>Starts the sync program, as the panel does.</summary>
+    Public Function StartService() As Process
+        Dim info As New ProcessStartInfo(Path.Combine(App, Service & ".exe"))
+        info.WorkingDirectory = App
+        info.UseShellExecute = False
+        Dim proc As Process = Process.Start(info)
+        Started(1)
+        Return proc
+    End Function
+
+    ''' <summary>The running sync programs (Mono names the processes it started itself by their full path).</summary>
+    Public Function Services() As Process()
+        Return Process.GetProcesses().Where(
+            Function(x)
+                Try
+                    Return x.ProcessName = Service OrElse x.ProcessName = Path.Combine(App, Service)
+                Catch
+                    Return False
+                End Try
+            End Function).ToArray()
+    End Function
+
+    Private Sub StopServices()
+        For Each running In Services()
+            running.Kill()
+            running.WaitForExit(10000)
+        Next
     End Sub
 
     Public Sub WriteLanguage(ByVal language As String, ByVal texts As Dictionary(Of String, String))
@@ -85,6 +143,10 @@ Public Class Product
         SetValue("\" & UserId & "\BackupSetting\Business", "MyBusinessFolderPath", Item("biz"))
         SetValue("\" & UserId & "\BackupRule", Item("backup"), "0")
         If Directory.Exists(Mirror) Then Directory.Delete(Mirror, True)
+        StopServices()
+        File.Delete(Path.Combine(App, "started.log"))
+        Directory.Delete(Item("sync"), True)
+        Directory.CreateDirectory(Item("sync"))
     End Sub
 
     ''' <summary>A value under BASE + subKey, as the programs write it.</summary>
@@ -113,17 +175,25 @@ Public Class Product
     ''' <summary>A value of an item in its parent's mirror file, written as the sync program's setMirrorValue writes it.</summary>
     Public Sub SetMirrorValue(ByVal section As String, ByVal itemPath As String, ByVal value As String)
         Dim parent As String = Directory.GetParent(itemPath).FullName
-        Dim key As String = parent.Replace(":", "")
-        If key.Length > 150 Then key = Convert.ToString(CRC32.CalcCRC32Byte(System.Text.Encoding.Unicode.GetBytes(key.Substring(0, 100).ToLower()))) & "_" & key.Substring(100)
-        Dim info As String = Mirror & "\" & key & "\.awo\" & UserId & "_-10000_info.eeesync"
+        Dim info As String = MirrorFile(itemPath)
         If Not File.Exists(info) Then
-            Directory.CreateDirectory(Mirror & "\" & key & "\.awo")
+            Directory.CreateDirectory(Path.GetDirectoryName(info))
             File.WriteAllBytes(info, New Byte() {255, 254})
         End If
         Dim ini As New IniFile(info)
         If ini.IniReadValue("PATHKEY", "PATHKEY") = "" Then ini.IniWriteValue("PATHKEY", "PATHKEY", Escape(parent) & "\")
         ini.IniWriteValue(section, Escape(Path.GetFileName(itemPath)), value)
     End Sub
+
+    Public Function MirrorValue(ByVal section As String, ByVal itemPath As String) As String
+        Return New IniFile(MirrorFile(itemPath)).IniReadValue(section, Escape(Path.GetFileName(itemPath)))
+    End Function
+
+    Private Function MirrorFile(ByVal itemPath As String) As String
+        Dim key As String = Directory.GetParent(itemPath).FullName.Replace(":", "")
+        If key.Length > 150 Then key = Convert.ToString(CRC32.CalcCRC32Byte(System.Text.Encoding.Unicode.GetBytes(key.Substring(0, 100).ToLower()))) & "_" & key.Substring(100)
+        Return Mirror & "\" & key & "\.awo\" & UserId & "_-10000_info.eeesync"
+    End Function
 
     Private Shared Function Escape(ByVal text As String) As String
         Return text.Replace("=", "*?").Replace("[", "*<").Replace("]", "*>")
@@ -158,7 +228,8 @@ Public Class Product
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        For Each subKey In {"", "\WORKID"}
+        StopServices()
+        For Each subKey In {"", "\WORKID", "\SNAME"}
             Using k = Registry.LocalMachine.OpenSubKey("SOFTWARE\OBSAZA\OmniStore\Product" & subKey, True)
                 If k IsNot Nothing Then k.DeleteValue(Name, False)
             End Using

@@ -31,6 +31,7 @@ Public Class RuleTests
     <InlineData("AddExcludeFileList", "tmp", "Report.PDF", "tmp|pdf")>
     <InlineData("AddExcludeFileList", "tmp|pdf", "a.PDF", "tmp|pdf")>
     <InlineData("AddExcludeFileList", "", "a.pdf", "|pdf")>
+    <InlineData("AddExcludeFileList", "tmp|", "a.pdf", "tmp|pdf")>
     <InlineData("RemoveExcludeFileList", "tmp|bak|log", "a.log", "tmp|bak")>
     <InlineData("RemoveExcludeFileList", "tmp|bak|log", "a.tmp", "bak|log")>
     <InlineData("RemoveExcludeFileList", "tmp|bak|log", "a.bak", "tmp|log")>
@@ -91,5 +92,57 @@ Public Class RuleTests
         Assert.Equal({file, folder}, p.ValueNames("\" & Product.UserId & "\BackupSetting\BackupExcluRule"))
         Assert.Empty(p.ValueNames("\" & Product.UserId & "\BackupRule"))
         Assert.Equal("1", p.GetValue("\" & Product.UserId & "\BackupSetting", "DBNeedReload"))
+    End Sub
+
+    ''' <summary>Runs verb through the menu class on targets, as the extension's worker does.</summary>
+    Private Sub Execute(ByVal verb As String, ByVal ParamArray targets() As String)
+        Dim run As New ElraTec.ExecuteRightMenuClass()
+        run.inPF = pf
+        run.TargetFiles = targets
+        run.Verb = verb
+        run.ExecuteMenu()
+    End Sub
+
+    <Fact>
+    Public Sub BackThis_OnAnExcludedItem_DropsTheExclusionInsteadOfAddingARule()
+        Dim file As String = p.NewFile("backup", "a.txt")
+        p.SetValue("\" & Product.UserId & "\BackupExcluRule", file, "0")
+        p.SetValue("\" & Product.UserId & "\BackupSetting\BackupExcluRule", file, "")
+        Execute("BackThis", file)
+        Assert.Empty(p.ValueNames("\" & Product.UserId & "\BackupExcluRule"))
+        Assert.Empty(p.ValueNames("\" & Product.UserId & "\BackupSetting\BackupExcluRule"))
+        Assert.Empty(p.ValueNames("\" & Product.UserId & "\BackupSetting\BackupRule"))
+        Assert.Equal({p.Item("backup")}, p.ValueNames("\" & Product.UserId & "\BackupRule"))
+    End Sub
+
+    <Fact>
+    Public Sub StopBackThis_BeforeTheBackupWizard_StartsTheWizardInstead()
+        p.SetValue("\" & Product.UserId & "\BackupSetting", "BackupWizardHadRun", "0")
+        Execute("StopBackThis", p.Item("backup"))
+        Assert.Equal({"ASUSWSBackup.exe "}, p.Started(1))
+        Assert.Equal({p.Item("backup")}, p.ValueNames("\" & Product.UserId & "\BackupRule"))
+        Assert.Empty(p.ValueNames("\" & Product.UserId & "\BackupExcluRule"))
+        Assert.Null(p.GetValue("\" & Product.UserId & "\BackupSetting", "DBNeedReload"))
+    End Sub
+
+    <Fact>
+    Public Sub MoveToSync_EachRunGetsItsOwnTimeNamedFolder_AndANameAlreadyThereIsSkipped()
+        p.SetValue("\" & Product.UserId & "\BackupSetting", "MySyncFolderWizardHadRun", "1")
+        Dim first As String = p.NewFile("other", "a", "x.txt")
+        Dim second As String = p.NewFile("other", "b", "x.txt")
+        File.WriteAllText(second, "other data")
+        Dim folder As String = p.Item("other", "c")
+        p.NewFile("other", "c", "d", "y.txt")
+        For run As Integer = 1 To 2
+            Execute("MoveToSync", first, second, folder)
+        Next
+        Dim copies As String() = Directory.GetDirectories(p.Item("sync"))
+        Assert.Equal(2, copies.Length)
+        For Each copy In copies
+            Assert.Matches("^\d{8}_\d{6}(_\d+)?$", Path.GetFileName(copy))
+            Assert.Equal("data", File.ReadAllText(Path.Combine(copy, "x.txt")))
+            Assert.Equal("data", File.ReadAllText(Path.Combine(copy, "c", "d", "y.txt")))
+        Next
+        Assert.True(File.Exists(second))
     End Sub
 End Class

@@ -227,7 +227,8 @@ namespace obsaZaDLL
             try
             {
                 ProcessStartInfo info = new ProcessStartInfo(WorkFolder + ProductValue("SNAME"));
-                info.WorkingDirectory = WorkFolder;
+                // Without the closing "\": Mono can't enter a working folder that ends in one.
+                info.WorkingDirectory = WorkFolder.TrimEnd('\\');
                 info.UseShellExecute = false;
                 Process.Start(info);
             }

@@ -508,7 +508,7 @@ notvirus:
                                     newThisSubMenuItem.Separator = True
                                     HasShare = False
                                 End If
-                                If EEE_FILE_Excluded = True Then
+                                If EEE_FILE_Excluded = False Then
                                     item = CType(ThisMenuItem.SubMenu.AddItem(PF(i).GetWording("FileSystem_Menu_AddExcludeFileList", True), "AddExcludeFileList", PF(i).GetWording("FileSystem_Menu_AddExcludeFileList", True)), ShellMenuItem)
                                 Else
                                     item = CType(ThisMenuItem.SubMenu.AddItem(PF(i).GetWording("FileSystem_Menu_RemoveExcludeFileList", True), "RemoveExcludeFileList", PF(i).GetWording("FileSystem_Menu_RemoveExcludeFileList", True)), ShellMenuItem)
