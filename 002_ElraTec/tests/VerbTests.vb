@@ -34,7 +34,7 @@ Public Class VerbTests
             Dim output As String = Run(file, "BackThis")
             Assert.Contains(Product.Caption & " [" & Product.Caption & "]", output)
             Assert.Contains("    Back this up [BackThis]", output)
-            ' Stopped by its name (HKLM Product\SNAME), for it to start again with the new rules.
+            ' The sync program is stopped by its name (HKLM Product\SNAME).
             Assert.True(running.WaitForExit(5000))
         End Using
         Assert.Equal("0", p.GetValue(user & "\BackupSetting\BackupRule", file))
