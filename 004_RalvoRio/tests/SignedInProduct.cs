@@ -24,7 +24,7 @@ namespace RalvoRioTests
                 if (products != null)
                 {
                     products.DeleteValue(Name, false);
-                    foreach (string sub in new[] { "WORKID", "PNAME", "PFNAME" })
+                    foreach (string sub in new[] { "WORKID", "PNAME", "PFNAME", "SNAME" })
                         using (RegistryKey k = products.OpenSubKey(sub, true))
                             if (k != null) k.DeleteValue(Name, false);
                 }

@@ -1,7 +1,7 @@
 // Stands in for the panel program's sign-in, which the sync program (004_RalvoRio) expects to have
 // run before it starts. Given the product, the program's folder, an account, its password, a sync
 // folder and the service's address, it writes what the program reads at start:
-//   HKLM SOFTWARE\OBSAZA\OmniStore\Product: <product> = program folder, and WORKID, PNAME, PFNAME\<product>;
+//   HKLM SOFTWARE\OBSAZA\OmniStore\Product: <product> = program folder, and WORKID, PNAME, PFNAME, SNAME\<product>;
 //   HKCU Software\OBSAZA\OmniStore\<product>: CurrentUser, USERID, USERPASSWORD (the MD5 hex of the
 //     password, which the program sends as hashpwd), servicePortalURL, serviceGatewayURL, and
 //     <account>\BackupSetting\MySyncFolderPath;
@@ -49,6 +49,7 @@ namespace Panel
                 using (RegistryKey k = products.CreateSubKey("WORKID")) k.SetValue(product, workID);
                 using (RegistryKey k = products.CreateSubKey("PNAME")) k.SetValue(product, Path.GetFileName(typeof(Program).Assembly.Location));
                 using (RegistryKey k = products.CreateSubKey("PFNAME")) k.SetValue(product, fullName);
+                using (RegistryKey k = products.CreateSubKey("SNAME")) k.SetValue(product, "RalvoRio.exe");
             }
 
             string pcid = PcId();
