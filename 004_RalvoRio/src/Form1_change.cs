@@ -948,14 +948,15 @@ namespace RalvoRio
             string path = "";
             try
             {
-                path = inPath;
+                // In the '\' form whether the item exists or not (listings and GetParent give '/' under Mono).
+                path = inPath.Replace(Path.DirectorySeparatorChar, '\\');
                 if (path.EndsWith("\\"))
                 {
                     path = path.Substring(0, path.Length - 1);
                 }
                 if (File.Exists(path) || System.IO.Directory.Exists(path))
                 {
-                    path = System.IO.Directory.GetParent(path).FullName;
+                    path = System.IO.Directory.GetParent(path).FullName.Replace(Path.DirectorySeparatorChar, '\\');
                 }
                 else
                 {   // 上層目錄不存在
@@ -977,7 +978,7 @@ namespace RalvoRio
             string path = "";
             try
             {
-                path = inPath;
+                path = inPath.Replace(Path.DirectorySeparatorChar, '\\');
                 if (path.EndsWith("\\"))
                 {// 是某目錄的根目錄
                     path = path.Substring(0, path.Length - 1);

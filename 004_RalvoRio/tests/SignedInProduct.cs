@@ -1,12 +1,16 @@
 using System;
 using System.IO;
+using System.Threading;
+using System.Windows.Forms;
 using Microsoft.Win32;
 
 namespace RalvoRioTests
 {
     /// <summary>
     /// A product name and folders unique to this run, and the removal of what the panel stand-in
-    /// wrote for it (the HKLM entry is shared by every run on the machine).
+    /// wrote for it (the HKLM entry is shared by every run on the machine). Start runs the program
+    /// in this process as Main does (Form1's Load and init) for the product signed in at a service;
+    /// its timers are held, so a test runs each tick itself (Tick).
     /// </summary>
     internal sealed class SignedInProduct : IDisposable
     {
@@ -15,11 +19,64 @@ namespace RalvoRioTests
         public readonly string Root = Path.Combine(Path.GetTempPath(), "ralvorio004-" + Guid.NewGuid().ToString("N").Substring(0, 8));
         public const string Account = "user004";
         public const string Password = "secret004";
+        public RalvoRio.Form1 Form;
 
         public string SyncFolder { get { return Path.Combine(Root, "mysyncfolder"); } }
 
+        // The test run's own output folder, RalvoRio's files with it (the runner may load the assemblies from shadow copies).
+        public static string ProgramFolder { get { return Path.GetDirectoryName(new Uri(typeof(RalvoRio.Form1).Assembly.CodeBase).LocalPath); } }
+
+        /// <summary>
+        /// Signs the account in with the panel stand-in and runs Form1's Load and init. The program's
+        /// folder is the test host's here, without LANGUAGE: its strings are then loaded from
+        /// languageFolder (RalvoRio's own by default) by LoadLanguageString, as init does when Load found none.
+        /// </summary>
+        public RalvoRio.Form1 Start(string service, string account, string password = Password, string languageFolder = null)
+        {
+            Panel.Program.SignIn(Name, Application.StartupPath, Name, Name, account, password, SyncFolder, service);
+            Form = new RalvoRio.Form1();
+            Reflect.Call(Form, "Form1_Load", null, EventArgs.Empty);
+            Hold();
+            Reflect.Set(Form, "programPath", languageFolder ?? ProgramFolder);
+            Reflect.Set(Form, "languageString", null);
+            Reflect.Call(Form, "LoadLanguageString");
+            return Form;
+        }
+
+        /// <summary>The BulkProcess that init made and the tick signed in.</summary>
+        public object Sync { get { return Reflect.Get(Form, "syncProcess1"); } }
+
+        /// <summary>Runs one tick of a timer of the program: "tickTimer", "syncScanTimer" or "backupScanTimer".</summary>
+        public void Tick(string timer)
+        {
+            Reflect.Call(Form, timer + "_Tick", null, null);
+            Hold();
+        }
+
+        private void Hold()
+        {
+            foreach (string timer in new[] { "tickTimer", "syncScanTimer", "backupScanTimer" })
+                ((System.Timers.Timer)Reflect.Get(Form, timer)).Stop();
+        }
+
+        /// <summary>A value under the product's user key (sub "" is the base key), read as the program left it.</summary>
+        public string Value(string sub, string name)
+        {
+            string path = @"Software\OBSAZA\OmniStore\" + Name + (sub == "" ? "" : @"\" + sub);
+            using (RegistryKey key = Registry.CurrentUser.OpenSubKey(path))
+                return key == null ? null : key.GetValue(name) as string;
+        }
+
         public void Dispose()
         {
+            if (Form != null)
+            {
+                Hold();
+                FileSystemWatcher watcher = (FileSystemWatcher)Reflect.Get(Form, "fsw");
+                if (watcher != null) watcher.EnableRaisingEvents = false;
+                // Uploads the watcher started finish before what they write goes.
+                Thread.Sleep(500);
+            }
             using (RegistryKey products = Registry.LocalMachine.OpenSubKey(@"SOFTWARE\OBSAZA\OmniStore\Product", true))
                 if (products != null)
                 {

@@ -4,20 +4,29 @@ using System.IO;
 using System.Linq;
 using System.Text;
 using System.Threading;
+using System.Xml;
 using Xunit;
 
 namespace RalvoRioTests
 {
-    /// <summary>RalvoRio.exe started as the README starts it, each run with a HOME (registry, AppData) of its own.</summary>
+    /// <summary>
+    /// RalvoRio.exe started as the README starts it, each run with a HOME (registry, AppData, trust
+    /// store) of its own.
+    /// </summary>
     [Collection("registry")]
     public class StartTests : IDisposable
     {
+        private readonly CloudService service;
         private readonly SignedInProduct product = new SignedInProduct();
         private Process program;
 
+        public StartTests(CloudService service)
+        {
+            this.service = service;
+        }
+
         private string Home { get { return Path.Combine(product.Root, "home"); } }
-        // The test run's own output folder (the runner may load the assemblies from shadow copies).
-        private static string ProgramFolder { get { return Path.GetDirectoryName(new Uri(typeof(RalvoRio.Form1).Assembly.CodeBase).LocalPath); } }
+        private static string ProgramFolder { get { return SignedInProduct.ProgramFolder; } }
 
         private Process Mono(string exe, string arguments)
         {
@@ -47,13 +56,26 @@ namespace RalvoRioTests
             return Logs();
         }
 
-        [Fact]
-        public void SignedIn_RunsLoadAndInitAndKeepsTicking()
+        /// <summary>A value of the program's registry as Mono keeps it in the HOME's files; null while it is not written out.</summary>
+        private string Stored(string key, string name)
         {
+            string file = Path.Combine(Home, ".mono", "registry", "CurrentUser", "software", "obsaza", "omnistore", product.Name.ToLowerInvariant(), key, "values.xml");
+            if (!File.Exists(file)) return null;
+            XmlDocument doc = new XmlDocument { XmlResolver = null };
+            try { doc.Load(file); } catch (XmlException) { return null; }
+            XmlNode value = doc.SelectSingleNode("values/value[@name='" + name + "']");
+            return value == null ? null : value.InnerText;
+        }
+
+        [Fact]
+        public void SignedIn_GetsTheGatewayFromThePortalAndKeepsTheToken()
+        {
+            CloudService.Client account = service.Register();
             Directory.CreateDirectory(Home);
+            service.Trust(Home);
             using (Process panel = Mono(Path.Combine(ProgramFolder, "Panel.exe"), string.Join(" ", new[] {
-                "--product", product.Name, "--program-folder", "\"" + ProgramFolder + "\"", "--account", SignedInProduct.Account,
-                "--password", SignedInProduct.Password, "--sync-folder", "\"" + product.SyncFolder + "\"", "--service", "https://127.0.0.1:9" })))
+                "--product", product.Name, "--program-folder", "\"" + ProgramFolder + "\"", "--account", account.Id,
+                "--password", SignedInProduct.Password, "--sync-folder", "\"" + product.SyncFolder + "\"", "--service", service.Url })))
             {
                 Assert.True(panel.WaitForExit(60000));
                 Assert.Equal(0, panel.ExitCode);
@@ -61,12 +83,17 @@ namespace RalvoRioTests
 
             program = Mono(Path.Combine(ProgramFolder, "RalvoRio.exe"), "");
             string log = WaitForLog("tickTimer_Tick end", 60);
+            // Mono writes a key's values out a few seconds after they change.
+            for (int i = 0; i < 40 && Stored(account.Id.ToLowerInvariant() + "/backupsetting", "Token") == null; i++) Thread.Sleep(250);
 
-            Assert.Contains("current userid =" + SignedInProduct.Account, log);
+            Assert.Contains("current userid =" + account.Id, log);
             Assert.Contains(@"mirrorFolderPath Path: /:\aws\" + product.Name, log);
             Assert.Contains("init ok!", log);
-            Assert.Contains("check id/pwd:" + SignedInProduct.Account, log);
-            Assert.Contains("tickTimer_Tick end", log);
+            Assert.Contains("id/pwd ok, state change to VALID_TOKEN", log);
+            Assert.Contains("POST /member/requestservicegateway/ 0", service.Requests);
+            Assert.Contains("POST /member/requesttoken/ 0", service.Requests);
+            Assert.Equal(service.Url, Stored("", "serviceGatewayURL"));
+            Assert.Matches("^[0-9a-f]{32}$", new Obsaza.Utility.SimpleEncrypt().StringDecrypt(Stored(account.Id.ToLowerInvariant() + "/backupsetting", "Token")));
             Assert.False(program.HasExited);
         }
 

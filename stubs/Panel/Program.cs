@@ -3,7 +3,8 @@
 // folder and the service's address, it writes what the program reads at start:
 //   HKLM SOFTWARE\OBSAZA\OmniStore\Product: <product> = program folder, and WORKID, PNAME, PFNAME\<product>;
 //   HKCU Software\OBSAZA\OmniStore\<product>: CurrentUser, USERID, USERPASSWORD (the MD5 hex of the
-//     password, which the program sends as hashpwd), servicePortalURL, serviceGatewayURL, and
+//     password, which the program sends as hashpwd), servicePortalURL, serviceGatewayURL "" (the
+//     program asks the portal for the gateway at its first sign-in and keeps it there), and
 //     <account>\BackupSetting\MySyncFolderPath;
 // and creates the sync folder. USERID and USERPASSWORD are stored as the program's RegistryDecode
 // reads them: "Encrypt:" + the value encrypted with the built-in key, then with the PC id.
@@ -58,7 +59,7 @@ namespace Panel
                 user.SetValue("USERID", Stored(account, pcid));
                 user.SetValue("USERPASSWORD", Stored(Md5Hex(password), pcid));
                 user.SetValue("servicePortalURL", service);
-                user.SetValue("serviceGatewayURL", service);
+                user.SetValue("serviceGatewayURL", "");
                 using (RegistryKey setting = user.CreateSubKey(account + @"\BackupSetting"))
                     setting.SetValue("MySyncFolderPath", syncFolder);
             }

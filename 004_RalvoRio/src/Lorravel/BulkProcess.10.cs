@@ -229,7 +229,8 @@ namespace RalvoRio.Lorravel
         public bool isScanServerMove(string inPath) {
             // A local rename event on the path the server scan just moved, within 2 seconds, comes
             // from that scan and must not be sent back to the cloud.
-            if (inPath == nowServerMovePath) {
+            // Compared in the '\' form: under Mono the watcher gives '/' where the scan's path has '\'.
+            if (inPath.Replace(Path.DirectorySeparatorChar, '\\') == nowServerMovePath.Replace(Path.DirectorySeparatorChar, '\\')) {
                 TimeSpan stime = new TimeSpan(DateTime.Now.Ticks - nowServerMovePathTime.Ticks);
                 if (stime.TotalSeconds < 2) {
                     debugLog("INFO", "Server scan rename :" + nowServerMovePath);
@@ -241,7 +242,7 @@ namespace RalvoRio.Lorravel
         }
 
         public bool isScanServerDelete(string inPath) {
-            if (inPath == nowLocalDeletePath) {                
+            if (inPath.Replace(Path.DirectorySeparatorChar, '\\') == nowLocalDeletePath.Replace(Path.DirectorySeparatorChar, '\\')) {
                 debugLog("INFO", "Server scan delete :" + nowLocalDeletePath);
                 return true;
             } else

@@ -798,9 +798,11 @@ namespace RalvoRio.Lorravel
                             offset1 = offset1 + bytesRead;
 
                             //Update Label
-                            RegistryKey myReg1 = myReg;
+                            // A key of its own: under Mono, the Close of another key of this path (setToolTip's) ends a held one.
+                            RegistryKey myReg1 = Reg_GetCurrentUser(this.GetRealProductCurrentUserRegPath(@"Software\OBSAZA\OmniStore\LorraVel"));
                             // The tray status time is rewritten on every block.
                             myReg1.SetValue("SystemTrayStatus", DateTime.Now.Year + "/" + DateTime.Now.Month + "/" + DateTime.Now.Day + " " + DateTime.Now.Hour + ":" + DateTime.Now.Minute + ":" + DateTime.Now.Second);
+                            myReg1.Close();
 
                             //Update ToolTip
                             int progress = 0;
@@ -1016,7 +1018,7 @@ namespace RalvoRio.Lorravel
                 // is appended. This keeps the key name under the registry limit of 255 characters,
                 // and it must match setDownloadTransID exactly. Two long paths that share their
                 // first 200 characters differ only by hash.
-                filePath = filePath.Replace(@"\", "_");
+                filePath = filePath.Replace(@"\", "_").Replace(Path.DirectorySeparatorChar, '_');
                 
                 if (filePath.Length > 200)
                     filePath = filePath.Substring(0, 200);
@@ -1057,7 +1059,7 @@ namespace RalvoRio.Lorravel
 
             try
             {
-                filePath = filePath.Replace(@"\", "_");
+                filePath = filePath.Replace(@"\", "_").Replace(Path.DirectorySeparatorChar, '_');
                 RegistryKey DownloadTransaction;
                 if (filePath.Length > 200)
                     filePath = filePath.Substring(0, 200);

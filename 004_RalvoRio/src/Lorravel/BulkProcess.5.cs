@@ -622,7 +622,12 @@ namespace RalvoRio.Lorravel
                                 if (!IsSingleSegmentName(bRenameTo))
                                     throw new ArgumentException("Invalid file name: " + bRenameTo);
                                 string fType = System.IO.Path.GetDirectoryName(fname[j]);
+                                // Under Mono a move shows to the watcher as a delete of the old
+                                // path (and a create), which is known as the scan's own this way.
+                                nowLocalDeletePath = fname[j];
                                 System.IO.File.Move(fname[j], fType + "\\" + bRenameTo); //Rename
+                                Thread.Sleep(100);
+                                nowLocalDeletePath = "";
                             }
                             catch (PathTooLongException PathTooLongEx)
                             {
@@ -713,10 +718,11 @@ namespace RalvoRio.Lorravel
                                             catch
                                             {
                                             }
-                                            nowLocalDeletePath = "";
                                             // Short pause between the delete and the existence
-                                            // check.
+                                            // check; the watcher's delete event for this path comes
+                                            // within it and is known as the scan's own.
                                             Thread.Sleep(100);
+                                            nowLocalDeletePath = "";
 
                                             dropDeleteProcess = false;
 
@@ -955,8 +961,8 @@ namespace RalvoRio.Lorravel
 								            catch
 							            	{
     							            }
-							            	nowLocalDeletePath = "";
                                             Thread.Sleep(100);
+							            	nowLocalDeletePath = "";
 
                                             dropDeleteProcess = false;
 

@@ -18,7 +18,7 @@ namespace RalvoRio.Lorravel
 		{
 			try
 			{
-				filePath = filePath.Replace("\\", "_");
+				filePath = filePath.Replace("\\", "_").Replace(System.IO.Path.DirectorySeparatorChar, '_');
 				if (filePath.Length > 100)
 					filePath = filePath.Substring(0, 100);
 

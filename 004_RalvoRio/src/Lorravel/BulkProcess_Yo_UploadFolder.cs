@@ -58,7 +58,7 @@ namespace RalvoRio.Lorravel
 
                 // The last path segment becomes the remote display name. For example,
                 // C:\Data\Photos gives "Photos".
-                string[] folderFullPathSplit = folderFullPath.Split('\\');
+                string[] folderFullPathSplit = folderFullPath.Split('\\', Path.DirectorySeparatorChar);
                 string aFolderName = folderFullPathSplit[folderFullPathSplit.Length - 1];
 
                 string FOLDER_ID = "";
@@ -700,8 +700,11 @@ namespace RalvoRio.Lorravel
         {
             string[] keyPath = readBackupRule();
 
+            // Listings give the system's separator between names ('/' under Mono); compare in the '\' form.
+            uploadPath = uploadPath.Replace(Path.DirectorySeparatorChar, '\\');
             for (int i = 0; i < keyPath.Length; i++)
             {
+                keyPath[i] = keyPath[i].Replace(Path.DirectorySeparatorChar, '\\');
                 if (File.Exists(keyPath[i]))
                 {
                     if (uploadPath.ToLower() == keyPath[i].ToLower())

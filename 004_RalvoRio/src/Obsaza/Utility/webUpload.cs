@@ -1766,7 +1766,7 @@ namespace Obsaza.Utility
         private string getTransID(string filePath, string hashValue)
         {
             string result = "";
-            filePath = filePath.Replace(@"\", "_");
+            filePath = filePath.Replace(@"\", "_").Replace(Path.DirectorySeparatorChar, '_');
             if (filePath.Length > 100)
                 filePath = filePath.Substring(0, 100);
 
@@ -1799,7 +1799,7 @@ namespace Obsaza.Utility
         {
             try
             {
-                filePath = filePath.Replace(@"\", "_");
+                filePath = filePath.Replace(@"\", "_").Replace(Path.DirectorySeparatorChar, '_');
                 if (filePath.Length > 100)
                     filePath = filePath.Substring(0, 100);
                 Microsoft.Win32.RegistryKey myKey = null;
@@ -2064,8 +2064,10 @@ namespace Obsaza.Utility
                         // bytes gives 60.
                         progLength = System.Convert.ToInt32(totalBytesRead * 100 / fileStream.Length);
 
-                        // The tray heartbeat is refreshed on every chunk.
-                        RegKey.SetValue("SystemTrayStatus", System.DateTime.Now.Year + "/" + System.DateTime.Now.Month + "/" + System.DateTime.Now.Day + " " + System.DateTime.Now.Hour + ":" + System.DateTime.Now.Minute + ":" + System.DateTime.Now.Second);
+                        // The tray heartbeat is refreshed on every chunk, through a key of its own: under
+                        // Mono, the Close of another key of this path (setToolTip's) ends RegKey.
+                        using (Microsoft.Win32.RegistryKey trayKey = Reg_GetCurrentUser(GetRealProductCurrentUserRegPath("Software\\OBSAZA\\OmniStore\\LorraVel")))
+                            trayKey.SetValue("SystemTrayStatus", System.DateTime.Now.Year + "/" + System.DateTime.Now.Month + "/" + System.DateTime.Now.Day + " " + System.DateTime.Now.Hour + ":" + System.DateTime.Now.Minute + ":" + System.DateTime.Now.Second);
 
                         updateOnProcessingFileValue("OnProcessingUploadFile", "ProcessedSize", totalBytesRead.ToString());
                         updateOnProcessingFileValue("OnProcessingUploadFile", "FilePath", originalFilePath);
@@ -2199,7 +2201,11 @@ namespace Obsaza.Utility
                 {
 
                 }
-                return streamReader.ReadToEnd();
+                // The reply is read and the response closed: under Mono an unclosed one keeps its
+                // connection, and two such stop every later request to the relay.
+                string reply = streamReader.ReadToEnd();
+                webResponse.Close();
+                return reply;
 
             }
             catch (WebException webEx)
