@@ -369,7 +369,8 @@ namespace RalvoRio
             RegistryKey regKey = null;
             try
             {
-                regKey = Registry.CurrentUser.CreateSubKey(regPath, RegistryKeyPermissionCheck.ReadWriteSubTree);
+                // Named without a trailing '\', as Windows names it: Mono keeps "key\" apart from "key".
+                regKey = Registry.CurrentUser.CreateSubKey(regPath.TrimEnd('\\'), RegistryKeyPermissionCheck.ReadWriteSubTree);
             }
             catch (Exception ex)
             {
@@ -383,7 +384,7 @@ namespace RalvoRio
             RegistryKey regKey = null;
             try
             {
-                regKey = Registry.CurrentUser.CreateSubKey(regPath, RegistryKeyPermission);
+                regKey = Registry.CurrentUser.CreateSubKey(regPath.TrimEnd('\\'), RegistryKeyPermission);
             }
             catch (Exception ex)
             {

@@ -41,6 +41,9 @@ namespace RalvoRioTests
 
         public CloudService()
         {
+            // The program's threads wait on requests that the pool completes; the test host's pool
+            // starts small and would make them wait seconds for a thread.
+            ThreadPool.SetMinThreads(64, 64);
             Directory.CreateDirectory(Data);
             foreach (string pem in new[] { "cert.pem", "key.pem" })
                 if (File.Exists(Path.Combine(keptCert, pem))) File.Copy(Path.Combine(keptCert, pem), Path.Combine(Data, pem));
@@ -76,10 +79,25 @@ namespace RalvoRioTests
             using (Process p = Process.Start(sync)) p.WaitForExit();
         }
 
-        /// <summary>The requests served so far for an account's token or path, as the stand-in logs them ("METHOD /path/ status").</summary>
+        /// <summary>
+        /// The requests served so far, as the stand-in logs them ("METHOD /path/ status"); a request
+        /// of the test's own, once logged, tells that the log has caught up with those before it.
+        /// </summary>
         public string[] Requests
         {
-            get { lock (output) return output.Skip(1).ToArray(); }
+            get
+            {
+                Func<int> marks = () => { lock (output) return output.Count(l => l.StartsWith("POST /member/queryexistence/")); };
+                int before = marks();
+                Call("/member/queryexistence/", "<queryexistence><userid>" + MustReset + "</userid></queryexistence>");
+                for (int i = 0; i < 100 && marks() == before; i++) Thread.Sleep(50);
+                lock (output) return output.Skip(1).Where(l => !l.StartsWith("POST /member/queryexistence/")).ToArray();
+            }
+        }
+
+        public int Count(string path)
+        {
+            return Requests.Count(r => r.Split(' ')[1].StartsWith(path));
         }
 
         internal string Call(string path, string body, byte[] data = null)
@@ -155,6 +173,12 @@ namespace RalvoRioTests
             public string Blob(string id)
             {
                 return Path.Combine(service.Data, "accounts", Id, "files", id);
+            }
+
+            /// <summary>Whether an upload transaction is still open on the service.</summary>
+            public bool Pending(string tx)
+            {
+                return File.Exists(Path.Combine(service.Data, "accounts", Id, "uploads", tx + ".json"));
             }
 
             public string CreateFolder(string parent, string name)

@@ -86,6 +86,26 @@ namespace RalvoRioTests
             Assert.Equal("1", Reflect.Call(process, "deleteMirror", @"D:\Never"));
         }
 
+        [Fact]
+        public void ARecordMadeBeforeTheFileWasThere_IsFoundByTheListedPath()
+        {
+            // A download records the file under the path it builds, before the file is there; a
+            // later scan reads it under the path the folder listing gives ('/' between names under Mono).
+            string folder = mirror + "-items";
+            Directory.CreateDirectory(Path.Combine(folder, "sub"));
+            try
+            {
+                Set("FILE_ID", folder + @"\sub\a.txt", "5");
+                File.WriteAllText(Path.Combine(folder, "sub", "a.txt"), "x");
+
+                Assert.Equal("5", Get("FILE_ID", Assert.Single(Directory.GetFiles(folder + @"\sub"))));
+            }
+            finally
+            {
+                Directory.Delete(folder, true);
+            }
+        }
+
         public void Dispose()
         {
             if (Directory.Exists(mirror)) Directory.Delete(mirror, true);

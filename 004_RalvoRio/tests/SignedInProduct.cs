@@ -1,6 +1,5 @@
 using System;
 using System.IO;
-using System.Threading;
 using System.Windows.Forms;
 using Microsoft.Win32;
 
@@ -46,7 +45,12 @@ namespace RalvoRioTests
         /// <summary>The BulkProcess that init made and the tick signed in.</summary>
         public object Sync { get { return Reflect.Get(Form, "syncProcess1"); } }
 
-        /// <summary>Runs one tick of a timer of the program: "tickTimer", "syncScanTimer" or "backupScanTimer".</summary>
+        /// <summary>
+        /// Runs one tick of a timer of the program: "tickTimer", "syncScanTimer" or "backupScanTimer".
+        /// The sync folder's watcher (which the first tick sets up) is kept off: its events are no
+        /// test's subject, and its threads would race the tick's for Mono's registry keys (closing a
+        /// key there ends every other open handle of it in the process).
+        /// </summary>
         public void Tick(string timer)
         {
             Reflect.Call(Form, timer + "_Tick", null, null);
@@ -57,6 +61,8 @@ namespace RalvoRioTests
         {
             foreach (string timer in new[] { "tickTimer", "syncScanTimer", "backupScanTimer" })
                 ((System.Timers.Timer)Reflect.Get(Form, timer)).Stop();
+            FileSystemWatcher watcher = (FileSystemWatcher)Reflect.Get(Form, "fsw");
+            if (watcher != null) watcher.EnableRaisingEvents = false;
         }
 
         /// <summary>A value under the product's user key (sub "" is the base key), read as the program left it.</summary>
@@ -67,15 +73,22 @@ namespace RalvoRioTests
                 return key == null ? null : key.GetValue(name) as string;
         }
 
+        /// <summary>The values of a key under the product's user key, by name.</summary>
+        public System.Collections.Generic.Dictionary<string, string> Values(string sub)
+        {
+            System.Collections.Generic.Dictionary<string, string> values = new System.Collections.Generic.Dictionary<string, string>();
+            using (RegistryKey key = Registry.CurrentUser.OpenSubKey(@"Software\OBSAZA\OmniStore\" + Name + @"\" + sub))
+                if (key != null)
+                    foreach (string name in key.GetValueNames()) values[name] = key.GetValue(name) as string;
+            return values;
+        }
+
         public void Dispose()
         {
             if (Form != null)
             {
                 Hold();
-                FileSystemWatcher watcher = (FileSystemWatcher)Reflect.Get(Form, "fsw");
-                if (watcher != null) watcher.EnableRaisingEvents = false;
-                // Uploads the watcher started finish before what they write goes.
-                Thread.Sleep(500);
+                Form.Dispose();
             }
             using (RegistryKey products = Registry.LocalMachine.OpenSubKey(@"SOFTWARE\OBSAZA\OmniStore\Product", true))
                 if (products != null)
@@ -88,7 +101,7 @@ namespace RalvoRioTests
             using (RegistryKey omni = Registry.CurrentUser.OpenSubKey(@"Software\OBSAZA\OmniStore", true))
                 if (omni != null) omni.DeleteSubKeyTree(Name, false);
             // The program keeps its mirror records under "<drive>:\aws\<work id>", which is "/:/aws/..." here.
-            foreach (string dir in new[] { Root, "/:/aws/" + Name })
+            foreach (string dir in new[] { Root, "/:/aws/" + Name, Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), Name) })
                 if (Directory.Exists(dir)) Directory.Delete(dir, true);
         }
     }

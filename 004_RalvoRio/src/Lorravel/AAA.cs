@@ -414,7 +414,8 @@ namespace RalvoRio.Lorravel
             RegistryKey reg = null;
             try
             {
-                reg = Microsoft.Win32.Registry.CurrentUser.CreateSubKey(regPath, RegistryKeyPermissionCheck.ReadWriteSubTree);
+                // Named without a trailing '\', as Windows names it: Mono keeps "key\" apart from "key".
+                reg = Microsoft.Win32.Registry.CurrentUser.CreateSubKey(regPath.TrimEnd('\\'), RegistryKeyPermissionCheck.ReadWriteSubTree);
             }
             catch (Exception er)
             {
@@ -428,7 +429,7 @@ namespace RalvoRio.Lorravel
             RegistryKey reg = null;
             try
             {
-                reg = Microsoft.Win32.Registry.CurrentUser.CreateSubKey(regPath, RegistryKeyPermission);
+                reg = Microsoft.Win32.Registry.CurrentUser.CreateSubKey(regPath.TrimEnd('\\'), RegistryKeyPermission);
             }
             catch (Exception er)
             {

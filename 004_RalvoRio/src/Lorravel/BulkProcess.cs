@@ -685,7 +685,8 @@ namespace RalvoRio.Lorravel
             {
                 // CreateSubKey opens the key, or creates it if missing, with read-write access. On
                 // failure this returns null, and callers end in their own catch blocks.
-                regkey = Microsoft.Win32.Registry.CurrentUser.CreateSubKey(regPath, RegistryKeyPermissionCheck.ReadWriteSubTree);
+                // Named without a trailing '\', as Windows names it: Mono keeps "key\" apart from "key".
+                regkey = Microsoft.Win32.Registry.CurrentUser.CreateSubKey(regPath.TrimEnd('\\'), RegistryKeyPermissionCheck.ReadWriteSubTree);
             }
             catch (Exception Reg_Err)
             {
@@ -699,7 +700,7 @@ namespace RalvoRio.Lorravel
             RegistryKey regkey = null;
             try
             {
-                regkey = Microsoft.Win32.Registry.CurrentUser.CreateSubKey(regPath, RegistryKeyPermission);
+                regkey = Microsoft.Win32.Registry.CurrentUser.CreateSubKey(regPath.TrimEnd('\\'), RegistryKeyPermission);
             }
             catch (Exception Reg_Err)
             {

@@ -9,10 +9,12 @@ namespace Obsaza.Utility
     /// An INI file read and written in managed code, the way the profile-string calls of the system
     /// treat it: sections and keys match without regard to case, a missing value reads as "", writing
     /// a null value removes the key. A file that starts with the UTF-16LE mark (FF FE) is read and
-    /// written as UTF-16LE, as the mirror files are; any other file as UTF-8.
+    /// written as UTF-16LE, as the mirror files are; any other file as UTF-8. Each call is whole,
+    /// as those calls are: the threads of a process read and write one at a time.
     /// </summary>
     public class IniFile
     {
+        private static readonly object gate = new object();
         public string path;
 
         public IniFile(string INIPath)
@@ -22,6 +24,11 @@ namespace Obsaza.Utility
 
         public string IniReadValue(string Section, string Key)
         {
+            lock (gate) return ReadValue(Section, Key);
+        }
+
+        private string ReadValue(string Section, string Key)
+        {
             List<string> lines = ReadLines(out _);
             int at = FindKey(lines, FindSection(lines, Section), Key);
             if (at < 0) return "";
@@ -30,6 +37,11 @@ namespace Obsaza.Utility
         }
 
         public void IniWriteValue(string Section, string Key, string Value)
+        {
+            lock (gate) WriteValue(Section, Key, Value);
+        }
+
+        private void WriteValue(string Section, string Key, string Value)
         {
             Encoding encoding;
             List<string> lines = ReadLines(out encoding);
@@ -58,6 +70,11 @@ namespace Obsaza.Utility
         }
 
         public List<string> IniGetKeys(string Section)
+        {
+            lock (gate) return GetKeys(Section);
+        }
+
+        private List<string> GetKeys(string Section)
         {
             List<string> lines = ReadLines(out _);
             List<string> keys = new List<string>();

@@ -138,7 +138,8 @@ namespace Obsaza.Utility
             Microsoft.Win32.RegistryKey reg = null;
             try
             {
-                reg = Microsoft.Win32.Registry.CurrentUser.CreateSubKey(regPath, Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree); //CreateSubKey
+                // Named without a trailing '\', as Windows names it: Mono keeps "key\" apart from "key".
+                reg = Microsoft.Win32.Registry.CurrentUser.CreateSubKey(regPath.TrimEnd('\\'), Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree); //CreateSubKey
 
             }
             catch (Exception e)
@@ -155,7 +156,7 @@ namespace Obsaza.Utility
             Microsoft.Win32.RegistryKey reg = null;
             try
             {
-                reg = Microsoft.Win32.Registry.CurrentUser.CreateSubKey(regPath, RegistryKeyPermission);
+                reg = Microsoft.Win32.Registry.CurrentUser.CreateSubKey(regPath.TrimEnd('\\'), RegistryKeyPermission);
             }
             catch (Exception e)
             {
