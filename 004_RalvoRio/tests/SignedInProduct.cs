@@ -22,6 +22,20 @@ namespace RalvoRioTests
 
         public string SyncFolder { get { return Path.Combine(Root, "mysyncfolder"); } }
 
+        // A run that was killed leaves its product entry for the test host's folder, which the
+        // program would find first: such entries go before this run's products are signed in.
+        static SignedInProduct()
+        {
+            using (RegistryKey products = Registry.LocalMachine.OpenSubKey(@"SOFTWARE\OBSAZA\OmniStore\Product"))
+                if (products != null)
+                    foreach (string name in products.GetValueNames())
+                        if (name.StartsWith("RalvoRio004T")) new SignedInProduct(name).Dispose();
+        }
+
+        public SignedInProduct() { }
+
+        private SignedInProduct(string name) { Name = name; }
+
         // The test run's own output folder, RalvoRio's files with it (the runner may load the assemblies from shadow copies).
         public static string ProgramFolder { get { return Path.GetDirectoryName(new Uri(typeof(RalvoRio.Form1).Assembly.CodeBase).LocalPath); } }
 
