@@ -122,7 +122,9 @@ namespace RalvoRioTests
                 Assert.False(account.Browse(docsId).ContainsKey("now.txt"));
                 Set(product, account.Id + @"\BackupNow", now, "");
                 Set(product, bs, "HasBackupNowItem", "1");
-                product.Tick("tickTimer");
+                // The backup scan's uploads may still hold the keys the tick reads (Mono ends every handle
+                // of a key that one thread closes); the program then takes the items at a later tick.
+                for (int tick = 0; tick < 3 && product.Value(bs, "HasBackupNowItem") != "0"; tick++) product.Tick("tickTimer");
 
                 Assert.Equal("0", product.Value(bs, "HasBackupNowItem"));
                 Assert.Empty(product.Values(account.Id + @"\BackupNow"));

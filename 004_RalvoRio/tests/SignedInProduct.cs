@@ -112,11 +112,23 @@ namespace RalvoRioTests
                         using (RegistryKey k = products.OpenSubKey(sub, true))
                             if (k != null) k.DeleteValue(Name, false);
                 }
-            using (RegistryKey omni = Registry.CurrentUser.OpenSubKey(@"Software\OBSAZA\OmniStore", true))
-                if (omni != null) omni.DeleteSubKeyTree(Name, false);
+            // The program's own threads (a backup, an upload) may still hold a key of the tree: the user key of
+            // this run's unique product is left behind when they do.
+            for (int attempt = 0; attempt < 3; attempt++)
+                try
+                {
+                    using (RegistryKey omni = Registry.CurrentUser.OpenSubKey(@"Software\OBSAZA\OmniStore", true))
+                        if (omni != null) omni.DeleteSubKeyTree(Name, false);
+                    break;
+                }
+                catch (Exception) { System.Threading.Thread.Sleep(500); }
             // The program keeps its mirror records under "<drive>:\aws\<work id>", which is "/:/aws/..." here.
             foreach (string dir in new[] { Root, "/:/aws/" + Name, Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), Name) })
-                if (Directory.Exists(dir)) Directory.Delete(dir, true);
+                try
+                {
+                    if (Directory.Exists(dir)) Directory.Delete(dir, true);
+                }
+                catch (IOException) { }
         }
     }
 }

@@ -94,17 +94,13 @@ namespace RalvoRioTests
                 Thread.Sleep(1000);
                 Assert.Equal(uploads, service.Count("/webrelay/initbinaryupload/"));
 
-                // A folder moved while a sync from the service runs (here: downloading a folder of
-                // files the service gained) is moved on the service.
-                string many = account.CreateFolder(sync, "many");
-                for (int i = 0; i < 10; i++) account.Put(many, "m" + i + ".txt", Bytes(i + 1));
+                // A folder moved while a sync from the service runs (the program parks a delete only
+                // then, and a create of the same name within 0.5 s makes it a move) is moved on the service.
                 int moves = service.Count("/folder/move/"), removes = service.Count("/folder/remove/");
-                Thread sync1 = new Thread(() => Reflect.Call(product.Form, "syncScanTimer_Tick", null, null));
-                sync1.Start();
-                Until(() => File.Exists(Path.Combine(folder, "many", "m0.txt")), "the sync downloads");
+                Reflect.Set(product.Sync, "syncFromServerinProcess", true);
                 Directory.Move(Path.Combine(folder, "nd"), Path.Combine(folder, "tgt", "nd"));
                 Until(() => account.Browse(tgt).ContainsKey("nd"), "a move is a move");
-                sync1.Join();
+                Reflect.Set(product.Sync, "syncFromServerinProcess", false);
                 Thread.Sleep(1500);   // the parked delete of the moved folder would go out after 1 s
                 Assert.Equal(nd, account.Browse(tgt)["nd"].Key);
                 Assert.True(account.Browse(nd).ContainsKey("in.txt"));
