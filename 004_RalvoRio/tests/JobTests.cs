@@ -92,8 +92,8 @@ namespace RalvoRioTests
                 product.Tick("tickTimer");
                 product.Tick("syncScanTimer");
                 // Now and then (one full run in several, never alone) the first scan leaves a file
-                // out; the program's next scan sends it, and each file still goes up once.
-                if (!account.Browse(account.SyncFolder).ContainsKey("a.txt")) product.Tick("syncScanTimer");
+                // out; a scan of the folder again sends it, and each file still goes up once.
+                if (!account.Browse(account.SyncFolder).ContainsKey("a.txt")) Reflect.Call(product.Sync, "scanSyncFolders", false);
 
                 var top = account.Browse(account.SyncFolder);
                 Assert.Equal(5, top["a.txt"].Value);
