@@ -69,6 +69,10 @@ namespace RalvoRioTests
         {
             Reflect.Call(Form, timer + "_Tick", null, null);
             Hold();
+            // What the sign-in tick brought into the watched folder (the sample files) is uploaded by
+            // the watcher's threads; they end before the test goes on, as they do in the 30 s before the
+            // program's first scan (a scan at once can wait on them for good).
+            if (timer == "tickTimer") System.Threading.Thread.Sleep(500);
         }
 
         private void Hold()
