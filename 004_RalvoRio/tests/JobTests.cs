@@ -44,8 +44,7 @@ namespace RalvoRioTests
                 Assert.Equal(true, Reflect.Get(product.Sync, "UploadableFileExtension_ON"));
                 Assert.Equal("exe", Reflect.Get(product.Sync, "UploadableFileExtension_BlackList"));
 
-                // Under 3 MB, so that the sample file the sign-in brought in leaves the used megabytes at 3.
-                account.Put(account.SyncFolder, "big.bin", new byte[(3 << 20) - 4096]);
+                account.Put(account.SyncFolder, "big.bin", new byte[3 << 20]);
                 int before = service.Count("/member/getinfo/");
                 product.Tick("syncScanTimer");
                 Assert.True(service.Count("/member/getinfo/") > before);

@@ -100,7 +100,7 @@ namespace RalvoRioTests
         {
             CloudService.Client account = service.Register();
             if (!newAccount) account.Put(account.SyncFolder, "there.txt", new byte[] { 1 });
-            using (SignedInProduct product = new SignedInProduct())
+            using (SignedInProduct product = new SignedInProduct { Sample = true })
             {
                 string old = Path.Combine(product.Root, "old");
                 Directory.CreateDirectory(Path.Combine(old, "sub"));

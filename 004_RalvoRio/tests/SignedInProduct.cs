@@ -19,6 +19,8 @@ namespace RalvoRioTests
         public const string Account = "user004";
         public const string Password = "secret004";
         public RalvoRio.Form1 Form;
+        /// <summary>Whether the program finds its sample files (MySyncFolderSample) for an empty sync folder.</summary>
+        public bool Sample;
 
         public string SyncFolder { get { return Path.Combine(Root, "mysyncfolder"); } }
 
@@ -53,6 +55,10 @@ namespace RalvoRioTests
             Reflect.Set(Form, "programPath", languageFolder ?? ProgramFolder);
             Reflect.Set(Form, "languageString", null);
             Reflect.Call(Form, "LoadLanguageString");
+            // Then a folder without MySyncFolderSample, unless the test asks for the sample: the watcher's
+            // uploads of the sample files and a scan run at once can wait on each other for good (the
+            // program's first scan comes 30 s after the sign-in).
+            if (languageFolder == null && !Sample) Reflect.Set(Form, "programPath", Root);
             return Form;
         }
 
@@ -69,10 +75,6 @@ namespace RalvoRioTests
         {
             Reflect.Call(Form, timer + "_Tick", null, null);
             Hold();
-            // What the sign-in tick brought into the watched folder (the sample files) is uploaded by
-            // the watcher's threads; they end before the test goes on, as they do in the 30 s before the
-            // program's first scan (a scan at once can wait on them for good).
-            if (timer == "tickTimer") System.Threading.Thread.Sleep(500);
         }
 
         private void Hold()
