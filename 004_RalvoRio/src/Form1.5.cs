@@ -519,7 +519,6 @@ namespace RalvoRio
                                     local_Scan_Sec_count = 0;
                                     resetMySyncFolderChangeSeq();
                                     syncProcess1.scanSyncFolders(false);                              
-                                    isInitSyncScanCompleted = true;
                                 }
                             }
 
