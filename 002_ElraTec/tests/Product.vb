@@ -28,6 +28,27 @@ Public Class Product
     ''' <summary>The product's sync program (HKLM Product\SNAME, without ".exe"): a native program, so that another process finds it by its name.</summary>
     Public ReadOnly Service As String
 
+    ' A run that was killed leaves its product entries, and the extension would offer its menu for
+    ' that product's signed-in user too: such entries go before this run's product is made.
+    Shared Sub New()
+        Using products = Registry.LocalMachine.OpenSubKey("SOFTWARE\OBSAZA\OmniStore\Product")
+            If products IsNot Nothing Then
+                For Each stale In products.GetValueNames().Where(Function(n) n.StartsWith("ElraTec002"))
+                    Forget(stale)
+                Next
+            End If
+        End Using
+    End Sub
+
+    Private Shared Sub Forget(ByVal name As String)
+        For Each subKey In {"", "\WORKID", "\SNAME", "\PNAME", "\PFNAME"}
+            Using k = Registry.LocalMachine.OpenSubKey("SOFTWARE\OBSAZA\OmniStore\Product" & subKey, True)
+                If k IsNot Nothing Then k.DeleteValue(name, False)
+            End Using
+        Next
+        Registry.CurrentUser.DeleteSubKeyTree("Software\OBSAZA\OmniStore\" & name, False)
+    End Sub
+
     Public Sub New()
         App = Path.Combine(Root, "app")
         Service = "e2svc" & Name.Substring(Name.Length - 8)
@@ -229,12 +250,7 @@ Public Class Product
 
     Public Sub Dispose() Implements IDisposable.Dispose
         StopServices()
-        For Each subKey In {"", "\WORKID", "\SNAME"}
-            Using k = Registry.LocalMachine.OpenSubKey("SOFTWARE\OBSAZA\OmniStore\Product" & subKey, True)
-                If k IsNot Nothing Then k.DeleteValue(Name, False)
-            End Using
-        Next
-        Registry.CurrentUser.DeleteSubKeyTree(Base, False)
+        Forget(Name)
         If Directory.Exists(Mirror) Then Directory.Delete(Mirror, True)
         If Directory.Exists(Root) Then Directory.Delete(Root, True)
     End Sub

@@ -226,8 +226,9 @@ namespace obsaZaDLL
             if (onlyWhenStopped && Process.GetProcessesByName(ServiceName()).Length > 0) return;
             try
             {
-                ProcessStartInfo info = new ProcessStartInfo(WorkFolder + ProductValue("SNAME"));
-                // Without the closing "\": Mono can't enter a working folder that ends in one.
+                // The folder joined with the system's separator, and without its closing "\" as the working
+                // folder: Mono takes "...\X.exe" for a file of the folder above and can't enter "...\".
+                ProcessStartInfo info = new ProcessStartInfo(WorkFolder.TrimEnd('\\') + Path.DirectorySeparatorChar + ProductValue("SNAME"));
                 info.WorkingDirectory = WorkFolder.TrimEnd('\\');
                 info.UseShellExecute = false;
                 Process.Start(info);

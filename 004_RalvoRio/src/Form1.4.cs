@@ -789,7 +789,7 @@ namespace RalvoRio
                         debugLog("Info", "RENAME|" + path);
                         return;
                     }
-                    else if (lastEvent != null && path.ToLower().StartsWith(lastEvent.ToLower().Split('|')[1]) &&
+                    else if (!string.IsNullOrEmpty(lastEvent) && path.ToLower().StartsWith(lastEvent.ToLower().Split('|')[1]) &&
                             (DateTime.Now.Ticks - lastEventTime) < 5000000)
                     {
                         debugLog("Info", "double something");

@@ -519,6 +519,7 @@ namespace RalvoRio
                                     local_Scan_Sec_count = 0;
                                     resetMySyncFolderChangeSeq();
                                     syncProcess1.scanSyncFolders(false);                              
+                                    isInitSyncScanCompleted = true;
                                 }
                             }
 

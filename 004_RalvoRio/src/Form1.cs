@@ -31,6 +31,9 @@ namespace RalvoRio
         private static log4net.ILog log = log4net.LogManager.GetLogger(System.Reflection.MethodBase.GetCurrentMethod().DeclaringType);
         private FileSystemWatcher fsw = null;
         private List<FileSystemWatcher> sfsw = null;
+        // The watchers' events are handled one at a time, as Windows raises them: Mono raises each on a thread of
+        // its own, and the repeat checks of processNow would then let one change go up twice at once.
+        private readonly object fswEvents = new object();
         private DateTime lastSyncTime = DateTime.Now;
 
         string pcid = null;

@@ -49,7 +49,7 @@ namespace RalvoRio
 
                 // The file currently being downloaded by the sync process raises its own events.
                 // They are ignored so the download is not echoed back.
-                if (syncProcess1.downloadFile_now == e.FullPath)
+                if (syncProcess1.downloadFile_now.Replace(Path.DirectorySeparatorChar, '\\') == e.FullPath.Replace(Path.DirectorySeparatorChar, '\\'))
                 {
                     debugLog("INFO", "fsw_Created return:downloadFile_now");
                     return;
@@ -69,7 +69,7 @@ namespace RalvoRio
                     // is not sent back up.
                     attTIME = System.Convert.ToString(System.Convert.ToUInt64((file.LastWriteTimeUtc - unix_start_time).TotalSeconds));
                     hashValue = e.FullPath + attTIME;
-                    if (hashValue.ToLower().Equals(getLastDownloadFile().ToLower()))
+                    if (hashValue.Replace(Path.DirectorySeparatorChar, '\\').ToLower().Equals(getLastDownloadFile().Replace(Path.DirectorySeparatorChar, '\\').ToLower()))
                     {
                         debugLog("INFO", "fsw_Created return: hashValue.ToLower() == getLastDownloadFile().ToLower()");
                         return;
@@ -169,7 +169,7 @@ namespace RalvoRio
 		#region -change-
         /// <summary>
         /// Returns true when the first folder below mainSyncFolderPath in FPath is listed in
-        /// SelectiveSyncRule, matched lowercased in the current culture. Paths that start with
+        /// SelectiveSyncRule, matched lowercased in the current culture. Paths outside
         /// mainSyncFolderPath, an empty or null rule set, and any exception all return false.
         /// </summary>
         private bool fsw_CheckSelective(String FPath)
@@ -178,12 +178,12 @@ namespace RalvoRio
             {
                 if (SelectiveSyncRule == null) return false;
                 if (SelectiveSyncRule.Count == 0) return false;//無規則要處理
-                if (FPath.ToLower(System.Globalization.CultureInfo.CurrentCulture).StartsWith(mainSyncFolderPath.ToLower(System.Globalization.CultureInfo.CurrentCulture))) return false;//Main Sync不處理
+                if (!FPath.ToLower(System.Globalization.CultureInfo.CurrentCulture).StartsWith(mainSyncFolderPath.ToLower(System.Globalization.CultureInfo.CurrentCulture))) return false;
 
                 try
                 {
                     //取得 FPath 的子目錄字串
-                    string SubPath = FPath.Trim().Substring(mainSyncFolderPath.Trim().Length, FPath.Trim().Length - mainSyncFolderPath.Trim().Length);
+                    string SubPath = FPath.Trim().Substring(mainSyncFolderPath.Trim().Length, FPath.Trim().Length - mainSyncFolderPath.Trim().Length).Replace(Path.DirectorySeparatorChar, '\\');
                     if (SubPath.StartsWith("\\"))
                     {
                         // Leading backslashes are stripped so the next step takes the first
@@ -303,7 +303,7 @@ namespace RalvoRio
 
                 if (fsw_CheckSelectiveBusiness(e.FullPath)) return;//Combined with selectiveTeam
 
-                if (syncProcess1.downloadFile_now == e.FullPath)
+                if (syncProcess1.downloadFile_now.Replace(Path.DirectorySeparatorChar, '\\') == e.FullPath.Replace(Path.DirectorySeparatorChar, '\\'))
                 {
                     return;
                 }
@@ -321,7 +321,7 @@ namespace RalvoRio
                     attTIME = System.Convert.ToString(System.Convert.ToUInt64((file.LastWriteTimeUtc - unix_start_time).TotalSeconds));
                     hashValue = e.FullPath + attTIME;
 
-                    if (hashValue.ToLower().Equals(getLastDownloadFile().ToLower())) return;
+                    if (hashValue.Replace(Path.DirectorySeparatorChar, '\\').ToLower().Equals(getLastDownloadFile().Replace(Path.DirectorySeparatorChar, '\\').ToLower())) return;
                 }
                 catch { }
 
@@ -452,6 +452,13 @@ namespace RalvoRio
 		{
             try
             {
+                // Under Mono a move into another folder comes as one rename; Windows raises it as a delete and a create.
+                if (Path.GetDirectoryName(e.OldFullPath) != Path.GetDirectoryName(e.FullPath))
+                {
+                    fsw_Deleted(sender, new FileSystemEventArgs(WatcherChangeTypes.Deleted, Path.GetDirectoryName(e.OldFullPath), Path.GetFileName(e.OldFullPath)));
+                    fsw_Created(sender, new FileSystemEventArgs(WatcherChangeTypes.Created, Path.GetDirectoryName(e.FullPath), Path.GetFileName(e.FullPath)));
+                    return;
+                }
                 if (PCFolderID == "") return;
                 if (fsw_CheckSelective(e.FullPath)) return;
                 if (fsw_CheckSelectiveTeam(e.FullPath)) return;

@@ -114,6 +114,7 @@ namespace RalvoRioTests
                 string big = Path.Combine(product.SyncFolder, "big.bin");
                 product.Start(service.Url, account.Id);
                 File.WriteAllBytes(big, bytes);
+                Directory.CreateDirectory(Path.Combine(product.SyncFolder, "sub"));   // not empty: no sample files come in
                 product.Tick("tickTimer");
                 // An upload the program began before: the service holds its first 50000 bytes, the
                 // program the transaction under the file's path and SHA-512.

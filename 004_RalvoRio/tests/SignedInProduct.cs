@@ -19,6 +19,8 @@ namespace RalvoRioTests
         public const string Account = "user004";
         public const string Password = "secret004";
         public RalvoRio.Form1 Form;
+        /// <summary>Whether the program finds its sample files (MySyncFolderSample) for an empty sync folder.</summary>
+        public bool Sample;
 
         public string SyncFolder { get { return Path.Combine(Root, "mysyncfolder"); } }
 
@@ -53,6 +55,10 @@ namespace RalvoRioTests
             Reflect.Set(Form, "programPath", languageFolder ?? ProgramFolder);
             Reflect.Set(Form, "languageString", null);
             Reflect.Call(Form, "LoadLanguageString");
+            // Then a folder without MySyncFolderSample, unless the test asks for the sample: the watcher's
+            // uploads of the sample files and a scan run at once can wait on each other for good (the
+            // program's first scan comes 30 s after the sign-in).
+            if (languageFolder == null && !Sample) Reflect.Set(Form, "programPath", Root);
             return Form;
         }
 
@@ -112,11 +118,23 @@ namespace RalvoRioTests
                         using (RegistryKey k = products.OpenSubKey(sub, true))
                             if (k != null) k.DeleteValue(Name, false);
                 }
-            using (RegistryKey omni = Registry.CurrentUser.OpenSubKey(@"Software\OBSAZA\OmniStore", true))
-                if (omni != null) omni.DeleteSubKeyTree(Name, false);
+            // The program's own threads (a backup, an upload) may still hold a key of the tree: the user key of
+            // this run's unique product is left behind when they do.
+            for (int attempt = 0; attempt < 3; attempt++)
+                try
+                {
+                    using (RegistryKey omni = Registry.CurrentUser.OpenSubKey(@"Software\OBSAZA\OmniStore", true))
+                        if (omni != null) omni.DeleteSubKeyTree(Name, false);
+                    break;
+                }
+                catch (Exception) { System.Threading.Thread.Sleep(500); }
             // The program keeps its mirror records under "<drive>:\aws\<work id>", which is "/:/aws/..." here.
             foreach (string dir in new[] { Root, "/:/aws/" + Name, Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), Name) })
-                if (Directory.Exists(dir)) Directory.Delete(dir, true);
+                try
+                {
+                    if (Directory.Exists(dir)) Directory.Delete(dir, true);
+                }
+                catch (IOException) { }
         }
     }
 }

@@ -84,7 +84,7 @@ namespace RalvoRioTests
             program = Mono(Path.Combine(ProgramFolder, "RalvoRio.exe"), "");
             string log = WaitForLog("tickTimer_Tick end", 60);
             // Mono writes a key's values out a few seconds after they change.
-            for (int i = 0; i < 40 && Stored(account.Id.ToLowerInvariant() + "/backupsetting", "Token") == null; i++) Thread.Sleep(250);
+            for (int i = 0; i < 40 && (Stored(account.Id.ToLowerInvariant() + "/backupsetting", "Token") == null || Stored("", "serviceGatewayURL") == null); i++) Thread.Sleep(250);
 
             Assert.Contains("current userid =" + account.Id, log);
             Assert.Contains(@"mirrorFolderPath Path: /:\aws\" + product.Name, log);

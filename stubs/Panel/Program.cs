@@ -8,9 +8,11 @@
 //     <account>\BackupSetting\MySyncFolderPath;
 // and creates the sync folder. USERID and USERPASSWORD are stored as the program's RegistryDecode
 // reads them: "Encrypt:" + the value encrypted with the built-in key, then with the PC id.
+// A home-cloud sign-in (--access-code) also stores the area's access code (accesscode, stored the
+// same way) and the home server the user typed: UserInputSG = the service's address, HCSSLPort = its port.
 //
 //   mono Panel.exe --product NAME --program-folder DIR --account ID --password PASSWORD
-//                  --sync-folder DIR --service URL [--workid ID] [--full-name NAME]
+//                  --sync-folder DIR --service URL [--workid ID] [--full-name NAME] [--access-code CODE]
 using System;
 using System.Collections.Generic;
 using System.IO;
@@ -31,13 +33,20 @@ namespace Panel
             foreach (string name in required)
                 if (!o.ContainsKey(name))
                 {
-                    Console.Error.WriteLine("usage: Panel.exe --product NAME --program-folder DIR --account ID --password PASSWORD --sync-folder DIR --service URL [--workid ID] [--full-name NAME]");
+                    Console.Error.WriteLine("usage: Panel.exe --product NAME --program-folder DIR --account ID --password PASSWORD --sync-folder DIR --service URL [--workid ID] [--full-name NAME] [--access-code CODE]");
                     return 2;
                 }
             string product = o["--product"];
             SignIn(product, Path.GetFullPath(o["--program-folder"]), o.ContainsKey("--workid") ? o["--workid"] : product,
                 o.ContainsKey("--full-name") ? o["--full-name"] : product, o["--account"], o["--password"],
                 Path.GetFullPath(o["--sync-folder"]), o["--service"]);
+            if (o.ContainsKey("--access-code"))
+                using (RegistryKey user = Registry.CurrentUser.CreateSubKey(@"Software\OBSAZA\OmniStore\" + product))
+                {
+                    user.SetValue("accesscode", Stored(o["--access-code"], PcId()));
+                    user.SetValue("UserInputSG", o["--service"]);
+                    user.SetValue("HCSSLPort", new Uri(o["--service"]).Port.ToString());
+                }
             return 0;
         }
 

@@ -27,6 +27,8 @@ namespace RalvoRio.Lorravel
                 if (tempDeleteEventPath.Count > 0) {
                     string[] temp;
                     string localPath = "";
+                    // In the '\' form that moveProcess cuts, and parked deletes split on either separator (the watcher gives '/' under Mono).
+                    path = path.Replace(Path.DirectorySeparatorChar, '\\');
 
                     // The trailing backslash is removed so that the last segment is the folder
                     // name and not an empty string.
@@ -46,8 +48,8 @@ namespace RalvoRio.Lorravel
 
                         string parentPath = "";
 
-                        if (parentTemp.EndsWith("\\")) temp = parentTemp.Substring(0, (parentTemp.Length - 1)).Split('\\');
-                        else temp = parentTemp.Split('\\');
+                        if (parentTemp.EndsWith("\\")) temp = parentTemp.Substring(0, (parentTemp.Length - 1)).Split('\\', Path.DirectorySeparatorChar);
+                        else temp = parentTemp.Split('\\', Path.DirectorySeparatorChar);
 
                         parentPath = temp[temp.Length - 1];
 
@@ -310,7 +312,7 @@ namespace RalvoRio.Lorravel
                                 // The renamed folder's info file is rewritten to hold the new
                                 // path, with a trailing backslash. A failure is only logged,
                                 // because the cloud rename has already succeeded.
-                                iniFile.IniWriteValue("PATHKEY", "PATHKEY", newPath + "\\");
+                                iniFile.IniWriteValue("PATHKEY", "PATHKEY", newPath.Replace(Path.DirectorySeparatorChar, '\\') + "\\");
                                 iniFile = null;
                             }
                             catch (Exception ex)

@@ -272,8 +272,8 @@ namespace RalvoRio.Lorravel
                 Directory.CreateDirectory(to.Substring(0, to.LastIndexOf('\\')));
                 Directory.Move(from, to);
 
-                string oldKey = (oldPath.TrimEnd('\\') + "\\").Replace("=", "*?").Replace("[", "*<").Replace("]", "*>");
-                string newKey = (newPath.TrimEnd('\\') + "\\").Replace("=", "*?").Replace("[", "*<").Replace("]", "*>");
+                string oldKey = (oldPath.Replace(Path.DirectorySeparatorChar, '\\').TrimEnd('\\') + "\\").Replace("=", "*?").Replace("[", "*<").Replace("]", "*>");
+                string newKey = (newPath.Replace(Path.DirectorySeparatorChar, '\\').TrimEnd('\\') + "\\").Replace("=", "*?").Replace("[", "*<").Replace("]", "*>");
                 foreach (string infoPath in Directory.GetFiles(to, userID + "_-10000_info.eeesync", SearchOption.AllDirectories))
                 {
                     IniFile info = new IniFile(infoPath);

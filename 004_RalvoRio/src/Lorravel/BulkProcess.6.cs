@@ -423,7 +423,7 @@ namespace RalvoRio.Lorravel
                     // Registry value names under BackupRule are matched to the path without regard
                     // to case. Both sides are lowered with the current UI culture, so the result
                     // can depend on that culture.
-                    if (valueNames[i].ToLower(CultureInfo.CurrentUICulture) == path.ToLower(CultureInfo.CurrentUICulture))
+                    if (valueNames[i].Replace(Path.DirectorySeparatorChar, '\\').ToLower(CultureInfo.CurrentUICulture) == path.Replace(Path.DirectorySeparatorChar, '\\').ToLower(CultureInfo.CurrentUICulture))
                     {
                         isBackupRoot = true;
                         break;
