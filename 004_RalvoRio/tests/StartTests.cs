@@ -62,7 +62,10 @@ namespace RalvoRioTests
             string file = Path.Combine(Home, ".mono", "registry", "CurrentUser", "software", "obsaza", "omnistore", product.Name.ToLowerInvariant(), key, "values.xml");
             if (!File.Exists(file)) return null;
             XmlDocument doc = new XmlDocument { XmlResolver = null };
-            try { doc.Load(file); } catch (XmlException) { return null; }
+            // The program rewrites the file as its values change: a read meanwhile is tried again.
+            for (int attempt = 0; ; attempt++)
+                try { doc.Load(file); break; }
+                catch (XmlException) { if (attempt == 20) return null; Thread.Sleep(50); }
             XmlNode value = doc.SelectSingleNode("values/value[@name='" + name + "']");
             return value == null ? null : value.InnerText;
         }
