@@ -115,6 +115,8 @@ namespace RalvoRioTests
                 if (newAccount) Assert.Equal(File.ReadAllBytes(sample), File.ReadAllBytes(Path.Combine(product.SyncFolder, "welcome.txt")));
                 Assert.Equal("two", File.ReadAllText(Path.Combine(product.SyncFolder, "sub", "old2.txt")));
                 Assert.False(Directory.Exists(old));
+                // Mono writes a key the program has closed out a few seconds later; a key opened meanwhile reads the file.
+                for (int i = 0; i < 50 && product.Value(account.Id + @"\BackupSetting", "OldMySyncFolderPath") != ""; i++) Thread.Sleep(100);
                 Assert.Equal("", product.Value(account.Id + @"\BackupSetting", "OldMySyncFolderPath"));
 
                 // The watcher's threads send what came in during the 30 s before the program's first scan: the scan
