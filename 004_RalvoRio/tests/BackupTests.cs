@@ -33,7 +33,10 @@ namespace RalvoRioTests
         internal static void Set(SignedInProduct product, string sub, string name, string value)
         {
             using (RegistryKey key = Registry.CurrentUser.CreateSubKey(@"Software\OBSAZA\OmniStore\" + product.Name + (sub == "" ? "" : @"\" + sub)))
+            {
                 key.SetValue(name, value);
+                key.Flush();   // out at once, as the panel writes
+            }
         }
 
         internal static string Token(CloudService.Client account)

@@ -121,7 +121,7 @@ namespace RalvoRioTests
                 string tx = account.Begin(account.SyncFolder, "big.bin", bytes, 50000);
                 string sha = CloudService.Hex(SHA512.Create().ComputeHash(bytes));
                 string transaction = @"Software\OBSAZA\OmniStore\" + product.Name + @"\" + account.Id + @"\UploadTransaction\" + big.Replace('/', '_') + sha;
-                using (RegistryKey key = Registry.CurrentUser.CreateSubKey(transaction)) key.SetValue("TransID", tx);
+                using (RegistryKey key = Registry.CurrentUser.CreateSubKey(transaction)) { key.SetValue("TransID", tx); key.Flush(); }
                 int inits = service.Count("/webrelay/initbinaryupload/");
 
                 object result = Reflect.Call(product.Sync, "uploadFile", big, account.SyncFolder, false, false, true, false);

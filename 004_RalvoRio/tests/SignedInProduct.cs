@@ -113,10 +113,13 @@ namespace RalvoRioTests
             using (RegistryKey products = Registry.LocalMachine.OpenSubKey(@"SOFTWARE\OBSAZA\OmniStore\Product", true))
                 if (products != null)
                 {
+                    // Written out at once, as the panel stand-in does: Mono writes a closed key out a few seconds
+                    // later, over what another handle of it (the next test's sign-in) wrote meanwhile.
                     products.DeleteValue(Name, false);
+                    products.Flush();
                     foreach (string sub in new[] { "WORKID", "PNAME", "PFNAME", "SNAME" })
                         using (RegistryKey k = products.OpenSubKey(sub, true))
-                            if (k != null) k.DeleteValue(Name, false);
+                            if (k != null) { k.DeleteValue(Name, false); k.Flush(); }
                 }
             // The program's own threads (a backup, an upload) may still hold a key of the tree: the user key of
             // this run's unique product is left behind when they do.

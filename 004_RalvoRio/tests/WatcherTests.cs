@@ -142,7 +142,10 @@ namespace RalvoRioTests
             {
                 product.Start(service.Url, account.Id);
                 using (RegistryKey rule = Registry.CurrentUser.CreateSubKey(@"Software\OBSAZA\OmniStore\" + product.Name + @"\" + account.Id + @"\BackupRule\UnSyncRule"))
+                {
                     rule.SetValue("skipped", "");
+                    rule.Flush();
+                }
                 product.Tick("tickTimer");
                 string path = Path.Combine(product.SyncFolder, name);
                 Directory.CreateDirectory(Path.GetDirectoryName(path));
@@ -150,7 +153,10 @@ namespace RalvoRioTests
                 File.SetLastWriteTimeUtc(path, new DateTime(2024, 1, 1, 0, 0, 0, DateTimeKind.Utc));
                 if (name == "last.txt")
                     using (RegistryKey setting = Registry.CurrentUser.CreateSubKey(@"Software\OBSAZA\OmniStore\" + product.Name + @"\" + account.Id + @"\BackupSetting"))
+                    {
                         setting.SetValue("LastDownloadFile", product.SyncFolder + @"\last.txt" + "1704067200");
+                        setting.Flush();
+                    }
 
                 Reflect.Call(product.Form, "fsw_Created", null, new FileSystemEventArgs(WatcherChangeTypes.Created, Path.GetDirectoryName(path), Path.GetFileName(path)));
 

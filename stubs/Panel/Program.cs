@@ -46,6 +46,7 @@ namespace Panel
                     user.SetValue("accesscode", Stored(o["--access-code"], PcId()));
                     user.SetValue("UserInputSG", o["--service"]);
                     user.SetValue("HCSSLPort", new Uri(o["--service"]).Port.ToString());
+                    user.Flush();
                 }
             return 0;
         }
@@ -53,13 +54,16 @@ namespace Panel
         public static void SignIn(string product, string programFolder, string workID, string fullName,
             string account, string password, string syncFolder, string service)
         {
+            // Each key is written out at once (Flush): Mono writes a closed key out a few seconds later, over what
+            // another handle of it (the program's, in the same process) wrote meanwhile.
             using (RegistryKey products = Registry.LocalMachine.CreateSubKey(@"SOFTWARE\OBSAZA\OmniStore\Product"))
             {
                 products.SetValue(product, programFolder);
-                using (RegistryKey k = products.CreateSubKey("WORKID")) k.SetValue(product, workID);
-                using (RegistryKey k = products.CreateSubKey("PNAME")) k.SetValue(product, Path.GetFileName(typeof(Program).Assembly.Location));
-                using (RegistryKey k = products.CreateSubKey("PFNAME")) k.SetValue(product, fullName);
-                using (RegistryKey k = products.CreateSubKey("SNAME")) k.SetValue(product, "RalvoRio.exe");
+                products.Flush();
+                using (RegistryKey k = products.CreateSubKey("WORKID")) { k.SetValue(product, workID); k.Flush(); }
+                using (RegistryKey k = products.CreateSubKey("PNAME")) { k.SetValue(product, Path.GetFileName(typeof(Program).Assembly.Location)); k.Flush(); }
+                using (RegistryKey k = products.CreateSubKey("PFNAME")) { k.SetValue(product, fullName); k.Flush(); }
+                using (RegistryKey k = products.CreateSubKey("SNAME")) { k.SetValue(product, "RalvoRio.exe"); k.Flush(); }
             }
 
             string pcid = PcId();
@@ -70,8 +74,12 @@ namespace Panel
                 user.SetValue("USERPASSWORD", Stored(Md5Hex(password), pcid));
                 user.SetValue("servicePortalURL", service);
                 user.SetValue("serviceGatewayURL", "");
+                user.Flush();
                 using (RegistryKey setting = user.CreateSubKey(account + @"\BackupSetting"))
+                {
                     setting.SetValue("MySyncFolderPath", syncFolder);
+                    setting.Flush();
+                }
             }
             Directory.CreateDirectory(syncFolder);
         }
