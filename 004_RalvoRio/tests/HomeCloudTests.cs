@@ -28,31 +28,6 @@ namespace RalvoRioTests
             this.service = service;
         }
 
-        private string Home { get { return Path.Combine(product.Root, "home"); } }
-
-        private Process Mono(string exe, string arguments)
-        {
-            ProcessStartInfo start = new ProcessStartInfo("mono", "\"" + exe + "\" " + arguments);
-            start.UseShellExecute = false;
-            start.WorkingDirectory = Path.GetDirectoryName(exe);
-            start.EnvironmentVariables["HOME"] = Home;
-            start.EnvironmentVariables["MONO_IOMAP"] = "all";
-            return Process.Start(start);
-        }
-
-        private string Stored(string key, string name)
-        {
-            string file = Path.Combine(Home, ".mono", "registry", "CurrentUser", "software", "obsaza", "omnistore", product.Name.ToLowerInvariant(), key, "values.xml");
-            if (!File.Exists(file)) return null;
-            XmlDocument doc = new XmlDocument { XmlResolver = null };
-            // The program rewrites the file as its values change: a read meanwhile is tried again.
-            for (int attempt = 0; ; attempt++)
-                try { doc.Load(file); break; }
-                catch (XmlException) { if (attempt == 20) return null; Thread.Sleep(50); }
-            XmlNode value = doc.SelectSingleNode("values/value[@name='" + name + "']");
-            return value == null ? null : value.InnerText;
-        }
-
         /// <summary>The access code of a home-cloud area the account registers for a home server.</summary>
         private string AccessCode(CloudService.Client account)
         {
@@ -77,23 +52,23 @@ namespace RalvoRioTests
                 File.Copy(Path.Combine(SignedInProduct.ProgramFolder, file), Path.Combine(app, file));
             using (ResXResourceWriter keys = new ResXResourceWriter(Path.Combine(app, "LANGUAGE", "HomeCloud.resx")))
                 keys.AddResource("ShortCutName", "Home Cloud");
-            Directory.CreateDirectory(Home);
-            using (Process panel = Mono(Path.Combine(SignedInProduct.ProgramFolder, "Panel.exe"), string.Join(" ", new[] {
+            Directory.CreateDirectory(product.Home);
+            using (Process panel = product.Mono(Path.Combine(SignedInProduct.ProgramFolder, "Panel.exe"), string.Join(" ", new[] {
                 "--product", product.Name, "--program-folder", "\"" + app + "\"", "--account", account.Id, "--password", SignedInProduct.Password,
                 "--sync-folder", "\"" + product.SyncFolder + "\"", "--service", service.Url, "--access-code", code })))
                 Assert.True(panel.WaitForExit(60000) && panel.ExitCode == 0);
             int obtained = service.Count("/member/obtaintoken/"), requested = service.Count("/member/requesttoken/"), lost = service.Count("/file/getlostfiles/");
 
-            program = Mono(Path.Combine(app, "RalvoRio.exe"), "");
-            for (int i = 0; i < 120 && (Stored(account.Id.ToLowerInvariant() + "/backupsetting", "Token") == null || Stored("", "SDFullName") == null) && !program.HasExited; i++) Thread.Sleep(250);
+            program = product.Mono(Path.Combine(app, "RalvoRio.exe"), "");
+            for (int i = 0; i < 120 && (product.Stored(account.Id.ToLowerInvariant() + "/backupsetting", "Token") == null || product.Stored("", "SDFullName") == null) && !program.HasExited; i++) Thread.Sleep(250);
 
             Assert.Equal(obtained + 1, service.Count("/member/obtaintoken/"));
             Assert.Equal(requested, service.Count("/member/requesttoken/"));
             // The info relay the token names, at the home server's SSL port, took the token.
             Assert.Equal(lost + 1, service.Count("/file/getlostfiles/"));
-            Assert.Matches("^[0-9a-f]{32}$", new Obsaza.Utility.SimpleEncrypt().StringDecrypt(Stored(account.Id.ToLowerInvariant() + "/backupsetting", "Token")));
+            Assert.Matches("^[0-9a-f]{32}$", new Obsaza.Utility.SimpleEncrypt().StringDecrypt(product.Stored(account.Id.ToLowerInvariant() + "/backupsetting", "Token")));
             // HomeCloud.resx's ShortCutName names the shortcut, with the home server's name (SDName, none here).
-            Assert.Equal("Home Cloud()", Stored("", "SDFullName"));
+            Assert.Equal("Home Cloud()", product.Stored("", "SDFullName"));
             Assert.False(program.HasExited);
         }
 

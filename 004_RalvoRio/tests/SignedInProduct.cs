@@ -1,6 +1,9 @@
 using System;
+using System.Diagnostics;
 using System.IO;
+using System.Xml;
 using System.Windows.Forms;
+using System.Threading;
 using Microsoft.Win32;
 
 namespace RalvoRioTests
@@ -60,6 +63,35 @@ namespace RalvoRioTests
             // program's first scan comes 30 s after the sign-in).
             if (languageFolder == null && !Sample) Reflect.Set(Form, "programPath", Root);
             return Form;
+        }
+
+        /// <summary>The HOME of the programs that Mono starts: their registry, settings and logs are kept under it.</summary>
+        public string Home { get { return Path.Combine(Root, "home"); } }
+
+        /// <summary>Starts a program with mono, as the README does, under Home.</summary>
+        public Process Mono(string exe, string arguments)
+        {
+            Xunit.Assert.False(string.IsNullOrEmpty(Environment.GetEnvironmentVariable("DISPLAY")), "run the tests under xvfb-run -a");
+            ProcessStartInfo start = new ProcessStartInfo("mono", "\"" + exe + "\" " + arguments);
+            start.UseShellExecute = false;
+            start.WorkingDirectory = Path.GetDirectoryName(exe);
+            start.EnvironmentVariables["HOME"] = Home;
+            start.EnvironmentVariables["MONO_IOMAP"] = "all";
+            return Process.Start(start);
+        }
+
+        /// <summary>A value of the program's registry as Mono keeps it in the HOME's files; null while it is not written out.</summary>
+        public string Stored(string key, string name)
+        {
+            string file = Path.Combine(Home, ".mono", "registry", "CurrentUser", "software", "obsaza", "omnistore", Name.ToLowerInvariant(), key, "values.xml");
+            if (!File.Exists(file)) return null;
+            XmlDocument doc = new XmlDocument { XmlResolver = null };
+            // The program rewrites the file as its values change: a read meanwhile is tried again.
+            for (int attempt = 0; ; attempt++)
+                try { doc.Load(file); break; }
+                catch (XmlException) { if (attempt == 20) return null; Thread.Sleep(50); }
+            XmlNode value = doc.SelectSingleNode("values/value[@name='" + name + "']");
+            return value == null ? null : value.InnerText;
         }
 
         /// <summary>The BulkProcess that init made and the tick signed in.</summary>

@@ -25,24 +25,12 @@ namespace RalvoRioTests
             this.service = service;
         }
 
-        private string Home { get { return Path.Combine(product.Root, "home"); } }
         private static string ProgramFolder { get { return SignedInProduct.ProgramFolder; } }
-
-        private Process Mono(string exe, string arguments)
-        {
-            Assert.False(string.IsNullOrEmpty(Environment.GetEnvironmentVariable("DISPLAY")), "run the tests under xvfb-run -a");
-            ProcessStartInfo start = new ProcessStartInfo("mono", "\"" + exe + "\" " + arguments);
-            start.UseShellExecute = false;
-            start.WorkingDirectory = Path.GetDirectoryName(exe);
-            start.EnvironmentVariables["HOME"] = Home;
-            start.EnvironmentVariables["MONO_IOMAP"] = "all";
-            return Process.Start(start);
-        }
 
         private string Logs()
         {
             StringBuilder all = new StringBuilder();
-            string appData = Path.Combine(Home, ".config");
+            string appData = Path.Combine(product.Home, ".config");
             if (Directory.Exists(appData))
                 foreach (string log in Directory.GetFiles(appData, "AwsService.log", SearchOption.AllDirectories))
                     using (StreamReader r = new StreamReader(new FileStream(log, FileMode.Open, FileAccess.Read, FileShare.ReadWrite | FileShare.Delete)))
@@ -56,27 +44,13 @@ namespace RalvoRioTests
             return Logs();
         }
 
-        /// <summary>A value of the program's registry as Mono keeps it in the HOME's files; null while it is not written out.</summary>
-        private string Stored(string key, string name)
-        {
-            string file = Path.Combine(Home, ".mono", "registry", "CurrentUser", "software", "obsaza", "omnistore", product.Name.ToLowerInvariant(), key, "values.xml");
-            if (!File.Exists(file)) return null;
-            XmlDocument doc = new XmlDocument { XmlResolver = null };
-            // The program rewrites the file as its values change: a read meanwhile is tried again.
-            for (int attempt = 0; ; attempt++)
-                try { doc.Load(file); break; }
-                catch (XmlException) { if (attempt == 20) return null; Thread.Sleep(50); }
-            XmlNode value = doc.SelectSingleNode("values/value[@name='" + name + "']");
-            return value == null ? null : value.InnerText;
-        }
-
         [Fact]
         public void SignedIn_GetsTheGatewayFromThePortalAndKeepsTheToken()
         {
             CloudService.Client account = service.Register();
-            Directory.CreateDirectory(Home);
-            service.Trust(Home);
-            using (Process panel = Mono(Path.Combine(ProgramFolder, "Panel.exe"), string.Join(" ", new[] {
+            Directory.CreateDirectory(product.Home);
+            service.Trust(product.Home);
+            using (Process panel = product.Mono(Path.Combine(ProgramFolder, "Panel.exe"), string.Join(" ", new[] {
                 "--product", product.Name, "--program-folder", "\"" + ProgramFolder + "\"", "--account", account.Id,
                 "--password", SignedInProduct.Password, "--sync-folder", "\"" + product.SyncFolder + "\"", "--service", service.Url })))
             {
@@ -84,10 +58,10 @@ namespace RalvoRioTests
                 Assert.Equal(0, panel.ExitCode);
             }
 
-            program = Mono(Path.Combine(ProgramFolder, "RalvoRio.exe"), "");
+            program = product.Mono(Path.Combine(ProgramFolder, "RalvoRio.exe"), "");
             string log = WaitForLog("tickTimer_Tick end", 60);
             // Mono writes a key's values out a few seconds after they change.
-            for (int i = 0; i < 40 && (Stored(account.Id.ToLowerInvariant() + "/backupsetting", "Token") == null || Stored("", "serviceGatewayURL") == null); i++) Thread.Sleep(250);
+            for (int i = 0; i < 40 && (product.Stored(account.Id.ToLowerInvariant() + "/backupsetting", "Token") == null || product.Stored("", "serviceGatewayURL") == null); i++) Thread.Sleep(250);
 
             Assert.Contains("current userid =" + account.Id, log);
             Assert.Contains(@"mirrorFolderPath Path: /:\aws\" + product.Name, log);
@@ -95,16 +69,16 @@ namespace RalvoRioTests
             Assert.Contains("id/pwd ok, state change to VALID_TOKEN", log);
             Assert.Contains("POST /member/requestservicegateway/ 0", service.Requests);
             Assert.Contains("POST /member/requesttoken/ 0", service.Requests);
-            Assert.Equal(service.Url, Stored("", "serviceGatewayURL"));
-            Assert.Matches("^[0-9a-f]{32}$", new Obsaza.Utility.SimpleEncrypt().StringDecrypt(Stored(account.Id.ToLowerInvariant() + "/backupsetting", "Token")));
+            Assert.Equal(service.Url, product.Stored("", "serviceGatewayURL"));
+            Assert.Matches("^[0-9a-f]{32}$", new Obsaza.Utility.SimpleEncrypt().StringDecrypt(product.Stored(account.Id.ToLowerInvariant() + "/backupsetting", "Token")));
             Assert.False(program.HasExited);
         }
 
         [Fact]
         public void WithoutAccount_Exits()
         {
-            Directory.CreateDirectory(Home);
-            program = Mono(Path.Combine(ProgramFolder, "RalvoRio.exe"), "");
+            Directory.CreateDirectory(product.Home);
+            program = product.Mono(Path.Combine(ProgramFolder, "RalvoRio.exe"), "");
 
             Assert.True(program.WaitForExit(60000));
             Assert.Contains("userid error:", Logs());
