@@ -104,10 +104,10 @@ namespace RalvoRio
                         regkey = null;
                     }
 
-                    fsw.Created += (s, e) => { lock (fswEvents) fsw_Created(s, e); };
-                    fsw.Changed += (s, e) => { lock (fswEvents) fsw_Changed(s, e); };
-                    fsw.Renamed += (s, e) => { lock (fswEvents) fsw_Renamed(s, e); };
-                    fsw.Deleted += (s, e) => { lock (fswEvents) fsw_Deleted(s, e); };
+                    fsw.Created += (s, e) => fswEvent(() => fsw_Created(s, e));
+                    fsw.Changed += (s, e) => fswEvent(() => fsw_Changed(s, e));
+                    fsw.Renamed += (s, e) => fswEvent(() => fsw_Renamed(s, e));
+                    fsw.Deleted += (s, e) => fswEvent(() => fsw_Deleted(s, e));
                     // Handlers are attached before events are enabled so no early change is
                     // missed.
                     fsw.EnableRaisingEvents = true;
@@ -411,10 +411,10 @@ namespace RalvoRio
                             regkey = null;
                         }
 
-                        fsw.Created += (s, e) => { lock (fswEvents) fsw_Created(s, e); };
-                        fsw.Changed += (s, e) => { lock (fswEvents) fsw_Changed(s, e); };
-                        fsw.Renamed += (s, e) => { lock (fswEvents) fsw_Renamed(s, e); };
-                        fsw.Deleted += (s, e) => { lock (fswEvents) fsw_Deleted(s, e); };
+                        fsw.Created += (s, e) => fswEvent(() => fsw_Created(s, e));
+                        fsw.Changed += (s, e) => fswEvent(() => fsw_Changed(s, e));
+                        fsw.Renamed += (s, e) => fswEvent(() => fsw_Renamed(s, e));
+                        fsw.Deleted += (s, e) => fswEvent(() => fsw_Deleted(s, e));
 
                         fsw.NotifyFilter = (((((NotifyFilters.FileName | NotifyFilters.DirectoryName)
                             | NotifyFilters.Attributes)

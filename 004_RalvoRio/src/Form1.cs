@@ -31,9 +31,23 @@ namespace RalvoRio
         private static log4net.ILog log = log4net.LogManager.GetLogger(System.Reflection.MethodBase.GetCurrentMethod().DeclaringType);
         private FileSystemWatcher fsw = null;
         private List<FileSystemWatcher> sfsw = null;
-        // The watchers' events are handled one at a time, as Windows raises them: Mono raises each on a thread of
-        // its own, and the repeat checks of processNow would then let one change go up twice at once.
-        private readonly object fswEvents = new object();
+        // The watchers' events are handled one at a time, in order, on one thread, as Windows raises them: Mono
+        // raises each on a pool thread of its own, and the repeat checks of processNow would then let one change go
+        // up twice at once, while handlers waiting there hold the pool that the web requests need.
+        private readonly System.Collections.Concurrent.BlockingCollection<Action> fswEvents = new System.Collections.Concurrent.BlockingCollection<Action>();
+        private Thread fswEventThread;
+
+        private void fswEvent(Action handle)
+        {
+            lock (fswEvents)
+                if (fswEventThread == null)
+                {
+                    fswEventThread = new Thread(() => { foreach (Action queued in fswEvents.GetConsumingEnumerable()) queued(); });
+                    fswEventThread.IsBackground = true;
+                    fswEventThread.Start();
+                }
+            fswEvents.Add(handle);
+        }
         private DateTime lastSyncTime = DateTime.Now;
 
         string pcid = null;
@@ -436,7 +450,15 @@ namespace RalvoRio
             }
             Form1 form1 = new Form1();
 
-            Application.Run(form1);
+            // Load ends the program with Application.Exit() (no account signed in); Mono's message loop then goes
+            // on to show the form it has disposed, which throws once the program has ended.
+            try
+            {
+                Application.Run(form1);
+            }
+            catch (ObjectDisposedException)
+            {
+            }
         }
 
         static bool PrevInstance()

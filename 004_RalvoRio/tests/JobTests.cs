@@ -52,25 +52,49 @@ namespace RalvoRioTests
             }
         }
 
+        /// <summary>
+        /// A new machine's first sign-in: the service's tree comes into the empty sync folder, but for a file whose
+        /// bytes the service lost (another client's upload; the scan tries it for a minute), and the program goes on:
+        /// a file made after it goes up, later changes on the service come down.
+        /// </summary>
         [Fact]
-        public void SyncDown_BringsTheServicesFilesAndALaterChange()
+        public void SyncDown_BringsTheServicesTreeAndALaterChange_PastALostFile()
         {
             CloudService.Client account = service.Register();
+            account.Put(account.SyncFolder, "top.txt", Bytes(3));
             string docs = account.CreateFolder(account.SyncFolder, "docs");
             string id = account.Put(docs, "a.txt", Bytes(5), 1700000000);
+            string inner = account.CreateFolder(docs, "inner");
+            account.Put(inner, "deep.bin", Bytes(70000));
+            string lost = account.Put(docs, "lost.txt", Bytes(4));
+            File.Move(account.Blob(lost), account.Blob(lost) + ".gone");
             using (SignedInProduct product = new SignedInProduct())
             {
                 product.Start(service.Url, account.Id);
+                Assert.Empty(Directory.GetFileSystemEntries(product.SyncFolder));
                 product.Tick("tickTimer");
-                product.Tick("syncScanTimer");
+                Thread scan = new Thread(() => product.Tick("syncScanTimer"));
+                scan.Start();
+                Assert.True(scan.Join(150000), "the scan ends");
 
                 string a = Path.Combine(product.SyncFolder, "docs", "a.txt");
+                Assert.Equal(Bytes(3), File.ReadAllBytes(Path.Combine(product.SyncFolder, "top.txt")));
                 Assert.Equal(Bytes(5), File.ReadAllBytes(a));
+                Assert.Equal(Bytes(70000), File.ReadAllBytes(Path.Combine(product.SyncFolder, "docs", "inner", "deep.bin")));
                 Assert.Equal(Epoch.AddSeconds(1700000000), File.GetLastWriteTimeUtc(a));
+                Assert.False(File.Exists(Path.Combine(product.SyncFolder, "docs", "lost.txt")));
+
+                ((FileSystemWatcher)Reflect.Get(product.Form, "fsw")).EnableRaisingEvents = true;
+                File.WriteAllBytes(Path.Combine(product.SyncFolder, "later.txt"), Bytes(6));
+                for (int i = 0; i < 300 && !account.Browse(account.SyncFolder).ContainsKey("later.txt"); i++) Thread.Sleep(100);
+                ((FileSystemWatcher)Reflect.Get(product.Form, "fsw")).EnableRaisingEvents = false;
+                Assert.Equal(6, account.Browse(account.SyncFolder)["later.txt"].Value);
 
                 account.Put(account.SyncFolder, "new.txt", Bytes(7));
+                File.Move(account.Blob(lost) + ".gone", account.Blob(lost));
                 product.Tick("syncScanTimer");
                 Assert.Equal(Bytes(7), File.ReadAllBytes(Path.Combine(product.SyncFolder, "new.txt")));
+                Assert.Equal(Bytes(4), File.ReadAllBytes(Path.Combine(product.SyncFolder, "docs", "lost.txt")));
                 // The ids stay recorded through the later scan.
                 Assert.Equal(id, Reflect.Call(product.Sync, "getMirrorValue", "FILE_ID", a));
                 Assert.Equal(docs, Reflect.Call(product.Sync, "getMirrorValue", "FOLDER_ID", Path.GetDirectoryName(a)));

@@ -44,10 +44,9 @@ namespace RalvoRioTests
             return Logs();
         }
 
-        [Fact]
-        public void SignedIn_GetsTheGatewayFromThePortalAndKeepsTheToken()
+        /// <summary>Signs the account in with the panel stand-in and starts the program.</summary>
+        private void Start(CloudService.Client account)
         {
-            CloudService.Client account = service.Register();
             Directory.CreateDirectory(product.Home);
             service.Trust(product.Home);
             using (Process panel = product.Mono(Path.Combine(ProgramFolder, "Panel.exe"), string.Join(" ", new[] {
@@ -59,6 +58,13 @@ namespace RalvoRioTests
             }
 
             program = product.Mono(Path.Combine(ProgramFolder, "RalvoRio.exe"), "");
+        }
+
+        [Fact]
+        public void SignedIn_GetsTheGatewayFromThePortalAndKeepsTheToken()
+        {
+            CloudService.Client account = service.Register();
+            Start(account);
             string log = WaitForLog("tickTimer_Tick end", 60);
             // Mono writes a key's values out a few seconds after they change.
             for (int i = 0; i < 40 && (product.Stored(account.Id.ToLowerInvariant() + "/backupsetting", "Token") == null || product.Stored("", "serviceGatewayURL") == null); i++) Thread.Sleep(250);
@@ -74,6 +80,30 @@ namespace RalvoRioTests
             Assert.False(program.HasExited);
         }
 
+        /// <summary>
+        /// A new machine's first sign-in: the service's tree comes down into the empty sync folder while
+        /// the user looks at it (each listing raises the sync folder watcher's events under Mono).
+        /// </summary>
+        [Fact]
+        public void SignedIn_BringsTheServicesTreeIntoAnEmptyFolder()
+        {
+            CloudService.Client account = service.Register();
+            account.Put(account.SyncFolder, "top.txt", new byte[] { 1, 2, 3 });
+            string docs = account.CreateFolder(account.SyncFolder, "docs");
+            account.Put(docs, "report.txt", new byte[700]);
+            account.Put(docs, "notes.md", new byte[] { 4 });
+            account.Put(account.CreateFolder(docs, "inner"), "deep.bin", new byte[100000]);
+            Start(account);
+
+            string[] tree = { "docs/inner/deep.bin", "docs/notes.md", "docs/report.txt", "top.txt" };
+            Func<string[]> local = () => Directory.Exists(product.SyncFolder)
+                ? Directory.GetFiles(product.SyncFolder, "*", SearchOption.AllDirectories).Select(f => f.Substring(product.SyncFolder.Length + 1)).OrderBy(f => f).ToArray()
+                : new string[0];
+            for (int i = 0; i < 240 && !local().SequenceEqual(tree) && !program.HasExited; i++) Thread.Sleep(500);
+            Assert.Equal(tree, local());
+            Assert.Equal(100000, new FileInfo(Path.Combine(product.SyncFolder, "docs", "inner", "deep.bin")).Length);
+        }
+
         [Fact]
         public void WithoutAccount_Exits()
         {
@@ -81,6 +111,7 @@ namespace RalvoRioTests
             program = product.Mono(Path.Combine(ProgramFolder, "RalvoRio.exe"), "");
 
             Assert.True(program.WaitForExit(60000));
+            Assert.Equal(0, program.ExitCode);
             Assert.Contains("userid error:", Logs());
             Assert.Contains("F1 load End App", Logs());
             Assert.DoesNotContain("tickTimer_Tick", Logs());

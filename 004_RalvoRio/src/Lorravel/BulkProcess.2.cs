@@ -734,6 +734,7 @@ namespace RalvoRio.Lorravel
 
                        if(!string.IsNullOrEmpty(errorMEssage)){
                            debugLog("ERROR", "Download File Error "  + errorMEssage + ":" + originalFilename);
+                           wr.Close();
                            return -777; //-777=Download File Error                          
                        }
 

@@ -628,6 +628,9 @@ namespace RalvoRio.Lorravel
                                 System.IO.File.Move(fname[j], fType + "\\" + bRenameTo); //Rename
                                 Thread.Sleep(100);
                                 nowLocalDeletePath = "";
+                                // Nor does the watcher see the rename by which the mirror records
+                                // follow the file (renameProcess), so the create would go up again.
+                                renameProcess(fType + "\\" + bRenameTo, fname[j], false);
                             }
                             catch (PathTooLongException PathTooLongEx)
                             {
