@@ -9,7 +9,6 @@ Imports System.Xml
 Public Class HandOverTests
     Implements IClassFixture(Of CloudService)
     Private ReadOnly service As CloudService
-    Private Shared ReadOnly Built As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../.."))
 
     Public Sub New(ByVal cloud As CloudService)
         service = cloud
@@ -44,21 +43,12 @@ Public Class HandOverTests
     Public Sub BackThisAndBackThisNow_TheSyncProgramUploadsTheTarget()
         Using p As New Product()
             Try
-                ' The sync program in the install folder, its strings beside the extension's.
-                Dim program As String = Path.Combine(Built, "004_RalvoRio", "src", "bin", "Debug", "net48")
+                ' The sync program in the install folder (its language file is there already).
+                Dim program As String = Path.Combine(Product.Built, "004_RalvoRio", "src", "bin", "Debug", "net48")
                 For Each f In Directory.GetFiles(program)
                     IO.File.Copy(f, Path.Combine(p.App, Path.GetFileName(f)))
                 Next
-                Dim texts As New Dictionary(Of String, String)
-                For Each language In {Path.Combine(p.App, "LANGUAGE", "en-us.resx"), Path.Combine(program, "LANGUAGE", "en-us.resx")}
-                    Using r As New Resources.ResXResourceReader(language)
-                        For Each entry As System.Collections.DictionaryEntry In r
-                            texts(CStr(entry.Key)) = CStr(entry.Value)
-                        Next
-                    End Using
-                Next
-                p.WriteLanguage("en-us", texts)
-                Mono(Path.Combine(Built, "stubs", "Panel", "bin", "Debug", "net48", "Panel.exe"), String.Join(" ", {"--product", p.Name, "--program-folder", p.App,
+                Mono(Path.Combine(Product.Built, "stubs", "Panel", "bin", "Debug", "net48", "Panel.exe"), String.Join(" ", {"--product", p.Name, "--program-folder", p.App,
                     "--workid", p.WorkId, "--account", Product.UserId, "--password", CloudService.Password, "--sync-folder", p.Item("sync"), "--service", service.Url}))
                 ' The gateway the sync program keeps from an earlier sign-in: the extension offers its items only then.
                 p.SetValue("", "serviceGatewayURL", service.Url)

@@ -8,12 +8,18 @@ Public Class MenuTests
         p.Reset()
     End Sub
 
-    <Fact>
-    Public Sub BackedUpFileWithServerIds_GetsShareVersionsStopAndNow()
-        Dim file As String = p.NewFile("backup", "docs", "report.pdf")
+    ''' <summary>A file that the sync program uploaded, as its mirror file records it; the captions from the language file that ships beside it.</summary>
+    <Theory>
+    <InlineData("backup", "ShareUriCopy ViewOldVersion:11:7 StopBackThis BackThisNow MoveToSync")>
+    <InlineData("sync", "ShareUriCopy ViewOldVersion:11:7")>
+    Public Sub FileWithServerIds_GetsShareAndVersions(ByVal folder As String, ByVal verbs As String)
+        Dim file As String = p.NewFile(folder, "docs", "report.pdf")
         p.SetMirrorValue("FILE_ID", file, "11")
-        p.SetMirrorValue("FOLDER_ID", p.Item("backup", "docs"), "7")
-        Assert.Equal({"ShareUriCopy", "ViewOldVersion:11:7", "StopBackThis", "BackThisNow", "MoveToSync"}, Product.Verbs({file}))
+        p.SetMirrorValue("FOLDER_ID", p.Item(folder, "docs"), "7")
+        Assert.Equal(verbs.Split(" "c), Product.Verbs({file}))
+        Dim item = Product.ProductItem(Product.Menu({file}))
+        Assert.All(Enumerable.Range(0, item.SubMenu.ItemCount).Select(Function(i) item.SubMenu.GetItem(i)).Where(Function(s) Not s.Separator),
+                   Sub(s) Assert.NotEqual("", s.Caption))
     End Sub
 
     <Theory>

@@ -18,7 +18,10 @@ Public Class Product
     Implements IDisposable
 
     Public Const UserId As String = "u002"
-    Public Const Caption As String = "Elra Backup"
+    ''' <summary>The product's name in the menu, from the language file that ships beside the sync program.</summary>
+    Public Const Caption As String = "WebStorage"
+    ''' <summary>Where the solution's projects are built (this is its folder bin/Debug/net48).</summary>
+    Public Shared ReadOnly Built As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../.."))
     Public ReadOnly Name As String = "ElraTec002" & Guid.NewGuid().ToString("N").Substring(0, 8)
     Public ReadOnly WorkId As String = "2" & New Random().Next(10000000, 99999999).ToString()
     Public ReadOnly Root As String = Path.Combine(Path.GetTempPath(), "elratec002-" & Guid.NewGuid().ToString("N"))
@@ -58,12 +61,7 @@ Public Class Product
         For Each d In {"backup", "sync", "team", "biz", "other"}
             Directory.CreateDirectory(Path.Combine(Root, d))
         Next
-        WriteLanguage("en-us", New Dictionary(Of String, String) From {
-            {"EeeStorageNewName", Caption}, {"BackupContentmenu_BackThis", "Back this up"},
-            {"BackupContentmenu_StopBackThis", "Stop backing up"}, {"BackupContentmenu_BackThisNow", "Back up now"},
-            {"FileSystem_Menu_CopyToSync", "Copy to sync folder"}, {"FileSysterm_Mewnu_PrioritySync", "Sync first"},
-            {"FileSystem_Menu_ShareStart", "Share"}, {"version_history", "Versions"}, {"earlyversion", "Earlier versions"},
-            {"FormSetting_MB_SaveOK", "Saved"}})
+        File.Copy(Path.Combine(Built, "004_RalvoRio", "src", "bin", "Debug", "net48", "LANGUAGE", "en-us.resx"), Path.Combine(App, "LANGUAGE", "en-us.resx"))
         Using k = Registry.LocalMachine.CreateSubKey("SOFTWARE\OBSAZA\OmniStore\Product")
             k.SetValue(Name, App)
         End Using
@@ -193,9 +191,9 @@ Public Class Product
         End Using
     End Function
 
-    ''' <summary>A value of an item in its parent's mirror file, written as the sync program's setMirrorValue writes it.</summary>
+    ''' <summary>A value of an item in its parent's mirror file, written as the sync program's setMirrorValue writes it (the parent in its '\' form).</summary>
     Public Sub SetMirrorValue(ByVal section As String, ByVal itemPath As String, ByVal value As String)
-        Dim parent As String = Directory.GetParent(itemPath).FullName
+        Dim parent As String = Directory.GetParent(itemPath).FullName.Replace("/"c, "\"c)
         Dim info As String = MirrorFile(itemPath)
         If Not File.Exists(info) Then
             Directory.CreateDirectory(Path.GetDirectoryName(info))
@@ -211,7 +209,7 @@ Public Class Product
     End Function
 
     Private Function MirrorFile(ByVal itemPath As String) As String
-        Dim key As String = Directory.GetParent(itemPath).FullName.Replace(":", "")
+        Dim key As String = Directory.GetParent(itemPath).FullName.Replace("/"c, "\"c).Replace(":", "")
         If key.Length > 150 Then key = Convert.ToString(CRC32.CalcCRC32Byte(System.Text.Encoding.Unicode.GetBytes(key.Substring(0, 100).ToLower()))) & "_" & key.Substring(100)
         Return Mirror & "\" & key & "\.awo\" & UserId & "_-10000_info.eeesync"
     End Function

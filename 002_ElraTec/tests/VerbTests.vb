@@ -33,7 +33,7 @@ Public Class VerbTests
         Using running = p.StartService()
             Dim output As String = Run(file, "BackThis")
             Assert.Contains(Product.Caption & " [" & Product.Caption & "]", output)
-            Assert.Contains("    Back this up [BackThis]", output)
+            Assert.Contains("    Back up this item [BackThis]", output)
             ' The sync program is stopped by its name (HKLM Product\SNAME).
             Assert.True(running.WaitForExit(5000))
         End Using
@@ -42,7 +42,7 @@ Public Class VerbTests
         Assert.Equal("1", p.GetValue(user & "\BackupSetting", "BackupEnable"))
         Assert.Equal("1", p.GetValue(user & "\BackupSetting", "DBNeedReload"))
         Assert.Equal("0", p.GetValue("", "SyncOnly"))
-        Assert.Equal("Saved", p.GetValue("", "NewPop"))
+        Assert.Equal("Your settings have been saved.", p.GetValue("", "NewPop"))
     End Sub
 
     <Fact>

@@ -42,14 +42,14 @@ namespace obsaZaDLL
 
         private void SetSetting(string name, string value) { SetUserValue("\\" + UserID() + "\\BackupSetting", name, value); }
 
-        /// <summary>The parent folder without a trailing "\" (as the sync program's FSIO_GetFItemParentFolderPath).</summary>
+        /// <summary>The parent folder without a trailing "\", in the '\' form whether the item exists or not (as the sync program's FSIO_GetFItemParentFolderPath, which writes the mirror files' PATHKEY).</summary>
         public string GetParentPathFromPath(string inPath)
         {
-            string path = inPath;
+            string path = inPath.Replace(Path.DirectorySeparatorChar, '\\');
             try
             {
                 if (path.EndsWith("\\")) path = path.Substring(0, path.Length - 1);
-                if (File.Exists(path) || Directory.Exists(path)) path = Directory.GetParent(path).FullName;
+                if (File.Exists(path) || Directory.Exists(path)) path = Directory.GetParent(path).FullName.Replace(Path.DirectorySeparatorChar, '\\');
                 else path = path.Substring(0, path.LastIndexOf("\\"));
             }
             catch { }
