@@ -18,8 +18,9 @@ Public Class MenuTests
         p.SetMirrorValue("FOLDER_ID", p.Item(folder, "docs"), "7")
         Assert.Equal(verbs.Split(" "c), Product.Verbs({file}))
         Dim item = Product.ProductItem(Product.Menu({file}))
-        Assert.All(Enumerable.Range(0, item.SubMenu.ItemCount).Select(Function(i) item.SubMenu.GetItem(i)).Where(Function(s) Not s.Separator),
-                   Sub(s) Assert.NotEqual("", s.Caption))
+        For i As Integer = 0 To item.SubMenu.ItemCount - 1
+            If Not item.SubMenu.GetItem(i).Separator Then Assert.NotEqual("", item.SubMenu.GetItem(i).Caption)
+        Next
     End Sub
 
     <Theory>

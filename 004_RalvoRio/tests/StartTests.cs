@@ -96,9 +96,9 @@ namespace RalvoRioTests
             Start(account);
 
             string[] tree = { "docs/inner/deep.bin", "docs/notes.md", "docs/report.txt", "top.txt" };
-            Func<string[]> local = () => Directory.Exists(product.SyncFolder)
-                ? Directory.GetFiles(product.SyncFolder, "*", SearchOption.AllDirectories).Select(f => f.Substring(product.SyncFolder.Length + 1)).OrderBy(f => f).ToArray()
-                : new string[0];
+            // The panel stand-in made the folder.
+            Func<string[]> local = () => Directory.GetFiles(product.SyncFolder, "*", SearchOption.AllDirectories)
+                .Select(f => f.Substring(product.SyncFolder.Length + 1)).OrderBy(f => f).ToArray();
             for (int i = 0; i < 240 && !local().SequenceEqual(tree) && !program.HasExited; i++) Thread.Sleep(500);
             Assert.Equal(tree, local());
             Assert.Equal(100000, new FileInfo(Path.Combine(product.SyncFolder, "docs", "inner", "deep.bin")).Length);
