@@ -462,7 +462,7 @@ namespace SelriNex.API
                 {
                     ts = DateTime.Now - tStart;
 
-                    clientProfile.sendQ.Add("initattachablearea" + "," + result_xml.DocumentElement.SelectSingleNode("status").InnerText + "," + DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss") + "," + ts.Milliseconds.ToString());
+                    clientProfile.sendQ.Add("initattachablearea" + "," + result_xml.DocumentElement.SelectSingleNode("status").InnerText + "," + DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss") + "," + ((int)ts.TotalMilliseconds).ToString());
                 }
                 msg += Environment.NewLine;
                 return msg;
@@ -476,7 +476,7 @@ namespace SelriNex.API
                 if (!clientProfile.isloginfinish)
                 {
                     ts = DateTime.Now - tStart;
-                    clientProfile.sendQ.Add("initattachablearea" + "," + "-1" + "," + DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss") + "," + ts.Milliseconds.ToString());
+                    clientProfile.sendQ.Add("initattachablearea" + "," + "-1" + "," + DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss") + "," + ((int)ts.TotalMilliseconds).ToString());
                 }
                 return msg;
             }
@@ -576,8 +576,8 @@ namespace SelriNex.API
                 {
                     clientProfile.isStateTwo = true;
                     ts = DateTime.Now - tStart;
-                    clientProfile.sendQ.Add("listattachablearea" + "," + result_xml.DocumentElement.SelectSingleNode("status").InnerText + "," + DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss") + "," + ts.Milliseconds.ToString());
-                    clientProfile.logintotaltime = Convert.ToInt32(ts.Milliseconds.ToString());
+                    clientProfile.sendQ.Add("listattachablearea" + "," + result_xml.DocumentElement.SelectSingleNode("status").InnerText + "," + DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss") + "," + ((int)ts.TotalMilliseconds).ToString());
+                    clientProfile.logintotaltime = (int)ts.TotalMilliseconds;
                 }
                 msg += Environment.NewLine;
                 return msg;
@@ -591,8 +591,8 @@ namespace SelriNex.API
                 if (!clientProfile.isloginfinish && !clientProfile.isStateZone)
                 {
                     ts = DateTime.Now - tStart;
-                    clientProfile.sendQ.Add("listattachablearea" + "," + "-1" + "," + DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss") + "," + ts.Milliseconds.ToString());
-                    clientProfile.logintotaltime = Convert.ToInt32(ts.Milliseconds.ToString());
+                    clientProfile.sendQ.Add("listattachablearea" + "," + "-1" + "," + DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss") + "," + ((int)ts.TotalMilliseconds).ToString());
+                    clientProfile.logintotaltime = (int)ts.TotalMilliseconds;
                     clientProfile.isStateZone = true;
                 }
 
@@ -991,11 +991,11 @@ namespace SelriNex.API
                         ts = DateTime.Now - tStart;
                         if (!String.IsNullOrEmpty(aletastr))
                         {
-                            clientProfile.sendQ.Add("obtaintoken" + "," + clientProfile.errStateCode + "," + DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss") + "," + ts.Milliseconds.ToString() + "," + aletastr);
+                            clientProfile.sendQ.Add("obtaintoken" + "," + clientProfile.errStateCode + "," + DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss") + "," + ((int)ts.TotalMilliseconds).ToString() + "," + aletastr);
                         }
                         else
                         {
-                            clientProfile.sendQ.Add("obtaintoken" + "," + clientProfile.errStateCode + "," + DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss") + "," + ts.Milliseconds.ToString());
+                            clientProfile.sendQ.Add("obtaintoken" + "," + clientProfile.errStateCode + "," + DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss") + "," + ((int)ts.TotalMilliseconds).ToString());
                         }
                     }
                     return msg;
@@ -1034,11 +1034,11 @@ namespace SelriNex.API
                         ts = DateTime.Now - tStart;
                         if (!String.IsNullOrEmpty(aletastr))
                         {
-                            clientProfile.sendQ.Add("obtaintoken" + "," + clientProfile.errStateCode + "," + DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss") + "," + ts.Milliseconds.ToString() + "," + aletastr);
+                            clientProfile.sendQ.Add("obtaintoken" + "," + clientProfile.errStateCode + "," + DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss") + "," + ((int)ts.TotalMilliseconds).ToString() + "," + aletastr);
                         }
                         else
                         {
-                            clientProfile.sendQ.Add("obtaintoken" + "," + clientProfile.errStateCode + "," + DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss") + "," + ts.Milliseconds.ToString());
+                            clientProfile.sendQ.Add("obtaintoken" + "," + clientProfile.errStateCode + "," + DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss") + "," + ((int)ts.TotalMilliseconds).ToString());
                         }
 
                     }
@@ -1059,7 +1059,7 @@ namespace SelriNex.API
                             str2 = str2.Substring(0, 100);
                         }
                     }
-                    clientProfile.sendQ.Add("obtaintoken" + "," + clientProfile.errStateCode + "," + DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss") + "," + ts.Milliseconds.ToString() + "," + str2);
+                    clientProfile.sendQ.Add("obtaintoken" + "," + clientProfile.errStateCode + "," + DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss") + "," + ((int)ts.TotalMilliseconds).ToString() + "," + str2);
                 }
                 msg += "  Fail " + ex.ToString() + Environment.NewLine;
                 return msg;
@@ -1249,8 +1249,8 @@ namespace SelriNex.API
                 if (!clientProfile.isloginfinish)
                 {
                     ts = DateTime.Now - tStart;
-                    clientProfile.sendQ.Add("getservicearea" + "," + result_xml.DocumentElement.SelectSingleNode("status").InnerText + "," + DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss") + "," + ts.Milliseconds.ToString());
-                    clientProfile.logintotaltime = clientProfile.logintotaltime + Convert.ToInt32(ts.Milliseconds.ToString());
+                    clientProfile.sendQ.Add("getservicearea" + "," + result_xml.DocumentElement.SelectSingleNode("status").InnerText + "," + DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss") + "," + ((int)ts.TotalMilliseconds).ToString());
+                    clientProfile.logintotaltime = clientProfile.logintotaltime + (int)ts.TotalMilliseconds;
                 }
                 msg += Environment.NewLine;
                 return msg;
@@ -1264,8 +1264,8 @@ namespace SelriNex.API
                 if (!clientProfile.isloginfinish)
                 {
                     ts = DateTime.Now - tStart;
-                    clientProfile.sendQ.Add("getservicearea" + "," + "-1" + "," + DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss") + "," + ts.Milliseconds.ToString());
-                    clientProfile.logintotaltime = clientProfile.logintotaltime + Convert.ToInt32(ts.Milliseconds.ToString()); 
+                    clientProfile.sendQ.Add("getservicearea" + "," + "-1" + "," + DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss") + "," + ((int)ts.TotalMilliseconds).ToString());
+                    clientProfile.logintotaltime = clientProfile.logintotaltime + (int)ts.TotalMilliseconds; 
                 }
                 return msg;
             }
@@ -1550,8 +1550,8 @@ namespace SelriNex.API
                 if (!clientProfile.isloginfinish)
                 {
                     ts = DateTime.Now - tStart;
-                    clientProfile.sendQ.Add("login" + "," + result_xml.DocumentElement.SelectSingleNode("status").InnerText + "," + DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss") + "," + ts.Milliseconds.ToString());
-                    clientProfile.logintotaltime = clientProfile.logintotaltime + Convert.ToInt32(ts.Milliseconds.ToString()); 
+                    clientProfile.sendQ.Add("login" + "," + result_xml.DocumentElement.SelectSingleNode("status").InnerText + "," + DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss") + "," + ((int)ts.TotalMilliseconds).ToString());
+                    clientProfile.logintotaltime = clientProfile.logintotaltime + (int)ts.TotalMilliseconds; 
                 }
                 msg += Environment.NewLine;
                 return msg;
@@ -1562,8 +1562,8 @@ namespace SelriNex.API
                 if (!clientProfile.isloginfinish)
                 {
                     ts = DateTime.Now - tStart;
-                    clientProfile.sendQ.Add("login" + "," + "-1" + "," + DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss") + "," + ts.Milliseconds.ToString());
-                    clientProfile.logintotaltime = clientProfile.logintotaltime + Convert.ToInt32(ts.Milliseconds.ToString()); 
+                    clientProfile.sendQ.Add("login" + "," + "-1" + "," + DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss") + "," + ((int)ts.TotalMilliseconds).ToString());
+                    clientProfile.logintotaltime = clientProfile.logintotaltime + (int)ts.TotalMilliseconds; 
                 }
                 clientProfile.errStateCode = "-1";
                 msg += "Fail " + ex.ToString() + Environment.NewLine;
@@ -1708,8 +1708,8 @@ namespace SelriNex.API
                 {
                     
                     ts = DateTime.Now - tStart;
-                    clientProfile.sendQ.Add("login" + "," + result_xml.DocumentElement.SelectSingleNode("status").InnerText + "," + DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss") + "," + ts.Milliseconds.ToString());
-                    clientProfile.logintotaltime = clientProfile.logintotaltime + Convert.ToInt32(ts.Milliseconds.ToString()); 
+                    clientProfile.sendQ.Add("login" + "," + result_xml.DocumentElement.SelectSingleNode("status").InnerText + "," + DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss") + "," + ((int)ts.TotalMilliseconds).ToString());
+                    clientProfile.logintotaltime = clientProfile.logintotaltime + (int)ts.TotalMilliseconds; 
                 }
                 msg += Environment.NewLine;
                 return msg;
@@ -1720,8 +1720,8 @@ namespace SelriNex.API
                 if (!clientProfile.isloginfinish)
                 {
                     ts = DateTime.Now - tStart;
-                    clientProfile.sendQ.Add("login" + "," + "-1" + "," + DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss") + "," + ts.Milliseconds.ToString());
-                    clientProfile.logintotaltime = clientProfile.logintotaltime + Convert.ToInt32(ts.Milliseconds.ToString()); 
+                    clientProfile.sendQ.Add("login" + "," + "-1" + "," + DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss") + "," + ((int)ts.TotalMilliseconds).ToString());
+                    clientProfile.logintotaltime = clientProfile.logintotaltime + (int)ts.TotalMilliseconds; 
                 }
                 clientProfile.errStateCode = "-1";
                 msg += ex.ToString() + Environment.NewLine;
@@ -2034,8 +2034,8 @@ namespace SelriNex.API
                 if (!clientProfile.isloginfinish)
                 {
                     ts = DateTime.Now - tStart;
-                    clientProfile.sendQ.Add("WakeUpDevice" + "," + result_xml.DocumentElement.SelectSingleNode("status").InnerText + "," + DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss") + "," + ts.Milliseconds.ToString());
-                    clientProfile.logintotaltime = clientProfile.logintotaltime + Convert.ToInt32(ts.Milliseconds.ToString()); 
+                    clientProfile.sendQ.Add("WakeUpDevice" + "," + result_xml.DocumentElement.SelectSingleNode("status").InnerText + "," + DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss") + "," + ((int)ts.TotalMilliseconds).ToString());
+                    clientProfile.logintotaltime = clientProfile.logintotaltime + (int)ts.TotalMilliseconds; 
                 }
                 msg += Environment.NewLine;
                 return msg;
@@ -2050,8 +2050,8 @@ namespace SelriNex.API
                 {
                     ts = DateTime.Now - tStart;
 
-                    clientProfile.sendQ.Add("WakeUpDevice" + "," + "-1" + "," + DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss") + "," + ts.Milliseconds.ToString());
-                    clientProfile.logintotaltime = clientProfile.logintotaltime + Convert.ToInt32(ts.Milliseconds.ToString()); 
+                    clientProfile.sendQ.Add("WakeUpDevice" + "," + "-1" + "," + DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss") + "," + ((int)ts.TotalMilliseconds).ToString());
+                    clientProfile.logintotaltime = clientProfile.logintotaltime + (int)ts.TotalMilliseconds; 
                 }
                 return msg;
             }
@@ -2235,7 +2235,7 @@ namespace SelriNex.API
                     ts = DateTime.Now - tStart;
                     if (result_xml.DocumentElement.SelectSingleNode("status").InnerText == "0")
                     {
-                        clientProfile.sendQ.Add("listprofile" + ","  + devicestatus + "," + DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss") + "," + ts.Milliseconds.ToString());
+                        clientProfile.sendQ.Add("listprofile" + ","  + devicestatus + "," + DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss") + "," + ((int)ts.TotalMilliseconds).ToString());
                         if (clientProfile.devicestatus != "2")
                         { 
                             msg += "listprofile Statusnot2"; 
@@ -2243,10 +2243,10 @@ namespace SelriNex.API
                     }
                     else
                     {
-                        clientProfile.sendQ.Add("listprofile" + ",-" + result_xml.DocumentElement.SelectSingleNode("status").InnerText + "," + DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss") + "," + ts.Milliseconds.ToString());
+                        clientProfile.sendQ.Add("listprofile" + ",-" + result_xml.DocumentElement.SelectSingleNode("status").InnerText + "," + DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss") + "," + ((int)ts.TotalMilliseconds).ToString());
                     }
 
-                    clientProfile.logintotaltime = clientProfile.logintotaltime + Convert.ToInt32(ts.Milliseconds.ToString()); 
+                    clientProfile.logintotaltime = clientProfile.logintotaltime + (int)ts.TotalMilliseconds; 
                 }
                 msg += Environment.NewLine;
                 msg += key + Environment.NewLine + Environment.NewLine;
@@ -2261,8 +2261,8 @@ namespace SelriNex.API
                 if (!clientProfile.isloginfinish)
                 {
                     ts = DateTime.Now - tStart;
-                    clientProfile.sendQ.Add("listprofile" + "," + "-1" + "," + DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss") + "," + ts.Milliseconds.ToString());
-                    clientProfile.logintotaltime = clientProfile.logintotaltime + Convert.ToInt32(ts.Milliseconds.ToString()); 
+                    clientProfile.sendQ.Add("listprofile" + "," + "-1" + "," + DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss") + "," + ((int)ts.TotalMilliseconds).ToString());
+                    clientProfile.logintotaltime = clientProfile.logintotaltime + (int)ts.TotalMilliseconds; 
                 }
                 return msg;
             }
