@@ -259,9 +259,9 @@ namespace SelriNex.API.Request
                         MacAddressList.Add(ni.GetPhysicalAddress().ToString());
                     }
                 }
-                // Throws ArgumentOutOfRangeException when no Ethernet interface exists; otherwise
+                // Empty when no Ethernet interface exists; otherwise
                 // the first one found, as uppercase hex without separators.
-                return MacAddressList[0];
+                return MacAddressList.Count != 0 ? MacAddressList[0] : "";
             }
         }
     }
