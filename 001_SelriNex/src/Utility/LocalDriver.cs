@@ -40,7 +40,7 @@ namespace SelriNex.Utility
 
                                 if (Environment.OSVersion.Version.Major >= 6)
                                     tmpprocess.StartInfo.Verb = "runas";
-                                tmpprocess.StartInfo.UseShellExecute = false;
+                                tmpprocess.StartInfo.UseShellExecute = true;
                                 tmpprocess.StartInfo.FileName = "C:\\Program Files (x86)\\BRIVERIA\\LocalDrive\\LocalDrive.exe";
                                 // There are two spaces before "1". The arguments are passed
                                 // exactly as built.
@@ -71,7 +71,7 @@ namespace SelriNex.Utility
 
                                 if (Environment.OSVersion.Version.Major >= 6)
                                     tmpprocess.StartInfo.Verb = "runas";
-                                tmpprocess.StartInfo.UseShellExecute = false;
+                                tmpprocess.StartInfo.UseShellExecute = true;
                                 tmpprocess.StartInfo.FileName = "C:\\Program Files\\BRIVERIA\\LocalDrive\\LocalDrive.exe";
                                 tmpprocess.StartInfo.Arguments = uid + " " + upd + "  1 X: BRIVERIAHomeCloud";
                                 tmpprocess.StartInfo.CreateNoWindow = false;
