@@ -11,7 +11,7 @@ namespace SelriNex.Utility
             ManagementObjectSearcher mos = new ManagementObjectSearcher("SELECT " + item + " FROM " + cate);
             foreach (ManagementObject mo in mos.Get())
             {
-                value = mo[item].ToString();
+                value = (mo[item] ?? "").ToString();
                 if (value.Length > 0) break;
             }
             mos = null;
