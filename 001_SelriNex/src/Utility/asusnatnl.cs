@@ -105,8 +105,12 @@ namespace SelriNex.Utility
                 myProcess.StartInfo.Arguments = arguments;
                 myProcess.StartInfo.CreateNoWindow = CreateNoWindow;
                 myProcess.StartInfo.WorkingDirectory = System.Windows.Forms.Application.StartupPath + "\\natnl\\";
-                myProcess.Start();
-                myProcess.WaitForExit();
+                try
+                {
+                    myProcess.Start();
+                    myProcess.WaitForExit();
+                }
+                catch (Exception) { }
             });
             // True only means the start was queued. It does not show that the helper started or
             // that it is still running.
@@ -129,8 +133,12 @@ namespace SelriNex.Utility
                 // Path.Combine: the working directory is not mapped like file paths are under Mono,
                 // so a backslash here keeps the helper from starting there.
                 myProcess.StartInfo.WorkingDirectory = Path.Combine(System.Windows.Forms.Application.StartupPath, "natnl");
-                myProcess.Start();
-                myProcess.WaitForExit();
+                try
+                {
+                    myProcess.Start();
+                    myProcess.WaitForExit();
+                }
+                catch (Exception) { }
             });
             return true;
         }
