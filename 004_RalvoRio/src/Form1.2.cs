@@ -772,25 +772,28 @@ namespace RalvoRio
         private bool isReadFromPrivilegeString(string inPrivilege)
         {
             string bits = Convert.ToString(Convert.ToInt64(inPrivilege.Substring(0, 1).ToUpper(), 16), 2);
-            if (inPrivilege.Substring(0, 1) == "1") return true;
+            for (; bits.Length < 4; bits = "0" + bits) { }
+            if (bits.Substring(1, 1) == "1") return true;
             else return false;
         }
         private bool isWriteFromPrivilegeString(string inPrivilege)
         {
             string bits = Convert.ToString(Convert.ToInt64(inPrivilege.Substring(0, 1).ToUpper(), 16), 2);
-            if (inPrivilege.Substring(0, 1) == "1") return true;
+            for (; bits.Length < 4; bits = "0" + bits) { }
+            if (bits.Substring(2, 1) == "1") return true;
             else return false;
         }
         private bool isDeleteFromPrivilegeString(string inPrivilege)
         {
             string bits = Convert.ToString(Convert.ToInt64(inPrivilege.Substring(0, 1).ToUpper(), 16), 2);
-            if (inPrivilege.Substring(0, 1) == "1") return true;
+            for (; bits.Length < 4; bits = "0" + bits) { }
+            if (bits.Substring(3, 1) == "1") return true;
             else return false;
         }
         private bool isCreateFromPrivilegeString(string inPrivilege)
         {
             string first = inPrivilege.Substring(0, 1).ToUpper();
-            if (inPrivilege == "8" || inPrivilege == "9" || inPrivilege == "A" || inPrivilege == "C") return true;
+            if (first == "8" || first == "9" || first == "A" || first == "B" || first == "C" || first == "D" || first == "E" || first == "F") return true;
             else return false;
         }
         #endregion
