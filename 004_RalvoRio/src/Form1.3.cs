@@ -224,10 +224,9 @@ namespace RalvoRio
                                         folders = System.IO.Directory.GetDirectories(mainSyncFolderPath, "*");
                                         files = System.IO.Directory.GetFiles(mainSyncFolderPath, "*.*");
                                     }
-                                    // The move runs when the target has no files or no subfolders;
-                                    // a target holding only files, or only folders, still counts
-                                    // as empty enough to receive the old folder's contents.
-                                    if (files.Length == 0 || folders.Length == 0)
+                                    // The move runs only when the target has no files and no
+                                    // subfolders.
+                                    if (files.Length == 0 && folders.Length == 0)
                                     {
                                         debugLog("INFO", "new is brand new");
                                         // The mirror copy of the old folder is keyed by its path
@@ -690,21 +689,33 @@ namespace RalvoRio
                 if (specialFolderIDList[i] == FolderID)
                 {
                     string removePath = specialFolderLocalPathList[i];
-                    specialFolderLocalPathList[i] = "";
-                    specialFolderDisplayList[i] = "";
-                    specialFolderIDList[i] = "";
-                    specialFolderUserIDList[i] = "";
-                    specialFolderLastChangeSeq[i] = "";
-                    specialFolderPrivilegeList[i] = "";
+                    // The entries after this slot move down one, so the count still covers every
+                    // entry that is left, and the freed last slot is blanked.
+                    for (int j = i; j < specialFolderListCount - 1; j++)
+                    {
+                        specialFolderLocalPathList[j] = specialFolderLocalPathList[j + 1];
+                        specialFolderDisplayList[j] = specialFolderDisplayList[j + 1];
+                        specialFolderIDList[j] = specialFolderIDList[j + 1];
+                        specialFolderUserIDList[j] = specialFolderUserIDList[j + 1];
+                        specialFolderLastChangeSeq[j] = specialFolderLastChangeSeq[j + 1];
+                        specialFolderPrivilegeList[j] = specialFolderPrivilegeList[j + 1];
+                        specialFolderFileSizeLimitList[j] = specialFolderFileSizeLimitList[j + 1];
+                        specialFolderExtList[j] = specialFolderExtList[j + 1];
+                        specialFolderUnSyncList[j] = specialFolderUnSyncList[j + 1];
+                    }
+                    specialFolderListCount--;
+                    specialFolderLocalPathList[specialFolderListCount] = "";
+                    specialFolderDisplayList[specialFolderListCount] = "";
+                    specialFolderIDList[specialFolderListCount] = "";
+                    specialFolderUserIDList[specialFolderListCount] = "";
+                    specialFolderLastChangeSeq[specialFolderListCount] = "";
+                    specialFolderPrivilegeList[specialFolderListCount] = "";
                     // ToArray takes a snapshot so removing from sfsw inside the loop is allowed.
                     foreach (FileSystemWatcher sfsw1 in sfsw.ToArray())
                     {
                         if (sfsw1.Path.ToLower(System.Globalization.CultureInfo.CurrentCulture) == removePath.ToLower(System.Globalization.CultureInfo.CurrentCulture))
                         {
                             sfsw1.EnableRaisingEvents = false;
-                            // The count is lowered once for each matching watcher removed, not
-                            // once for the blanked slot.
-                            specialFolderListCount--;
                             sfsw.Remove(sfsw1);
                         
                             debugLog("INFO", "Remove a Special sync folder ok.local path =" + removePath);
