@@ -729,9 +729,9 @@ namespace RalvoRio
 						{
 						}
 						else if (Directory.Exists(backupFolderLocalPathList[i]))
-							cmpPath = cmpPath + "\\";
+							cmpPath = cmpPath + Path.DirectorySeparatorChar;
 
-						if (path.ToLower().StartsWith(this.backupFolderLocalPathList[i].ToLower()))
+						if (path.ToLower().StartsWith(cmpPath.ToLower()))
 						{
 							IsMatchBackupFolder = true;
 							IsBackupSyncFolder = true;
