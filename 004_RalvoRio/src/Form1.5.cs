@@ -638,7 +638,9 @@ namespace RalvoRio
                 {
                     if (getBackupSettingValue("HideBackupPopUP_NoBackup") != "1")
                     {
-                        int backupIntervalSecs = System.Convert.ToInt32(getBackupSettingValue("ShowBackupPopUP_NoBackupInterval"));
+                        int backupIntervalSecs;
+                        if (!int.TryParse(getBackupSettingValue("ShowBackupPopUP_NoBackupInterval"), out backupIntervalSecs))
+                            backupIntervalSecs = 604800; // 7 days
                         sendBubbleMessage(MSG3.Replace("%value1%", System.Convert.ToString(backupIntervalSecs / 86400)));
                     }
                     setStatValue("NoBackupCountDown", "-1");
