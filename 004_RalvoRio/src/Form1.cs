@@ -705,7 +705,7 @@ namespace RalvoRio
                 string agentInfo = "Cookie=OMNISTORE_VER=1_0;";
                 agentInfo = inlastCommand.AddLastCommandToHeader(agentInfo);
                 // The ticks value makes each cookie header unique.
-                agentInfo = agentInfo + ";c=0;v=" + EeeStorageVersion + ";EEE_MANU=" + stringManufacturer + ";EEE_PROD=" + stringProductName + ";OS_VER=" + Convert.ToString(Environment.OSVersion.Version.Major) + " " + Convert.ToString(Environment.OSVersion.Version.Minor) + ";sid=" + sequenceID + ";rand=" + DateTime.Now.Ticks + "";
+                agentInfo = agentInfo + ";c=0;v=" + EeeStorageVersion + ";EEE_MANU=" + stringManufacturer + ";EEE_PROD=" + stringProductName + ";OS_VER=" + Convert.ToString(Environment.OSVersion.Version.Major) + " " + Convert.ToString(Environment.OSVersion.Version.Minor) + ";sid=" + cSID + ";rand=" + DateTime.Now.Ticks + "";
                 req.Headers.Add("Cookie", agentInfo);
                 if (UseGZIP)
                 {
@@ -715,32 +715,35 @@ namespace RalvoRio
                 UTF8Encoding encoding = new UTF8Encoding();
                 byte[] outgoingData = encoding.GetBytes(dataStr);
 
-                req.ContentLength = outgoingData.Length;
-                Stream outStream = req.GetRequestStream();
-                // Limits from 1 to 1999 throttle the upload; 0, 2000 or more, or local home cloud
-                // access write everything at once.
-                if (maxKbps > 0 && maxKbps < 2000 && HomeCloud_isLocalAccess() == false)
+                if (req.Method == "POST")
                 {
-                    int maxKBytes = maxKbps;
-
-                    // Writes 1024-byte chunks and sleeps 1000/maxKbps milliseconds (integer
-                    // division) after each one. For example, a limit of 100 gives 10 ms per chunk,
-                    // so a 10240-byte body pauses for about 100 ms in total. The final chunk may
-                    // be shorter.
-                    for (int i = 0; i < outgoingData.Length; i = i + 1024)
+                    req.ContentLength = outgoingData.Length;
+                    Stream outStream = req.GetRequestStream();
+                    // Limits from 1 to 1999 throttle the upload; 0, 2000 or more, or local home cloud
+                    // access write everything at once.
+                    if (maxKbps > 0 && maxKbps < 2000 && HomeCloud_isLocalAccess() == false)
                     {
-                        // The tail chunk writes only the remaining bytes so the total written
-                        // equals ContentLength.
-                        if (outgoingData.Length - i < 1024) outStream.Write(outgoingData, i, outgoingData.Length - i);
-                        else outStream.Write(outgoingData, i, 1024);
-                        Thread.Sleep(1000 / maxKBytes);
+                        int maxKBytes = maxKbps;
+
+                        // Writes 1024-byte chunks and sleeps 1000/maxKbps milliseconds (integer
+                        // division) after each one. For example, a limit of 100 gives 10 ms per chunk,
+                        // so a 10240-byte body pauses for about 100 ms in total. The final chunk may
+                        // be shorter.
+                        for (int i = 0; i < outgoingData.Length; i = i + 1024)
+                        {
+                            // The tail chunk writes only the remaining bytes so the total written
+                            // equals ContentLength.
+                            if (outgoingData.Length - i < 1024) outStream.Write(outgoingData, i, outgoingData.Length - i);
+                            else outStream.Write(outgoingData, i, 1024);
+                            Thread.Sleep(1000 / maxKBytes);
+                        }
                     }
+                    else
+                    {
+                        outStream.Write(outgoingData, 0, outgoingData.Length);
+                    }
+                    outStream.Close();
                 }
-                else
-                {
-                    outStream.Write(outgoingData, 0, outgoingData.Length);
-                }
-                outStream.Close();
 
                 DateTime postStartDateTime = DateTime.Now;
                 System.Net.HttpWebResponse httpWResp1 = (System.Net.HttpWebResponse)req.GetResponse();
