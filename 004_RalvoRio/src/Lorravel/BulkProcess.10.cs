@@ -954,12 +954,12 @@ namespace RalvoRio.Lorravel
                 debugLog("INFO", "findBackupCRC32Difference :" + filePath);
 
                 int trunkTotal;
-                int size;
+                long size;
                 byte[] fileContent;
                 string fileContentString;
                 FileInfo fileInfo = new FileInfo(filePath);
-                // The length is cast to int, so this arithmetic assumes the file is under 2 GB.
-                size = (int)fileInfo.Length;
+                // The length is kept as a long, so files over 2 GB are handled.
+                size = fileInfo.Length;
                 fileInfo = null;
 
                 // Same rounding-up chunk count as in generateBackupCRC32Value, but with no 600 cap
@@ -970,7 +970,7 @@ namespace RalvoRio.Lorravel
 
                 debugLog("INFO", "trunk count:" + Convert.ToString(trunkTotal));
 
-                fs = File.Open(filePath, FileMode.Open);
+                fs = File.Open(filePath, FileMode.Open, FileAccess.Read, FileShare.ReadWrite);
                 binaryReader = new BinaryReader(fs);
 
                 int fileSequence = 1;
@@ -978,7 +978,7 @@ namespace RalvoRio.Lorravel
                 {
                     // Seeking to each chunk start before reading keeps chunk N aligned to offset
                     // (N-1)*16384, whatever ReadBytes returned for the previous chunk.
-                    fs.Position = (fileSequence - 1) * 16384;
+                    fs.Position = (long)(fileSequence - 1) * 16384;
                     fileContent = binaryReader.ReadBytes(16384);
                     fileContentString = Convert.ToBase64String(fileContent);
                     string crc32 = Convert.ToString(CRC32.CalcCRC32Byte(fileContent));
@@ -1041,12 +1041,12 @@ namespace RalvoRio.Lorravel
                 debugLog("INFO", "generateBackupCRC32Value :" + filePath);
 
                 int trunkTotal;
-                int size;
+                long size;
                 byte[] fileContent;
                 string fileContentString;
 
                 FileInfo fileInfo = new FileInfo(filePath);
-                size = (int)fileInfo.Length;
+                size = fileInfo.Length;
                 fileInfo = null;
 
                 // Chunk count is size/16384 rounded up. For example, 40000 bytes gives 2 full
@@ -1063,7 +1063,7 @@ namespace RalvoRio.Lorravel
 
                 debugLog("INFO", "trunk count:" + Convert.ToString(trunkTotal));
 
-                fs = File.Open(filePath, FileMode.Open);
+                fs = File.Open(filePath, FileMode.Open, FileAccess.Read, FileShare.ReadWrite);
                 binaryReader = new BinaryReader(fs);
 
                 string iniPath = trunkFolderPath + "\\" + fileID + ".unique";
