@@ -605,17 +605,17 @@ namespace RalvoRio.Lorravel
                                             {
                                                 debugLog("INFO", "scanAFolder upload File(from folder) pass(4), fileSize>" + FileSizeLimit + "   Path:" + uploadPath);
                                                 updateProblemFileList(Nodelist[m], "-221:" + FileSizeLimit.ToString(),1);
-                                                // This returns from the whole method, not just this
-                                                // file, so the remaining files and the sub-folders
-                                                // of this directory are not scanned in this pass.
-                                                return;
+                                                // This skips only this file, so the remaining files
+                                                // and the sub-folders of this directory are still
+                                                // scanned in this pass.
+                                                break;
                                             }
                                         }
                                         if (!IsFileExtCanSync(Nodelist[m], FileExtLimit))
                                         {
                                             debugLog("INFO", "scanAFolder upload File(from folder) pass(4), fileSize>" + FileSizeLimit + "   Path:" + uploadPath);
                                             updateProblemFileList(Nodelist[m], "-100", 1);
-                                            return;
+                                            break;
                                         }
 
 
