@@ -416,6 +416,8 @@ namespace RalvoRio.Lorravel
         {
             checkMainSyncFolderExist();
             bool ret = false;
+            if (!Directory.Exists(mainSyncFolderPath))
+                return ret;
 
             // Without a token no request is sent and false is returned.
             if (tokenString == "")
@@ -659,13 +661,13 @@ namespace RalvoRio.Lorravel
                     ieProxyServer = "";
 
                     //Use IE Setting
-                    myReg = Reg_GetCurrentUser(@"Software\Microsoft\Windows\CurrentVersion\Internet Settings\");
+                    RegistryKey ieReg = Reg_GetCurrentUser(@"Software\Microsoft\Windows\CurrentVersion\Internet Settings\");
                     try
                     {
                         // If ProxyEnable is not a DWORD, the cast throws and the catch turns the
                         // proxy off.
-                        ieProxyEnable = (int)myReg.GetValue("ProxyEnable");
-                        ieProxyServer = (string)myReg.GetValue("ProxyServer");
+                        ieProxyEnable = (int)ieReg.GetValue("ProxyEnable");
+                        ieProxyServer = (string)ieReg.GetValue("ProxyServer");
 
                         string[] ieProxyArray = ieProxyServer.Split(';');
                         for (int i = 0; i < ieProxyArray.Length; i++)
@@ -683,6 +685,7 @@ namespace RalvoRio.Lorravel
                         ieProxyEnable = 0;
                         ieProxyServer = "";
                     }
+                    ieReg.Close();
 
                     if (ieProxyEnable == 1)
                     {
