@@ -187,19 +187,19 @@ namespace RalvoRioTests
             }
 
             /// <summary>Starts an upload (init) and sends the first count bytes (resume); the transaction id.</summary>
-            public string Begin(string parent, string name, byte[] bytes, int count, long mtime = 0)
+            public string Begin(string parent, string name, byte[] bytes, int count, long mtime = 0, string id = "")
             {
                 string at = mtime > 0 ? Uri.EscapeDataString("<x-timeforsynccheck>" + mtime + "</x-timeforsynccheck>") : "";
                 string tx = Value(service.Call("/webrelay/initbinaryupload/?tk=" + token + "&na=" + Uri.EscapeDataString(B64(name)) + "&fs=" + bytes.Length
-                    + "&pa=" + parent + "&sg=" + Hex(SHA512.Create().ComputeHash(bytes)) + "&at=" + at, null), "transid");
+                    + "&pa=" + parent + "&fi=" + id + "&sg=" + Hex(SHA512.Create().ComputeHash(bytes)) + "&at=" + at, null), "transid");
                 service.Call("/webrelay/resumebinaryupload/?tk=" + token + "&tx=" + tx, null, bytes.Take(count).ToArray());
                 return tx;
             }
 
-            /// <summary>Uploads a file (init, resume, finish); its sync time is mtime (unix seconds) when given. The file id.</summary>
-            public string Put(string parent, string name, byte[] bytes, long mtime = 0)
+            /// <summary>Uploads a file (init, resume, finish), or a new version of the file id; its sync time is mtime (unix seconds) when given. The file id.</summary>
+            public string Put(string parent, string name, byte[] bytes, long mtime = 0, string id = "")
             {
-                string tx = Begin(parent, name, bytes, bytes.Length, mtime);
+                string tx = Begin(parent, name, bytes, bytes.Length, mtime, id);
                 return Value(service.Call("/webrelay/finishbinaryupload/?tk=" + token + "&tx=" + tx, null), "fileid");
             }
 

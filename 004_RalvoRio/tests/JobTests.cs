@@ -91,10 +91,16 @@ namespace RalvoRioTests
                 Assert.Equal(6, account.Browse(account.SyncFolder)["later.txt"].Value);
 
                 account.Put(account.SyncFolder, "new.txt", Bytes(7));
+                account.Put(docs, "a.txt", Bytes(9), 1900000000, id);
                 File.Move(account.Blob(lost) + ".gone", account.Blob(lost));
                 product.Tick("syncScanTimer");
                 Assert.Equal(Bytes(7), File.ReadAllBytes(Path.Combine(product.SyncFolder, "new.txt")));
                 Assert.Equal(Bytes(4), File.ReadAllBytes(Path.Combine(product.SyncFolder, "docs", "lost.txt")));
+                Assert.Equal(Bytes(9), File.ReadAllBytes(a));
+                // A new version that came down counts as done: the next scan finds nothing to browse.
+                int browsed = service.Count("/folder/browse/");
+                product.Tick("syncScanTimer");
+                Assert.Equal(browsed, service.Count("/folder/browse/"));
                 // The ids stay recorded through the later scan.
                 Assert.Equal(id, Reflect.Call(product.Sync, "getMirrorValue", "FILE_ID", a));
                 Assert.Equal(docs, Reflect.Call(product.Sync, "getMirrorValue", "FOLDER_ID", Path.GetDirectoryName(a)));

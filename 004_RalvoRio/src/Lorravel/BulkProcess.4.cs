@@ -701,7 +701,7 @@ namespace RalvoRio.Lorravel
                                                     else if (server_modi_time_mirror < server_modified_time)//Server有新版本(Mirror的較舊)，應該要Download
                                                     {
                                                         debugLog("INFO", "server has a new file, local has the file, server time > local time, download this file:" + filePath + ", fileid = " + id);
-                                                        bool dretstr = true;
+                                                        bool dretstr = false;
                                                         try
                                                         {
                                                             if (string.IsNullOrEmpty(inUserId)) dretstr = downloadFile(filePath, id, server_modified_time, false, stringID, server_machinename, server_filesize, server_appfn, strDecode, "");
@@ -712,7 +712,7 @@ namespace RalvoRio.Lorravel
                                                             debugLog("ERROR", "downloadFile ERROR:" + DODFEXR3.Message);
                                                         }
 
-                                                        if (dretstr) bOneOrMoreError = true;
+                                                        if (!dretstr) bOneOrMoreError = true;
                                                     }
                                                     else if (server_modi_time_mirror > server_modified_time)//Server端較舊
                                                     {
@@ -748,7 +748,7 @@ namespace RalvoRio.Lorravel
                                                 // cannot be pushed, so the server version overwrites
                                                 // it.
                                                 debugLog("INFO", "local has new file, but server readonly, download this file:" + filePath + ", fileid = " + id);
-                                                bool dretstr = true;
+                                                bool dretstr = false;
                                                 try
                                                 {
                                                     if (string.IsNullOrEmpty(inUserId)) dretstr = downloadFile(filePath, id, server_modified_time, false, stringID, server_machinename, server_filesize, server_appfn, strDecode, "");
@@ -759,7 +759,7 @@ namespace RalvoRio.Lorravel
                                                     debugLog("ERROR", "downloadFile ERROR:" + DODFEXR4.Message);
                                                 }
 
-                                                if (dretstr) bOneOrMoreError = true;
+                                                if (!dretstr) bOneOrMoreError = true;
                                             }
 
                                             #endregion
@@ -884,10 +884,9 @@ namespace RalvoRio.Lorravel
                         catch (Exception ex)
                         {
                             debugLog("ERROR", "DownloadFolder Error message=" + ex.Message + "stack=" + ex.StackTrace);
-                            // This log line decodes display again. It only applies to non-root
-                            // nodes, and a missing element would throw out of this handler into
-                            // the outer one.
-                            debugLog("ERROR", "DownloadFolder Error, files, file:" + downloadPath + "\\" + SimpleBase64.Decode(fileNodes.Item(loop).SelectNodes("display").Item(0).InnerText));
+                            // This log line decodes display again for non-root nodes. Root nodes,
+                            // which have no display element, log the path built so far.
+                            debugLog("ERROR", "DownloadFolder Error, files, file:" + ((fileNodes.Item(loop).SelectNodes("display").Count > 0) ? (downloadPath + "\\" + SimpleBase64.Decode(fileNodes.Item(loop).SelectNodes("display").Item(0).InnerText)) : filePath));
                             bOneOrMoreError = true;
                         }
                     }
