@@ -35,6 +35,7 @@ namespace RalvoRio.Lorravel
                         for (int i = 0; i <= folderNodes.Count - 1; i++)
                         {
                             string uid = userID;
+                            myRight = new PrivilegeRight(true);
                             try
                             {
                                 // A missing or failing contributor lookup leaves uid as this
@@ -391,7 +392,7 @@ namespace RalvoRio.Lorravel
                             }
                             catch (Exception ex)
                             {
-                                debugLog("ERROR", "DownloadFolder Error, folders, folder:" + downloadPath + "\\" + Obsaza.Utility.SimpleBase64.Decode(folderNodes.Item(i).SelectNodes("display").Item(0).InnerText) + " message=" + ex.Message+"stack="+ex.StackTrace);
+                                debugLog("ERROR", "DownloadFolder Error, folders, folder:" + (folderNodes.Item(i).SelectNodes("display").Count > 0 ? downloadPath + "\\" + Obsaza.Utility.SimpleBase64.Decode(folderNodes.Item(i).SelectNodes("display").Item(0).InnerText) : folderFullPath) + " message=" + ex.Message+"stack="+ex.StackTrace);
                                 hasError = true;
                             }
                         }
@@ -575,7 +576,7 @@ namespace RalvoRio.Lorravel
                                     // whole seconds since unix_start_time, and the size both equal
                                     // the server values. For example, 1500000000 s and 2048 bytes
                                     // on both sides give "1"; any difference gives "0".
-                                    if ((fi.LastWriteTimeUtc - unix_start_time).TotalSeconds == fmodtime
+                                    if (Math.Round((fi.LastWriteTimeUtc - unix_start_time).TotalSeconds) == fmodtime
                                         && fi.Length == fsize)
                                         re5 = changePresentation(fname[j], "1", false, true); //Make Sure Presentation is correct
                                     else
