@@ -704,8 +704,8 @@ namespace RalvoRio.Lorravel
 
                         if (isStopOpNow(isBackup))
                         {
-                            // The lock is not cleared on this path, unlike the file-missing exit
-                            // below.
+                            // The lock is cleared here, as on the file-missing exit below.
+                            setLockedFile("", isBackup);
                             return -999;
                         }
                         if (!File.Exists(fileFullPath))
@@ -810,6 +810,7 @@ namespace RalvoRio.Lorravel
                     // deleted on this path.
                     debugLog("Error", "Server return 242.");
                     xDoc = null;
+                    setLockedFile("", isBackup);
                     try
                     {
                         RegistryKey oKey;
