@@ -96,8 +96,9 @@ namespace RalvoRio.Lorravel
                 }
 
                 // For backup sources, anything under the personal sync folder, a shared folder or
-                // an excluded backup folder is skipped. The match is a plain prefix test, so
-                // "C:\Data" also matches "C:\Data2".
+                // an excluded backup folder is skipped. The sync and shared folder match is a plain
+                // prefix test, so "C:\Data" also matches "C:\Data2"; excluded folders match whole
+                // path segments only.
                 if (isBackup) 
                 {
                     //if source folder is mySync Folder, ignore it                 
@@ -116,7 +117,8 @@ namespace RalvoRio.Lorravel
                     //在排除備份清單裡面的資料夾
                     for (int i = 0; i < backupExcludeFolderListCount; i++)
                     {                        
-                        if (path.StartsWith(backupExcludeFolderLocalPathList[i].ToLower()))
+                        string excludePath = backupExcludeFolderLocalPathList[i].ToLower().TrimEnd(Path.DirectorySeparatorChar);
+                        if (path == excludePath || path.StartsWith(excludePath + Path.DirectorySeparatorChar))
                         {
                             return true;
                         }
@@ -1023,14 +1025,9 @@ namespace RalvoRio.Lorravel
                                     {
                                         tempSeq = "";
                                         debugLog("ERROR", "Sync From Server CanRead:false");
-                                        // This return leaves the whole method from inside the
-                                        // lock. The flag is cleared first because the normal clear
-                                        // at the end of the lock block is skipped on this path. A
-                                        // single folder without read right stops every folder
-                                        // after it in the list, and saveChangeSeq and the status
-                                        // reset are not reached.
-                                        syncFromServer_Locking = false;
-                                        return;
+                                        // A folder without read right is skipped and the loop
+                                        // moves on to the next folder in the list.
+                                        continue;
                                     }
 
                                     if (tempSeq != "NETWORK_ERROR")
