@@ -674,12 +674,12 @@ namespace RalvoRio
                         // A per-protocol list such as "http=host:8080;https=host:8443" is reduced
                         // to "host:8080". A single "host:port" value has no "http=" entry and is
                         // used as it is.
-                        string[] tmp1 = IE_proxy_server.Split(Convert.ToChar(';'));
-                        for (int i = 0; i < tmp1.Length; i++)
+                        string[] ieProxyArray = IE_proxy_server.Split(';');
+                        for (int i = 0; i < ieProxyArray.Length; i++)
                         {
-                            if (tmp1[i].IndexOf("http=") >= 0)
+                            if (ieProxyArray[i].IndexOf("http=") >= 0)
                             {
-                                IE_proxy_server = tmp1[i].Substring(tmp1[i].IndexOf("http=") + 5);
+                                IE_proxy_server = ieProxyArray[i].Substring(ieProxyArray[i].IndexOf("http=") + 5);
                             }
                         }
                     }

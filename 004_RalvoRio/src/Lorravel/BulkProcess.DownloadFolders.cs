@@ -518,17 +518,17 @@ namespace RalvoRio.Lorravel
                                         {
                                             try
                                             {
-                                                XmlNodeList tmp2;
-                                                tmp2 = fileNodes.Item(i).SelectNodes("attribute"); //attribute node
+                                                XmlNodeList attributeNodes;
+                                                attributeNodes = fileNodes.Item(i).SelectNodes("attribute"); //attribute node
                                                 fsize = Convert.ToInt64(fileNodes.Item(i).SelectNodes("size").Item(0).InnerText);
 
                                                 // A value that is not an unsigned 32-bit integer
                                                 // throws, and the catch leaves fmodtime at 0.
-                                                fmodtime = Convert.ToUInt32(tmp2.Item(0).SelectNodes("x-timeforsynccheck").Item(0).InnerText); //attribute node child;
+                                                fmodtime = Convert.ToUInt32(attributeNodes.Item(0).SelectNodes("x-timeforsynccheck").Item(0).InnerText); //attribute node child;
 
                                                 try
                                                 {
-                                                    fdevice = tmp2.Item(0).SelectNodes("x-machinename").Item(0).InnerText;
+                                                    fdevice = attributeNodes.Item(0).SelectNodes("x-machinename").Item(0).InnerText;
                                                 }
                                                 catch { }
                                             }

@@ -465,8 +465,8 @@ namespace RalvoRio.Lorravel
                     string[] Nodelist;
                     string[] Nodelist1;
                     int m;
-                    bool temp1;
-                    temp1 = true;
+                    bool allSynced;
+                    allSynced = true;
                     // The folder is listed only if the owner may open or download. Otherwise it is
                     // marked "-1" and not descended into.
                     if (OwnerOpen | OwnerDownload)
@@ -517,22 +517,22 @@ namespace RalvoRio.Lorravel
                                     setMirrorValue("FILE_STAT", Nodelist[m], "1");
 
 
-                                    bool tmptmpbool = true;
+                                    bool withinLimits = true;
                                     if (FileSizeLimit > 0 && fileSizeInt > FileSizeLimit)
                                     {
                                         debugLog("INFO", "scanAFolder upload File(from folder) pass(3), fileSize>" + FileSizeLimit + "   Path:" + uploadPath);
                                         updateProblemFileList(Nodelist[m], "-221:" + FileSizeLimit.ToString(), 1);
                                         setMirrorValue("FILE_STAT2", Nodelist[m], "");
-                                        tmptmpbool = false;
+                                        withinLimits = false;
                                     }
                                     else if (!IsFileExtCanSync(Nodelist[m], FileExtLimit))
                                     {
                                         debugLog("INFO", "scanAFolder upload File(from folder) pass(3), file Ext Limit(" + FileExtLimit + "), Path:" + uploadPath);
                                         updateProblemFileList(Nodelist[m], "-100", 1);
                                         setMirrorValue("FILE_STAT2", Nodelist[m], "");
-                                        tmptmpbool = false;
+                                        withinLimits = false;
                                     }
-                                    if (tmptmpbool)
+                                    if (withinLimits)
                                     { 
                                         if (getPresentation(Nodelist[m]) == "1")
                                         {
@@ -654,7 +654,7 @@ namespace RalvoRio.Lorravel
                                         }
                                         // A single failed file keeps this folder's presentation at
                                         // "0" (pending) after the scan.
-                                        temp1 = false;
+                                        allSynced = false;
                                         SetAllParentPRESENTATION(this.triggerfullPath, "0");
                                         setMirrorValue("PRESENTATION", this.triggerfullPath, "0");
                                         addHistory("upload:" + Nodelist[m], "Fail", isBackup);
@@ -753,9 +753,9 @@ namespace RalvoRio.Lorravel
                                 {
                                     // Any sub-folder that fails to upload marks this folder as not
                                     // fully synced.
-                                    bool temp0 = uploadFolder(Nodelist1[m], currentID, isBackup, computeStat, false, true, FileSizeLimit, FileExtLimit);
-                                    if (!temp0)
-                                        temp1 = false;
+                                    bool subFolderSynced = uploadFolder(Nodelist1[m], currentID, isBackup, computeStat, false, true, FileSizeLimit, FileExtLimit);
+                                    if (!subFolderSynced)
+                                        allSynced = false;
                                 }
                             }
                         }
@@ -770,7 +770,7 @@ namespace RalvoRio.Lorravel
                         {
                             if (!(this.PCFolderID == "-10000" && isBackup))
                             {
-                                if (temp1)
+                                if (allSynced)
                                     setPresentation(uploadPath, "1", true);
                                 else
                                     setPresentation(uploadPath, "0", true);
