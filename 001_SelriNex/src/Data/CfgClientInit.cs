@@ -16,7 +16,7 @@ namespace SelriNex.Data
         /// </summary>
         public struct CharString128
         {
-            [MarshalAs(UnmanagedType.ByValTStr, SizeConst = 128)]
+            [MarshalAs(UnmanagedType.ByValTStr, SizeConst = MAX_STR_LEN)]
             public string Value;
 
             public static implicit operator string(CharString128 source)

@@ -612,7 +612,7 @@ namespace RalvoRio.Lorravel
             try
             {
                 RegistryKey regKeyX = Reg_GetCurrentUser(GetRealProductCurrentUserRegPath("Software\\OBSAZA\\OmniStore\\LorraVel\\"), Microsoft.Win32.RegistryKeyPermissionCheck.ReadWriteSubTree);
-                regKeyX.SetValue("PC218".ToString(), "1");
+                regKeyX.SetValue("PC218", "1");
                 // Each deletion is tried on its own, so a missing key does not stop the reset.
                 try { regKeyX.DeleteSubKey("sync"); }
                 catch { debugLog("ERROR", "Delete Subkey Failed."); }

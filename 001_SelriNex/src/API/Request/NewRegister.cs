@@ -152,7 +152,7 @@ namespace SelriNex.API.Request
 
         public string Clientversion
         {
-            get { return Convert.ToString("BRIVERIAHomeServer, Version=1.0.0.0, Culture=neutral, PublicKeyToken=null".Split('=')[1].Split(',')[0]); }
+            get { return "BRIVERIAHomeServer, Version=1.0.0.0, Culture=neutral, PublicKeyToken=null".Split('=')[1].Split(',')[0]; }
         }
 
         public string Version
