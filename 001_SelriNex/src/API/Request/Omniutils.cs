@@ -147,19 +147,6 @@ namespace SelriNex.API.Request
             }
         }
 
-        private static string JsonEscape(string s)
-        {
-            if (s == null) return "";
-            var sb = new System.Text.StringBuilder();
-            foreach (char c in s)
-            {
-                if (c == '"' || c == '\\') sb.Append('\\').Append(c);
-                else if (c < ' ') sb.Append("\\u").Append(((int)c).ToString("x4"));
-                else sb.Append(c);
-            }
-            return sb.ToString();
-        }
-
         /// <summary>
         /// Plain string concatenation: only m is escaped, so a quote or backslash in any other field
         /// yields invalid JSON.
@@ -189,7 +176,7 @@ namespace SelriNex.API.Request
 
                 // m is last and has no trailing comma; a new field must go before it or gain a
                 // comma.
-                qjsontxt += "\"m\":\"" + JsonEscape(m) + "\"";
+                qjsontxt += "\"m\":\"" + System.Web.HttpUtility.JavaScriptStringEncode(m) + "\"";
 
 
 
