@@ -197,8 +197,8 @@ Public Class ExecuteRightMenuClass
         Dim backupExcludeFileList_Arr() As String = backupExcludeFileList.Split(inPF.Backup_ExcludeFileType_SplitChar)
         Dim tempStr2 As String = Me.TargetFiles.GetValue(0)
         ' The extension is taken from the last dot, so "a.tar.gz" gives ".gz" and then "gz". A
-        ' name with no dot makes LastIndexOf return -1, and Substring then throws.
-        tempStr2 = tempStr2.Substring(tempStr2.LastIndexOf("."))
+        ' name with no dot gives an empty extension.
+        tempStr2 = IO.Path.GetExtension(tempStr2)
         Dim FileEx_tmp2 As String = tempStr2.Replace(".", "").ToLower
         Dim FileTypeExistsAlready As Boolean = False
         For e As Integer = 0 To backupExcludeFileList_Arr.Length - 1
@@ -207,10 +207,12 @@ Public Class ExecuteRightMenuClass
             End If
         Next
         If FileTypeExistsAlready = True Then
-            ' Removal handles three positions with separator S. Removing "log" from "tmp S bak S
+            ' Removal handles a sole entry and three positions with separator S. Removing "log" from "tmp S bak S
             ' log" trims the trailing "S log". Removing "tmp" from the front drops "tmp S". A
             ' middle "bak" has "S bak S" replaced by a single S.
-            If backupExcludeFileList.EndsWith(inPF.Backup_ExcludeFileType_SplitChar & FileEx_tmp2.ToLower) Then
+            If backupExcludeFileList.ToLower = FileEx_tmp2.ToLower Then
+                backupExcludeFileList = ""
+            ElseIf backupExcludeFileList.EndsWith(inPF.Backup_ExcludeFileType_SplitChar & FileEx_tmp2.ToLower) Then
                 backupExcludeFileList = backupExcludeFileList.Substring(0, backupExcludeFileList.Length - (inPF.Backup_ExcludeFileType_SplitChar & FileEx_tmp2.ToLower).Length)
             ElseIf backupExcludeFileList.StartsWith(FileEx_tmp2.ToLower & inPF.Backup_ExcludeFileType_SplitChar) Then
                 backupExcludeFileList = backupExcludeFileList.Substring((inPF.Backup_ExcludeFileType_SplitChar & FileEx_tmp2.ToLower).Length)
@@ -259,6 +261,8 @@ Public Class ExecuteRightMenuClass
                         Dim tmpRes As obsaZaDLL.PublicFunction.VBNetXcopyReturn = inPF.VBNetXcopy(Me.TargetFiles.GetValue(i), SyncFolderPath & itemName, True)
                         If tmpRes.CopyOK Then
                         Else
+                            moveOK = False
+                            inPF.debugLog(obsaZaDLL.PublicFunction.debugType.ErrorMessage, "MoveToSync folder " & Me.TargetFiles.GetValue(i) & " VBNetXcopy failed, error count:" & tmpRes.ErrorMsg.Count)
                             If tmpRes.ErrorMsg.Count > 0 Then
                                 For errNum As Integer = 0 To tmpRes.ErrorMsg.Count - 1
                                     ErrFile = True

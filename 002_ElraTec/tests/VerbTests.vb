@@ -91,6 +91,7 @@ Public Class VerbTests
     <Theory>
     <InlineData("tmp", "AddExcludeFileList", "tmp|pdf", 0)>
     <InlineData("tmp|pdf|bak", "RemoveExcludeFileList", "tmp|bak", 1)>
+    <InlineData("pdf", "RemoveExcludeFileList", "", 1)>
     Public Sub ExcludeFileList_TheFileTypeJoinsOrLeavesTheList(ByVal before As String, ByVal verb As String, ByVal after As String, ByVal starts As Integer)
         ' Offered once the service says the package backs up computers (maxbackuppc > 0).
         service.SignIn(p)
