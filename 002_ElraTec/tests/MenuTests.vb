@@ -65,6 +65,9 @@ Public Class MenuTests
     Public Sub LockedComputer_DisablesTheItems()
         p.SetValue("", "PC226", "1")
         Assert.Equal({"-BackThis", "MoveToSync"}, Product.Verbs({p.NewFile("other", "a.pdf")}))
+        ' The same with the sign-in remembered.
+        p.SetValue("", "Rem_ID_PWD", "1")
+        Assert.Equal({"-BackThis", "MoveToSync"}, Product.Verbs({p.NewFile("other", "a.pdf")}))
     End Sub
 
     <Fact>

@@ -264,7 +264,7 @@ notvirus:
                                 Catch
                                 End Try
 
-                                If PCLocked = True Then
+                                If PCLocked = True AndAlso ThisSubMuneItem IsNot Nothing Then
                                     ThisSubMuneItem.Enabled = False
                                 End If
                             End If
@@ -274,6 +274,7 @@ notvirus:
                             Dim jWebrelayExist As Boolean = False
                             Dim jFolderID As String = ""
                             Dim EEE_FILE_Excluded As Boolean = False
+                            Backup_ExcludeRule_Rtype = Nothing
                             If TargetFiles.Length = 1 AndAlso File.Exists(CStr(TargetFiles.GetValue(0))) Then
 
                                 Dim AllExcludeFileType As String = PF(i).Backup_ExcludeFileType
