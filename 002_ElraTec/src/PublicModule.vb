@@ -32,9 +32,13 @@ Module PublicModule
                 Dim temp As String = ""
                 ' "ProgramFilesDir (x86)" exists only on 64-bit Windows, so it is checked in both
                 ' the native and WOW6432Node views. Any exception counts as not 64-bit.
-                temp = Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\Windows\CurrentVersion", False).GetValue("ProgramFilesDir (x86)", "")
+                Using cvKey As RegistryKey = Registry.LocalMachine.OpenSubKey("SOFTWARE\Microsoft\Windows\CurrentVersion", False)
+                    temp = cvKey.GetValue("ProgramFilesDir (x86)", "")
+                End Using
                 If temp = "" Then
-                    temp = Registry.LocalMachine.OpenSubKey("SOFTWARE\Wow6432Node\Microsoft\Windows\CurrentVersion", False).GetValue("ProgramFilesDir (x86)", "")
+                    Using wowKey As RegistryKey = Registry.LocalMachine.OpenSubKey("SOFTWARE\Wow6432Node\Microsoft\Windows\CurrentVersion", False)
+                        temp = wowKey.GetValue("ProgramFilesDir (x86)", "")
+                    End Using
                     If temp = "" Then
                         Return False
                     Else
@@ -129,7 +133,9 @@ Module PublicModule
 
         ' Each value is one edition, and its data is passed lowercased to GetNewPF. If the key is
         ' missing, this throws, and NewPublicFunction leaves PF as it was.
-        allvalue = OpenLocalMachineReg("SOFTWARE\OBSAZA\OmniStore\Product", False).GetValueNames
+        Using productKey As RegistryKey = OpenLocalMachineReg("SOFTWARE\OBSAZA\OmniStore\Product", False)
+            allvalue = productKey.GetValueNames
+        End Using
 
         If allvalue Is Nothing Then
         ElseIf allvalue.Length = 0 Then
@@ -138,7 +144,9 @@ Module PublicModule
             ReDim PF(0 To allvalue.Length - 1)
             Dim i As Integer = 0
             For Each atype In allvalue
-                temp = OpenLocalMachineReg("SOFTWARE\OBSAZA\OmniStore\Product", False).GetValue(atype, "").ToString.ToLower(System.Globalization.CultureInfo.CurrentCulture)
+                Using valueKey As RegistryKey = OpenLocalMachineReg("SOFTWARE\OBSAZA\OmniStore\Product", False)
+                    temp = valueKey.GetValue(atype, "").ToString.ToLower(System.Globalization.CultureInfo.CurrentCulture)
+                End Using
                 PF(i) = obsaZaDLL.PublicFunction.GetNewPF("200809170900", temp)
                 i += 1
             Next
