@@ -577,8 +577,8 @@ Public Class InstallAction
 
         Try
             Dim strtmp_1 As String = IniReadValue("Hashes", path2, "", inipath)
-            If strtmp_1.ToLower = "" Then
-                Call IniWriteValue("Hashes ", path2, "", inipath)
+            If strtmp_1.ToLower <> "" Then
+                Call IniWriteValue("Hashes", path2, "", inipath)
             End If
         Catch ex As System.Exception
         End Try
