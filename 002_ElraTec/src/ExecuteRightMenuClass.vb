@@ -19,10 +19,6 @@ Public Class ExecuteRightMenuClass
             IsLogoutMode = True
         End If
 
-        Dim popAllFileName As String = ""
-        Dim popAllFileErrName As String = ""
-        Dim specLen As Integer = 50
-
         Select Case Me.Verb
             Case "BackThis"
                 BackThis22()
@@ -75,27 +71,25 @@ Public Class ExecuteRightMenuClass
         ' Only the first target is used, and an empty TargetFiles throws here. FileInfo.Extension
         ' keeps the dot, so "Report.PDF" becomes "pdf" after the dot is removed and the text is
         ' lowercased.
-        Dim TempStr As String = Me.TargetFiles.GetValue(0)
         Dim FileEX As New IO.FileInfo(Me.TargetFiles.GetValue(0))
-        TempStr = FileEX.Extension
+        Dim fileExtension As String = FileEX.Extension
         FileEX = Nothing
 
-        Dim FileEx_tmp As String = TempStr.Replace(".", "").ToLower.Trim
         Dim backupExcludeFileList As String = inPF.Backup_ExcludeFileType
         Dim backupExcludeFileList_Arr() As String = backupExcludeFileList.Split(inPF.Backup_ExcludeFileType_SplitChar)
-        Dim FileEx_tmp2 As String = TempStr.Replace(".", "").ToLower
+        Dim fileType As String = fileExtension.Replace(".", "").ToLower
         Dim FileTypeExistsAlready As Boolean = False
         ' Both sides are lowercased, so the match ignores case. A type that is already listed
         ' leaves the stored list untouched.
         For e As Integer = 0 To backupExcludeFileList_Arr.Length - 1
-            If FileEx_tmp2 = backupExcludeFileList_Arr(e).ToLower Then
+            If fileType = backupExcludeFileList_Arr(e).ToLower Then
                 FileTypeExistsAlready = True
             End If
         Next
         If FileTypeExistsAlready = False Then
             ' A separator is added only when the list does not already end with one. For example
             ' "tmp" plus "pdf" gives "tmp", S, "pdf".
-            backupExcludeFileList &= IIf(backupExcludeFileList.EndsWith(inPF.Backup_ExcludeFileType_SplitChar), "", inPF.Backup_ExcludeFileType_SplitChar) & FileEx_tmp2
+            backupExcludeFileList &= IIf(backupExcludeFileList.EndsWith(inPF.Backup_ExcludeFileType_SplitChar), "", inPF.Backup_ExcludeFileType_SplitChar) & fileType
             inPF.Backup_ExcludeFileType = backupExcludeFileList
         End If
     End Sub
@@ -195,14 +189,13 @@ Public Class ExecuteRightMenuClass
     Private Sub RemoveExcludeFileList()
         Dim backupExcludeFileList As String = inPF.Backup_ExcludeFileType
         Dim backupExcludeFileList_Arr() As String = backupExcludeFileList.Split(inPF.Backup_ExcludeFileType_SplitChar)
-        Dim tempStr2 As String = Me.TargetFiles.GetValue(0)
         ' The extension is taken from the last dot, so "a.tar.gz" gives ".gz" and then "gz". A
         ' name with no dot gives an empty extension.
-        tempStr2 = IO.Path.GetExtension(tempStr2)
-        Dim FileEx_tmp2 As String = tempStr2.Replace(".", "").ToLower
+        Dim fileExtension As String = IO.Path.GetExtension(Me.TargetFiles.GetValue(0))
+        Dim fileType As String = fileExtension.Replace(".", "").ToLower
         Dim FileTypeExistsAlready As Boolean = False
         For e As Integer = 0 To backupExcludeFileList_Arr.Length - 1
-            If FileEx_tmp2 = backupExcludeFileList_Arr(e).ToLower Then
+            If fileType = backupExcludeFileList_Arr(e).ToLower Then
                 FileTypeExistsAlready = True
             End If
         Next
@@ -210,14 +203,14 @@ Public Class ExecuteRightMenuClass
             ' Removal handles a sole entry and three positions with separator S. Removing "log" from "tmp S bak S
             ' log" trims the trailing "S log". Removing "tmp" from the front drops "tmp S". A
             ' middle "bak" has "S bak S" replaced by a single S.
-            If backupExcludeFileList.ToLower = FileEx_tmp2.ToLower Then
+            If backupExcludeFileList.ToLower = fileType.ToLower Then
                 backupExcludeFileList = ""
-            ElseIf backupExcludeFileList.EndsWith(inPF.Backup_ExcludeFileType_SplitChar & FileEx_tmp2.ToLower) Then
-                backupExcludeFileList = backupExcludeFileList.Substring(0, backupExcludeFileList.Length - (inPF.Backup_ExcludeFileType_SplitChar & FileEx_tmp2.ToLower).Length)
-            ElseIf backupExcludeFileList.StartsWith(FileEx_tmp2.ToLower & inPF.Backup_ExcludeFileType_SplitChar) Then
-                backupExcludeFileList = backupExcludeFileList.Substring((inPF.Backup_ExcludeFileType_SplitChar & FileEx_tmp2.ToLower).Length)
+            ElseIf backupExcludeFileList.EndsWith(inPF.Backup_ExcludeFileType_SplitChar & fileType.ToLower) Then
+                backupExcludeFileList = backupExcludeFileList.Substring(0, backupExcludeFileList.Length - (inPF.Backup_ExcludeFileType_SplitChar & fileType.ToLower).Length)
+            ElseIf backupExcludeFileList.StartsWith(fileType.ToLower & inPF.Backup_ExcludeFileType_SplitChar) Then
+                backupExcludeFileList = backupExcludeFileList.Substring((inPF.Backup_ExcludeFileType_SplitChar & fileType.ToLower).Length)
             Else
-                backupExcludeFileList = backupExcludeFileList.Replace(inPF.Backup_ExcludeFileType_SplitChar & FileEx_tmp2.ToLower & inPF.Backup_ExcludeFileType_SplitChar, inPF.Backup_ExcludeFileType_SplitChar)
+                backupExcludeFileList = backupExcludeFileList.Replace(inPF.Backup_ExcludeFileType_SplitChar & fileType.ToLower & inPF.Backup_ExcludeFileType_SplitChar, inPF.Backup_ExcludeFileType_SplitChar)
             End If
             inPF.Backup_ExcludeFileType = backupExcludeFileList
             inPF.RunBackupService(True)
@@ -299,7 +292,6 @@ Public Class ExecuteRightMenuClass
     ''' The service is stopped and started again before the targets are handed to Backup_BackupNow.
     ''' </summary>
     Private Sub BackThisNow()
-        Dim specLen As Integer = 50
         inPF.KillRunningAWSservice()
         inPF.RunBackupService(True)
         Try
