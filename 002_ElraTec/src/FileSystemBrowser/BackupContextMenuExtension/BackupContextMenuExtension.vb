@@ -242,7 +242,7 @@ notvirus:
                             ThisMenuItem.HasSubMenu = True
 
                             If PF(i).Rem_ID_PWD = True Then
-                                Dim ThisSubMuneItem As ShellMenuItem = Nothing
+                                Dim ThisSubMenuItem As ShellMenuItem = Nothing
 
                                 Try
                                     If File.Exists(PF(i).PicResxPath & "App_Title.ico") = True Then
@@ -264,8 +264,8 @@ notvirus:
                                 Catch
                                 End Try
 
-                                If PCLocked = True AndAlso ThisSubMuneItem IsNot Nothing Then
-                                    ThisSubMuneItem.Enabled = False
+                                If PCLocked = True AndAlso ThisSubMenuItem IsNot Nothing Then
+                                    ThisSubMenuItem.Enabled = False
                                 End If
                             End If
 
@@ -273,7 +273,7 @@ notvirus:
                             TargetPath = PF(i).GetParentPathFromPath(CStr(TargetFiles.GetValue((0))))
                             Dim jWebrelayExist As Boolean = False
                             Dim jFolderID As String = ""
-                            Dim EEE_FILE_Excluded As Boolean = False
+                            Dim FileTypeExcluded As Boolean = False
                             Backup_ExcludeRule_Rtype = Nothing
                             If TargetFiles.Length = 1 AndAlso File.Exists(CStr(TargetFiles.GetValue(0))) Then
 
@@ -287,7 +287,7 @@ notvirus:
                                 Dim TargetFileExt As String = TargetFileExtFile.Replace(".", "").ToLower.Trim
                                 For s = 0 To SArray.Length - 1
                                     If TargetFileExt = SArray(s).ToLower = True And TargetFileExt.Length > 0 Then
-                                        EEE_FILE_Excluded = True
+                                        FileTypeExcluded = True
 
                                     End If
                                 Next
@@ -448,7 +448,7 @@ notvirus:
                                                 If PCLocked = True Then
                                                     item.Enabled = False
                                                 End If
-                                                If EEE_FILE_Excluded = False Then
+                                                If FileTypeExcluded = False Then
                                                     item = CType(ThisMenuItem.SubMenu.AddItem(PF(i).GetWording("BackupContentmenu_BackThisNow", True), "BackThisNow", PF(i).GetWording("BackupContentmenu_BackThisNow", True)), ShellMenuItem)
                                                     item.Tag = i
                                                     If PCLocked = True Then
@@ -466,7 +466,7 @@ notvirus:
                                                     newThisSubMenuItem.Separator = True
                                                     HasShare = False
                                                 End If
-                                                If EEE_FILE_Excluded = False Then
+                                                If FileTypeExcluded = False Then
                                                     item = CType(ThisMenuItem.SubMenu.AddItem(PF(i).GetWording("BackupContentmenu_BackThis", True), "BackThis", PF(i).GetWording("BackupContentmenu_BackThis", True)), ShellMenuItem)
                                                     item.Tag = i
                                                     If PCLocked = True Then
@@ -509,7 +509,7 @@ notvirus:
                                     newThisSubMenuItem.Separator = True
                                     HasShare = False
                                 End If
-                                If EEE_FILE_Excluded = False Then
+                                If FileTypeExcluded = False Then
                                     item = CType(ThisMenuItem.SubMenu.AddItem(PF(i).GetWording("FileSystem_Menu_AddExcludeFileList", True), "AddExcludeFileList", PF(i).GetWording("FileSystem_Menu_AddExcludeFileList", True)), ShellMenuItem)
                                 Else
                                     item = CType(ThisMenuItem.SubMenu.AddItem(PF(i).GetWording("FileSystem_Menu_RemoveExcludeFileList", True), "RemoveExcludeFileList", PF(i).GetWording("FileSystem_Menu_RemoveExcludeFileList", True)), ShellMenuItem)
