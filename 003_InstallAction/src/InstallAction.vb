@@ -539,15 +539,15 @@ Public Class InstallAction
     End Function
 
     Private Sub RemoveGadget()
-        Dim path2 As String = ""
+        Dim gadgetPath As String = ""
         Dim inipath As String = System.Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Microsoft\Windows Sidebar\Settings.ini"
-        path2 = System.Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Microsoft\Windows Sidebar\Gadgets\BRIVERIAWebStorageSync.Gadget"
+        gadgetPath = System.Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & "\Microsoft\Windows Sidebar\Gadgets\BRIVERIAWebStorageSync.Gadget"
 
-        Dim path2test As String = path2
+        Dim gadgetPathInIni As String = gadgetPath
         ' Settings.ini stores the gadget path URL-escaped, so backslash becomes %5C and space
         ' becomes %20. The comparison must use the same form.
-        path2test = path2test.Replace("\", "%5C")
-        path2test = path2test.Replace(" ", "%20")
+        gadgetPathInIni = gadgetPathInIni.Replace("\", "%5C")
+        gadgetPathInIni = gadgetPathInIni.Replace(" ", "%20")
 
         Dim sidebarProcess As Process() = Nothing
 
@@ -567,8 +567,8 @@ Public Class InstallAction
         ' this gadget has its name blanked rather than removed.
         For ij = 0 To 20
             Try
-                Dim strtmp As String = IniReadValue("Section " & ij, "PrivateSetting_GadgetName", "", inipath)
-                If strtmp.ToLower = path2test.ToLower Then
+                Dim gadgetName As String = IniReadValue("Section " & ij, "PrivateSetting_GadgetName", "", inipath)
+                If gadgetName.ToLower = gadgetPathInIni.ToLower Then
                     Call IniWriteValue("Section " & ij, "PrivateSetting_GadgetName", "", inipath)
                 End If
             Catch ex As System.Exception
@@ -576,21 +576,21 @@ Public Class InstallAction
         Next
 
         Try
-            Dim strtmp_1 As String = IniReadValue("Hashes", path2, "", inipath)
-            If strtmp_1.ToLower <> "" Then
-                Call IniWriteValue("Hashes", path2, "", inipath)
+            Dim gadgetHash As String = IniReadValue("Hashes", gadgetPath, "", inipath)
+            If gadgetHash.ToLower <> "" Then
+                Call IniWriteValue("Hashes", gadgetPath, "", inipath)
             End If
         Catch ex As System.Exception
         End Try
 
         Try
-            System.IO.Directory.Delete(path2, True)
+            System.IO.Directory.Delete(gadgetPath, True)
         Catch ex As System.Exception
         End Try
 
-        If (System.IO.Directory.Exists(path2) = True) Then
+        If (System.IO.Directory.Exists(gadgetPath) = True) Then
             Try
-                System.IO.Directory.Delete(path2, True)
+                System.IO.Directory.Delete(gadgetPath, True)
             Catch ex As System.Exception
             End Try
         End If
@@ -601,7 +601,7 @@ Public Class InstallAction
         ' This loop polls without sleeping. Each pass kills sidebar again and retries the delete,
         ' and the loop gives up once more than 20 seconds have passed since startdate. enddate is
         ' set only at the end of each pass.
-        Do While (System.IO.Directory.Exists(path2) = True)
+        Do While (System.IO.Directory.Exists(gadgetPath) = True)
             'WaitForSeconds
             If DateDiff(DateInterval.Second, startdate, enddate) > 20 Then
                 Exit Do
@@ -615,7 +615,7 @@ Public Class InstallAction
             Catch ex As System.Exception
             End Try
             Try
-                System.IO.Directory.Delete(path2, True)
+                System.IO.Directory.Delete(gadgetPath, True)
             Catch ex As System.Exception
             End Try
             enddate = CDate(Now)
