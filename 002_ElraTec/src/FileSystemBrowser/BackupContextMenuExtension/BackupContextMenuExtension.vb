@@ -207,7 +207,7 @@ notvirus:
                                 e.Menu.AddItem("").Separator = True
 
                             End If
-                            Dim ThisMenuItem As ShellMenuItem = CType(e.Menu.AddItem(PF(i).GetWording("EeeStorageNewName", True), PF(i).GetWording("EeeStorageNewName", True), PF(i).GetWording("EeeStorageNewName", True)), ShellMenuItem)
+                            Dim ThisMenuItem As ShellMenuItem = e.Menu.AddItem(PF(i).GetWording("EeeStorageNewName", True), PF(i).GetWording("EeeStorageNewName", True), PF(i).GetWording("EeeStorageNewName", True))
                             For j = 0 To e.Menu.ItemCount
 
                                 Try
@@ -342,7 +342,7 @@ notvirus:
                                     If (PF(i).IsPrivateClient = False Or (PF(i).IsPrivateClient = True And PF(i).GetPrivateClientShareEnable = True)) AndAlso PF(i).PackageCanShare = True Then
 
                                         If ((Backup_ExcludeRule_Rtype.isBackup = True Or Backup_ExcludeRule_Rtype.isSync = True) And Backup_ExcludeRule_Rtype.isTeam = False And Backup_ExcludeRule_Rtype.isBusiness = False) AndAlso PCID.IndexOf("@@") <> 0 AndAlso (jWebrelayExist = True And PF(i).Collaboration_IsUnderCollaboratino(CStr(TargetFiles.GetValue(0))) = False) Then
-                                            Dim ThisSubMenuItem As ShellMenuItem = CType(ThisMenuItem.SubMenu.AddItem(PF(i).GetWording("FileSystem_Menu_ShareStart", True), "ShareUriCopy", PF(i).GetWording("FileSystem_Menu_ShareStart", True)), ShellMenuItem)
+                                            Dim ThisSubMenuItem As ShellMenuItem = ThisMenuItem.SubMenu.AddItem(PF(i).GetWording("FileSystem_Menu_ShareStart", True), "ShareUriCopy", PF(i).GetWording("FileSystem_Menu_ShareStart", True))
                                             ThisSubMenuItem.Tag = i
 
                                             HasShare = True
@@ -403,7 +403,7 @@ notvirus:
                                             End Try
 
                                             If String.IsNullOrEmpty(FileID) = False Then
-                                                Dim ThisSubMenuItem As ShellMenuItem = CType(ThisMenuItem.SubMenu.AddItem(PF(i).GetWording("version_history", True), "ViewOldVersion" & ":" & FileID & ":" & subFolderID, PF(i).GetWording("earlyversion", True)), ShellMenuItem)
+                                                Dim ThisSubMenuItem As ShellMenuItem = ThisMenuItem.SubMenu.AddItem(PF(i).GetWording("version_history", True), "ViewOldVersion" & ":" & FileID & ":" & subFolderID, PF(i).GetWording("earlyversion", True))
                                                 ThisSubMenuItem.Tag = i
                                             End If
 
@@ -416,7 +416,7 @@ notvirus:
                                     ' Priority sync
                                     '--------------------------------
                                     If Backup_ExcludeRule_Rtype.isSync = True And File.Exists(CStr(TargetFiles.GetValue((0)))) = True And Backup_ExcludeRule_Rtype.isBackup = False And jWebrelayExist = False Then
-                                        Dim ThisSubMenuItem As ShellMenuItem = CType(ThisMenuItem.SubMenu.AddItem(PF(i).GetWording("FileSysterm_Mewnu_PrioritySync", True), "SyncFirst", PF(i).GetWording("FileSysterm_Mewnu_PrioritySync", True)), ShellMenuItem)
+                                        Dim ThisSubMenuItem As ShellMenuItem = ThisMenuItem.SubMenu.AddItem(PF(i).GetWording("FileSysterm_Mewnu_PrioritySync", True), "SyncFirst", PF(i).GetWording("FileSysterm_Mewnu_PrioritySync", True))
                                         ThisSubMenuItem.Tag = i
                                     End If
                                     '--------------------------------
@@ -432,24 +432,24 @@ notvirus:
 
                                         If Backup_ExcludeRule_Rtype.isBackup = True And Backup_ExcludeRule_Rtype.isSync = False Then
                                             If HasShare = True Then
-                                                Dim newThisSubMenuItem As ShellMenuItem = CType(ThisMenuItem.SubMenu.AddItem(""), ShellMenuItem)
+                                                Dim newThisSubMenuItem As ShellMenuItem = ThisMenuItem.SubMenu.AddItem("")
                                                 newThisSubMenuItem.Separator = True
                                                 HasShare = False
                                             End If
                                             If (PF(i).Backup_IsInExcludeRule(CStr(TargetFiles.GetValue((0))), False) = True) Then
-                                                item = CType(ThisMenuItem.SubMenu.AddItem(PF(i).GetWording("BackupContentmenu_BackThis", True), "BackThis", PF(i).GetWording("BackupContentmenu_BackThis", True)), ShellMenuItem)
+                                                item = ThisMenuItem.SubMenu.AddItem(PF(i).GetWording("BackupContentmenu_BackThis", True), "BackThis", PF(i).GetWording("BackupContentmenu_BackThis", True))
                                                 item.Tag = i
                                                 If PCLocked = True Then
                                                     item.Enabled = False
                                                 End If
                                             Else
-                                                item = CType(ThisMenuItem.SubMenu.AddItem(PF(i).GetWording("BackupContentmenu_StopBackThis", True), "StopBackThis", PF(i).GetWording("BackupContentmenu_StopBackThis", True)), ShellMenuItem)
+                                                item = ThisMenuItem.SubMenu.AddItem(PF(i).GetWording("BackupContentmenu_StopBackThis", True), "StopBackThis", PF(i).GetWording("BackupContentmenu_StopBackThis", True))
                                                 item.Tag = i
                                                 If PCLocked = True Then
                                                     item.Enabled = False
                                                 End If
                                                 If FileTypeExcluded = False Then
-                                                    item = CType(ThisMenuItem.SubMenu.AddItem(PF(i).GetWording("BackupContentmenu_BackThisNow", True), "BackThisNow", PF(i).GetWording("BackupContentmenu_BackThisNow", True)), ShellMenuItem)
+                                                    item = ThisMenuItem.SubMenu.AddItem(PF(i).GetWording("BackupContentmenu_BackThisNow", True), "BackThisNow", PF(i).GetWording("BackupContentmenu_BackThisNow", True))
                                                     item.Tag = i
                                                     If PCLocked = True Then
                                                         item.Enabled = False
@@ -462,12 +462,12 @@ notvirus:
                                         Else
                                             If Backup_ExcludeRule_Rtype.isSync = False Then
                                                 If HasShare = True Then
-                                                    Dim newThisSubMenuItem As ShellMenuItem = CType(ThisMenuItem.SubMenu.AddItem(""), ShellMenuItem)
+                                                    Dim newThisSubMenuItem As ShellMenuItem = ThisMenuItem.SubMenu.AddItem("")
                                                     newThisSubMenuItem.Separator = True
                                                     HasShare = False
                                                 End If
                                                 If FileTypeExcluded = False Then
-                                                    item = CType(ThisMenuItem.SubMenu.AddItem(PF(i).GetWording("BackupContentmenu_BackThis", True), "BackThis", PF(i).GetWording("BackupContentmenu_BackThis", True)), ShellMenuItem)
+                                                    item = ThisMenuItem.SubMenu.AddItem(PF(i).GetWording("BackupContentmenu_BackThis", True), "BackThis", PF(i).GetWording("BackupContentmenu_BackThis", True))
                                                     item.Tag = i
                                                     If PCLocked = True Then
                                                         item.Enabled = False
@@ -489,11 +489,11 @@ notvirus:
                                 '--------------------------------
                             Else
                                 If HasShare = True Then
-                                    Dim newThisSubMenuItem As ShellMenuItem = CType(ThisMenuItem.SubMenu.AddItem(""), ShellMenuItem)
+                                    Dim newThisSubMenuItem As ShellMenuItem = ThisMenuItem.SubMenu.AddItem("")
                                     newThisSubMenuItem.Separator = True
                                     HasShare = False
                                 End If
-                                item = CType(ThisMenuItem.SubMenu.AddItem(PF(i).GetWording("FileSystem_Menu_CopyToSync", True), "MoveToSync", PF(i).GetWording("FileSystem_Menu_CopyToSync", True)), ShellMenuItem)
+                                item = ThisMenuItem.SubMenu.AddItem(PF(i).GetWording("FileSystem_Menu_CopyToSync", True), "MoveToSync", PF(i).GetWording("FileSystem_Menu_CopyToSync", True))
                                 item.Tag = i
                             End If
                             Try
@@ -505,14 +505,14 @@ notvirus:
 
 
                                 If HasShare = True Then
-                                    Dim newThisSubMenuItem As ShellMenuItem = CType(ThisMenuItem.SubMenu.AddItem(""), ShellMenuItem)
+                                    Dim newThisSubMenuItem As ShellMenuItem = ThisMenuItem.SubMenu.AddItem("")
                                     newThisSubMenuItem.Separator = True
                                     HasShare = False
                                 End If
                                 If FileTypeExcluded = False Then
-                                    item = CType(ThisMenuItem.SubMenu.AddItem(PF(i).GetWording("FileSystem_Menu_AddExcludeFileList", True), "AddExcludeFileList", PF(i).GetWording("FileSystem_Menu_AddExcludeFileList", True)), ShellMenuItem)
+                                    item = ThisMenuItem.SubMenu.AddItem(PF(i).GetWording("FileSystem_Menu_AddExcludeFileList", True), "AddExcludeFileList", PF(i).GetWording("FileSystem_Menu_AddExcludeFileList", True))
                                 Else
-                                    item = CType(ThisMenuItem.SubMenu.AddItem(PF(i).GetWording("FileSystem_Menu_RemoveExcludeFileList", True), "RemoveExcludeFileList", PF(i).GetWording("FileSystem_Menu_RemoveExcludeFileList", True)), ShellMenuItem)
+                                    item = ThisMenuItem.SubMenu.AddItem(PF(i).GetWording("FileSystem_Menu_RemoveExcludeFileList", True), "RemoveExcludeFileList", PF(i).GetWording("FileSystem_Menu_RemoveExcludeFileList", True))
                                 End If
                                 item.Tag = i
                             End If
