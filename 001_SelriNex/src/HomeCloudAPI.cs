@@ -498,14 +498,13 @@ namespace SelriNex
                         clientProfile.issdkinit = true;
                     }
 
-                    // The loop repeats while runNatRegDevice returns true and stops at the first
-                    // false.
+                    // The loop repeats until runNatRegDevice reports the device registered.
                     bool reRegister = false;
                     do
                     {
                         reRegister = runNatRegDevice();
 
-                    } while (reRegister);
+                    } while (!reRegister);
                     
 
                     isSuspend = false;
@@ -674,9 +673,8 @@ namespace SelriNex
                     log.WriteLogCSV(natnalclientstateResume, "0");
                     log.WriteLogCSV("----------------------------------", "0");
 
-                    // callid keeps the value from the last line read. Any line after the "call_id
-                    // " line sets it back to "0", and a non-numeric value throws into the catch,
-                    // which hangs up call 0.
+                    // callid is read from the first "call_id " line. A non-numeric value throws
+                    // into the catch, which hangs up call 0.
                     if (natnalclientstateKA.Contains("call_id "))
                     {
                         try
@@ -689,6 +687,7 @@ namespace SelriNex
                                 if (testreaderstr.Contains("call_id "))
                                 {
                                     callid = testreaderstr.Replace("call_id ", "");
+                                    break;
                                 }
                                 else
                                 {
@@ -750,7 +749,7 @@ namespace SelriNex
                         string ress = "";
                         do
                         {
-                            ress = apiproxy.omniutils(clientProfile, "natinit", "0", DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss"), time.Milliseconds.ToString(), clientProfile.isserver);
+                            ress = apiproxy.omniutils(clientProfile, "natinit", "0", DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss"), ((int)time.TotalMilliseconds).ToString(), clientProfile.isserver);
                             if (ress.Contains("omniutils Conn Fail"))
                             {
                                 reaptinit = true;
@@ -959,7 +958,7 @@ namespace SelriNex
                                     string ress = "";
                                     do
                                     {
-                                        ress = apiproxy.omniutils(clientProfile, "makecall", "60104", DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss"), time.Milliseconds.ToString(), clientProfile.isserver, nat_type, tnl_type, eventmessage);
+                                        ress = apiproxy.omniutils(clientProfile, "makecall", "60104", DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss"), ((int)time.TotalMilliseconds).ToString(), clientProfile.isserver, nat_type, tnl_type, eventmessage);
                                         if (ress.Contains("omniutils Conn Fail"))
                                         {
                                             reaptnatd = true;
@@ -985,7 +984,7 @@ namespace SelriNex
                             string ress = "";
                             do
                             {
-                                ress = apiproxy.omniutils(clientProfile, "makecall", "60104", DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss"), time.Milliseconds.ToString(), clientProfile.isserver, nat_type, tnl_type, eventmessage);
+                                ress = apiproxy.omniutils(clientProfile, "makecall", "60104", DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss"), ((int)time.TotalMilliseconds).ToString(), clientProfile.isserver, nat_type, tnl_type, eventmessage);
                                 if (ress.Contains("omniutils Conn Fail"))
                                 {
                                     reaptnatd = true;
@@ -1021,7 +1020,7 @@ namespace SelriNex
                         string ress = "";
                         do
                         {
-                            ress = apiproxy.omniutils(clientProfile, "natinit", "-1", DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss"), time.Milliseconds.ToString(), clientProfile.isserver);
+                            ress = apiproxy.omniutils(clientProfile, "natinit", "-1", DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss"), ((int)time.TotalMilliseconds).ToString(), clientProfile.isserver);
                             if (ress.Contains("omniutils Conn Fail"))
                             {
                                 reaptinit = true;
@@ -1147,7 +1146,7 @@ namespace SelriNex
                             string ress = "";
                             do
                             {
-                                ress = apiproxy.omniutils(clientProfile, "makecall", "60105", DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss"), time.Milliseconds.ToString(), clientProfile.isserver, nat_type, tnl_type, eventmessage);
+                                ress = apiproxy.omniutils(clientProfile, "makecall", "60105", DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss"), ((int)time.TotalMilliseconds).ToString(), clientProfile.isserver, nat_type, tnl_type, eventmessage);
                                 if (ress.Contains("omniutils Conn Fail"))
                                 {
                                     reaptnatd = true;

@@ -3,7 +3,9 @@ using System.Collections.Generic;
 using System.Collections.Specialized;
 using System.IO;
 using System.Net;
+using System.Reflection;
 using System.Text;
+using System.Text.RegularExpressions;
 using System.Threading;
 using SelriNex;
 using SelriNex.API;
@@ -22,6 +24,7 @@ namespace SelriNexTests
         readonly Func<string, string> reply;
         public readonly string Url = "http://127.0.0.1:" + Repo.FreePort();
         public readonly List<NameValueCollection> Headers = new List<NameValueCollection>();
+        public readonly List<string> Bodies = new List<string>();
 
         public Capture(Func<string, string> reply)
         {
@@ -35,10 +38,11 @@ namespace SelriNexTests
                     while (true)
                     {
                         HttpListenerContext context = listener.GetContext();
-                        new StreamReader(context.Request.InputStream).ReadToEnd();
+                        string sent = new StreamReader(context.Request.InputStream).ReadToEnd();
                         lock (Headers)
                         {
                             Headers.Add(context.Request.Headers);
+                            Bodies.Add(sent);
                         }
                         byte[] body = Encoding.UTF8.GetBytes(reply(context.Request.Url.AbsolutePath));
                         context.Response.Headers["status"] = "200";
@@ -219,6 +223,45 @@ namespace SelriNexTests
             client.natState = state;
             Assert.Equal(reported, client.reConnect());
             Assert.Equal(reported, client.reConnect());
+        }
+
+        /// <summary>
+        /// Hands the client an SDK state text, as the SDK's event does.
+        /// </summary>
+        static void Raise(HomeCloudAPI client, string state)
+        {
+            typeof(HomeCloudAPI).GetMethod("natnalclientStateChange", BindingFlags.NonPublic | BindingFlags.Instance).Invoke(client, new object[] { state });
+        }
+
+        /// <summary>
+        /// The init report gives the whole time the init took, here more than two seconds.
+        /// </summary>
+        [Fact]
+        public void InitReportGivesTheWholeTime()
+        {
+            using (Capture reports = new Capture(path => ""))
+            {
+                HomeCloudAPI client = Idle();
+                client.clientProfile.omniutilsurl = reports.Url;
+                typeof(HomeCloudAPI).GetField("start", BindingFlags.NonPublic | BindingFlags.Instance).SetValue(client, DateTime.Now.AddSeconds(-2.5));
+                Raise(client, "NATNL_TNL_EVENT_INIT_OK");
+
+                Assert.True(Repo.Until(() => reports.Bodies.Count > 0, 10));
+                Assert.InRange(int.Parse(Regex.Match(reports.Bodies[0], "\"et\":\"(\\d+)\"").Groups[1].Value), 2500, 60000);
+            }
+        }
+
+        /// <summary>
+        /// A keepalive timeout hangs up the call its call_id line names, whatever lines follow.
+        /// </summary>
+        [Fact]
+        public void KeepaliveTimeoutHangsUpItsCall()
+        {
+            HomeCloudAPI client = Idle();
+            client.log = new SelriNex.Utility.Log("ka-timeout-" + Guid.NewGuid().ToString("N") + ".log");
+            Raise(client, "NATNL_TNL_EVENT_KA_TIMEOUT" + Environment.NewLine + "call_id 3" + Environment.NewLine + "session_id 3");
+
+            Assert.Contains(",call id = 3,", File.ReadAllText(client.log.logfilename));
         }
 
         /// <summary>

@@ -133,6 +133,60 @@ namespace RalvoRioTests
         }
 
         /// <summary>
+        /// A finish call lost on the network is no finished upload: the file is sent again, and
+        /// here the relay refuses it then with 226.
+        /// </summary>
+        [Fact]
+        public void Upload_FinishLostOnTheNetwork_IsSentAgain()
+        {
+            CloudService.Client account = service.Register();
+            using (SignedInProduct product = new SignedInProduct())
+            using (HttpListener relay = new HttpListener())
+            {
+                int port = FreePort(), inits = 0, finishes = 0;
+                relay.Prefixes.Add("http://127.0.0.1:" + port + "/");
+                relay.Start();
+                new Thread(() =>
+                {
+                    try
+                    {
+                        while (true)
+                        {
+                            HttpListenerContext c = relay.GetContext();
+                            string reply = "";
+                            if (c.Request.Url.AbsolutePath.Contains("/initbinaryupload/"))
+                                reply = Interlocked.Increment(ref inits) == 1
+                                    ? "<initbinaryupload><status>0</status><offset>8</offset><transid>0123456789abcdef0123456789abcdef</transid></initbinaryupload>"
+                                    : "<initbinaryupload><status>226</status></initbinaryupload>";
+                            else if (c.Request.Url.AbsolutePath.Contains("/finishbinaryupload/"))
+                            {
+                                Interlocked.Increment(ref finishes);
+                                c.Response.StatusCode = 500;
+                            }
+                            byte[] bytes = Encoding.UTF8.GetBytes(reply);
+                            c.Response.OutputStream.Write(bytes, 0, bytes.Length);
+                            c.Response.Close();
+                        }
+                    }
+                    catch (Exception)
+                    {
+                        // The relay was stopped.
+                    }
+                }) { IsBackground = true }.Start();
+                product.Start(service.Url, account.Id);
+                product.Tick("tickTimer");
+                Lorravel(product).inwebRelayURL[0] = "http://127.0.0.1:" + port;
+                string f = Path.Combine(product.SyncFolder, "f.txt");
+                File.WriteAllBytes(f, BackupTests.Bytes(8));
+
+                object result = Reflect.Call(product.Sync, "uploadFile", f, account.SyncFolder, false, false, true, false);
+
+                Assert.Equal(new[] { 2, 1 }, new[] { inits, finishes });
+                Assert.Equal(226, Reflect.Get(result, "Status"));
+            }
+        }
+
+        /// <summary>
         /// A backup whose computer folder was removed on the service: the upload gets 218, the
         /// folder is looked up under the backup area, and, as it is gone, the backup state is reset
         /// (PC218, PCFolderID NOT_EXIST, the chunk lists dropped) for the next start to set it up again.
@@ -161,6 +215,34 @@ namespace RalvoRioTests
                 Assert.Equal("NOT_EXIST", product.Value(bs, "PCFolderID"));
                 Assert.Empty(Directory.GetFiles(unique));
                 Assert.Equal("NOT_EXIST", Reflect.Get(product.Sync, "lasterror"));
+            }
+        }
+
+        /// <summary>
+        /// A backup folder whose name a file on the service already holds is passed over, and the
+        /// items after it still go up.
+        /// </summary>
+        [Fact]
+        public void Backup_FolderNamedLikeAFileOnTheService_OnlyThatFolderIsPassedOver()
+        {
+            CloudService.Client account = service.Register();
+            using (SignedInProduct product = new SignedInProduct())
+            {
+                string docs = Path.Combine(product.Root, "docs"), more = Path.Combine(product.Root, "more");
+                BackupTests.NewFile(product, "docs/a.txt", 5);
+                BackupTests.NewFile(product, "more/b.txt", 6);
+                product.Start(service.Url, account.Id);
+                string bs = account.Id + @"\BackupSetting";
+                BackupTests.Set(product, bs + @"\BackupRule", docs, "");
+                BackupTests.Set(product, bs + @"\BackupRule", more, "");
+                product.Tick("tickTimer");
+                string computer = BackupTests.ComputerFolder(account);
+                account.Put(computer, "docs", BackupTests.Bytes(3));
+                product.Tick("backupScanTimer");
+
+                var top = account.Browse(computer);
+                Assert.Equal(3, top["docs"].Value);
+                Assert.Equal(6, account.Browse(top["more"].Key)["b.txt"].Value);
             }
         }
 

@@ -254,7 +254,6 @@ namespace RalvoRio.Lorravel
                                 }
                                 else
                                 {
-                                    tokenString = "";                                    
                                     Files = null;
                                     Subfolders = null;
                                     folderFullPathSplit = null;

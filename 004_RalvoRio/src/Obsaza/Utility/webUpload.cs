@@ -280,7 +280,7 @@ namespace Obsaza.Utility
                 string proxyPort = "";
                 string proxyDomain = "";
 
-                Microsoft.Win32.RegistryKey RegKey = Reg_GetCurrentUser("Software\\OBSAZA\\OmniStore\\LorraVel");
+                Microsoft.Win32.RegistryKey RegKey = Reg_GetCurrentUser(GetRealProductCurrentUserRegPath("Software\\OBSAZA\\OmniStore\\LorraVel"));
                 try
                 {
                     uploadSpeed = System.Convert.ToInt32((string)RegKey.GetValue("UploadSpeedInKbps"));
@@ -409,7 +409,7 @@ namespace Obsaza.Utility
                 {
                     fileStream = new FileStream(uploadfile, FileMode.Open, FileAccess.Read);
                     contentLength = postHeaderBytes.Length + fileStream.Length + boundaryBytes.Length;
-                    buffer = new byte[Math.Min(4096, (int)fileStream.Length)];
+                    buffer = new byte[(int)Math.Min(4096, fileStream.Length)];
                 }
 
                 // Content-Length must equal the exact bytes written: form header, file, then
@@ -1236,6 +1236,9 @@ namespace Obsaza.Utility
                 }
                 catch (WebException webEx)
                 {
+                    // The earlier reply is no answer to the finish: "" goes back, the saved
+                    // transaction is kept and the caller sends the file again.
+                    clientResponseXML = "";
                     SURL1.inwebRelayURL_lastConnFail = true;
                     if (webEx.Status == WebExceptionStatus.ProtocolError)
                     {
@@ -2635,7 +2638,7 @@ namespace Obsaza.Utility
                 Stream requestStream = httpWebRequest.GetRequestStream();
 
                 requestStream.Write(postHeaderBytes, 0, postHeaderBytes.Length);
-                byte[] buffer = new byte[Math.Min(4096, (int)fileStream.Length)];
+                byte[] buffer = new byte[(int)Math.Min(4096, fileStream.Length)];
 
                 int bytesRead = 0;
                 int i = 0;
