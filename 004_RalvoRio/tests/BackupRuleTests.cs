@@ -113,13 +113,7 @@ namespace RalvoRioTests
                     c.Response.OutputStream.Write(reply, 0, reply.Length);
                     c.Response.Close();
                 }, null);
-                product.Start(service.Url, account.Id);
-                product.Tick("tickTimer");
-                Lorravel(product).inwebRelayURL[0] = "http://127.0.0.1:" + port;
-                string f = Path.Combine(product.SyncFolder, "f.txt");
-                File.WriteAllBytes(f, BackupTests.Bytes(8));
-
-                object result = Reflect.Call(product.Sync, "uploadFile", f, account.SyncFolder, false, false, true, false);
+                object result = UploadThroughRelay(product, account, port);
 
                 Assert.Equal(status, Reflect.Get(result, "Status"));
                 Assert.False((bool)Reflect.Get(result, "UpoadOK"));
@@ -173,13 +167,7 @@ namespace RalvoRioTests
                         // The relay was stopped.
                     }
                 }) { IsBackground = true }.Start();
-                product.Start(service.Url, account.Id);
-                product.Tick("tickTimer");
-                Lorravel(product).inwebRelayURL[0] = "http://127.0.0.1:" + port;
-                string f = Path.Combine(product.SyncFolder, "f.txt");
-                File.WriteAllBytes(f, BackupTests.Bytes(8));
-
-                object result = Reflect.Call(product.Sync, "uploadFile", f, account.SyncFolder, false, false, true, false);
+                object result = UploadThroughRelay(product, account, port);
 
                 Assert.Equal(new[] { 2, 1 }, new[] { inits, finishes });
                 Assert.Equal(226, Reflect.Get(result, "Status"));
@@ -244,6 +232,17 @@ namespace RalvoRioTests
                 Assert.Equal(3, top["docs"].Value);
                 Assert.Equal(6, account.Browse(top["more"].Key)["b.txt"].Value);
             }
+        }
+
+        /// <summary>Signs in, points the web relay at the test's own on port, and syncs up an 8-byte f.txt.</summary>
+        private object UploadThroughRelay(SignedInProduct product, CloudService.Client account, int port)
+        {
+            product.Start(service.Url, account.Id);
+            product.Tick("tickTimer");
+            Lorravel(product).inwebRelayURL[0] = "http://127.0.0.1:" + port;
+            string f = Path.Combine(product.SyncFolder, "f.txt");
+            File.WriteAllBytes(f, BackupTests.Bytes(8));
+            return Reflect.Call(product.Sync, "uploadFile", f, account.SyncFolder, false, false, true, false);
         }
 
         private static RalvoRio.Lorravel.ServerURL Lorravel(SignedInProduct product)
